@@ -1,0 +1,49 @@
+Imports System.Diagnostics.Process
+Imports System.IO
+Public Class LinuxIOWrapper
+    Dim BashProcess As Process
+    Dim MyStreamWriter As StreamWriter
+    Dim MyStreamReader As StreamReader
+
+    Public Sub New()
+        BashProcess = New Process() With {
+        .StartInfo = New ProcessStartInfo("/bin/sh") With {
+            .WorkingDirectory = "/RW/",
+            .UseShellExecute = False,
+            .RedirectStandardOutput = True,
+            .RedirectStandardInput = True,
+            .RedirectStandardError = True,
+            .CreateNoWindow = True
+        }
+    }
+
+        BashProcess.Start()
+        ' GetIOValue reads gpioget replies from this same shell's output.
+        MyStreamReader = BashProcess.StandardOutput
+        MyStreamWriter = BashProcess.StandardInput
+    End Sub
+
+    Public Sub SetIOValue(Chip As Integer, line As Integer, isHigh As Boolean)
+        Dim cmd = "/usr/bin/gpioset " & Chip & " " & line & "=" & IIf(isHigh, "1", "0")
+        MyStreamWriter.WriteLine("")
+        MyStreamWriter.WriteLine(cmd)
+        MyStreamWriter.Flush()
+    End Sub
+
+    Public Function GetIOValue(ByVal Chip As Integer, ByVal line As Integer, ByRef isHigh As Boolean) As Boolean
+        MyStreamWriter.WriteLine("/usr/bin/gpioget " & Chip & " " & line)
+        MyStreamWriter.Flush()
+        ' This blocks until the shell writes a line. Error output is not read.
+        Dim output = MyStreamReader.ReadLine
+        Try
+            ' Any reply other than "1" reads as low.
+            isHigh = IIf(output = "1", True, False)
+        Catch ex As Exception
+            isHigh = False
+            Return False
+        End Try
+
+        Return True
+    End Function
+
+End Class

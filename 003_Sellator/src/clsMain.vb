@@ -1,0 +1,23 @@
+Friend Class clsMain
+
+    Public Shared CtrlZoneCount As Integer
+
+#Region "Master / Slave"
+    Public Shared ControllerTyp As Device.eControllerType
+
+#End Region
+
+    Public Const isDebugMode As Boolean = False
+    Public Shared SlaveIP As String
+
+    ''' <summary>
+    ''' Counts the public static fields of the enum type, which are its members, so the result
+    ''' equals the number of eValueType values.
+    ''' </summary>
+    Public Shared Function GetItemCountForValueTypeEnum() As Integer
+        Dim instance As New CANBusValue.eValueType
+        Return instance.GetType.GetFields(System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.Public).Length
+    End Function
+
+
+End Class
