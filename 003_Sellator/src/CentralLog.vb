@@ -160,6 +160,8 @@ Public Module CentralLog
         Operation
         Hardware
         ExternalInterface
+        Tools
+        Maintenance
     End Enum
 
 End Module

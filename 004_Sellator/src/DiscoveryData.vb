@@ -202,6 +202,8 @@ Public Class DiscoveryData
         OPCUA_Active = 128
         VarioMasterSearching = 256
         VarioSlaveSearching = 512
+        Monitor = 1024
+        AutoSN = 2048
     End Enum
 
 #End Region

@@ -410,7 +410,7 @@ End Class
 
 ''' <summary>
 ''' One entry per eZoneDiagStatus except value 0. The loop casts 1 to Length - 1 to the enum, so
-''' this relies on the values being consecutive from 0. The file from GetInfoFilename(status,
+''' this relies on the values being consecutive from 0. The file from DiagInfoFilename(status,
 ''' False) is preferred; the one from True is used only when the first does not exist.
 ''' </summary>
 Public Class DiagInformations
@@ -418,8 +418,8 @@ Public Class DiagInformations
     Friend Sub New()
         For i As Integer = 1 To [Enum].GetNames(GetType(SellatorBase.eZoneDiagStatus)).Length - 1 'Nicht Err_NoErr
             Dim eStatus As SellatorBase.eZoneDiagStatus = CType(i, SellatorBase.eZoneDiagStatus)
-            Dim InfoFile As String = clsMain.Base.GetInfoFilename(eStatus, False)
-            If Not System.IO.File.Exists(InfoFile) Then InfoFile = clsMain.Base.GetInfoFilename(eStatus, True)
+            Dim InfoFile As String = clsMain.Base.DiagInfoFilename(eStatus, False)
+            If Not System.IO.File.Exists(InfoFile) Then InfoFile = clsMain.Base.DiagInfoFilename(eStatus, True)
             If System.IO.File.Exists(InfoFile) Then
                 Dim NoSection As Integer = 0
                 Dim Titel As String = ""

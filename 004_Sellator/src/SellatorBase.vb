@@ -143,6 +143,7 @@ Public Class SellatorBase
         seNoError
         seSensorBreak
         seReverseConnect
+        Fbh
     End Enum
 
     Public Enum eTempTendecy
@@ -418,15 +419,6 @@ Public Class SellatorBase
     End Property
 
     ''' <summary>
-    ''' Writes a shared value, so it affects every user of clsMain.
-    ''' </summary>
-    Public Sub SetMaxSensorTemp(ByVal MaxSensorTemp As Integer)
-
-        Sellator.clsMain.MaxSensortTemp = MaxSensorTemp
-
-    End Sub
-
-    ''' <summary>
     ''' Lighter constructor. It sets paths and language only and creates no folders, tools,
     ''' discovery or log. Members backed by those fields stay Nothing, except ProtokollLog, which
     ''' its getter creates on demand.
@@ -672,6 +664,25 @@ Public Class SellatorBase
             Return False
         End Get
     End Property
+
+    ''' <summary>
+    ''' Always False.
+    ''' </summary>
+    Public ReadOnly Property isBZTInstallation As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Always False.
+    ''' </summary>
+    Public ReadOnly Property isDELTRONInstallation As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
 
     ''' <summary>
     ''' Default property. For example, zde3 with language shortcut "DE" gives DIAG_ERR_3_DE.txt in

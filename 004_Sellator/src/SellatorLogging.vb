@@ -153,7 +153,7 @@ Public Class LogBook
         Dim LogFiles As New LogFiles
         Dim usb As Boolean = True
 
-        usb = isUSBStickAvailable()
+        usb = clsMain.isUSBStickAvailable()
 
 
         Try
@@ -272,9 +272,9 @@ Public Class LogBook
     ''' </summary>
     Public Function ExportLogBook(LogFile As LogFile) As Boolean
         'Prüfen, ob USB Stick vorhanden
-        If Not isUSBStickAvailable() Then Return False
+        If Not clsMain.isUSBStickAvailable() Then Return False
 
-        Dim LogBookFileName As String = New FileInfo(Path.Combine(GetUSBDirName(), LogFile.FileInfo.Name)).FullName '/UDisk/Vario_RR1#1_1_2017_11_10_14_43.RAW
+        Dim LogBookFileName As String = New FileInfo(Path.Combine(clsMain.GetUSBDirName(), LogFile.FileInfo.Name)).FullName '/UDisk/Vario_RR1#1_1_2017_11_10_14_43.RAW
 
 
         Dim fs As FileStream = LogFile.FileInfo.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite)

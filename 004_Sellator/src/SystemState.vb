@@ -209,7 +209,7 @@ Public Class SystemState
 
     Public ReadOnly Property isHeatupInProcessStatusBar() As Boolean
         Get
-            Return m_SystemRunMode = eSystemRegulationMode.HeatupInProcess And clsMain.Base.Tools.ActiveTool.HeatupType <> Tool.eHeatupTyp.ManTempNOHeatup
+            Return m_SystemRunMode = eSystemRegulationMode.HeatupInProcess And clsMain.Base.Tools.ActiveTool.HeatupType <> Tool.eHeatupType.ManTempNOHeatup
         End Get
     End Property
 
@@ -601,7 +601,7 @@ Public Class SystemState
                 If ReductionInProcess Then
                     absenungWarning = True
                     For Each zone In clsMain.Base.Tools.ActiveTool.Zones
-                        If zone.isActiv AndAlso zone.ZoneTyp = eZoneTyp.ztHeatCool AndAlso zone.isTempWarning Then
+                        If zone.isActiv AndAlso zone.ZoneTyp = eZoneTyp.ztRegulation AndAlso zone.isTempWarning Then
                             absenungWarning = False
                             Exit For
                         End If
@@ -650,7 +650,7 @@ Public Class SystemState
 
                     'Erst Abkühlen
                     For Each zone In clsMain.Base.Tools.ActiveTool.Zones
-                        If zone.isActiv AndAlso zone.SensorState = eSensorStatus.FunctionOK AndAlso zone.isBoostCoolingPending Then
+                        If zone.isActiv AndAlso zone.SensorState = eSensorState.seNoError AndAlso zone.isBoostCoolingPending Then
                             boostWarning = True
                             Exit For
                         End If
@@ -769,8 +769,8 @@ Public Class SystemState
                     ' For a heat/cool zone with a working sensor, a current warning always counts.
                     ' A temperature warning counts unless the zone is still cooling down after a
                     ' boost. Monitoring zones count only when they are assigned to alarm 1.
-                    If zone.SensorState = eSensorStatus.FunctionOK Then
-                        If zone.ZoneTyp = eZoneTyp.ztHeatCool Then
+                    If zone.SensorState = eSensorState.seNoError Then
+                        If zone.ZoneTyp = eZoneTyp.ztRegulation Then
                             If zone.isCurrentWarning Then
                                 anZoneIsInWarningCondition = True
                                 Exit For

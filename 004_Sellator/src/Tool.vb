@@ -30,6 +30,7 @@ Public Class Tool
         Standard = 0
         ZoneSynchronisation = 1
         GroupHeatupForward = 2
+        ManTempNOHeatup = 3
     End Enum
     Private m_HeatupType As eHeatupType
     Private m_ActualHeatupForwarLevel As Integer
@@ -403,7 +404,7 @@ Public Class Tool
             ' DiagNotDone.
             counter = 0
             For Each zn As Zone In Me.Zones
-                If zn.Diagnostic.Status = eZoneDiagStatus.zdeNone Then counter += 1
+                If zn.Diagnostic.Status = eZoneDiagStatus.zdeDiagNotDone Then counter += 1
             Next
             If counter = Me.Zones.Count Then Return eToolDiagStatus.DiagNotDone
             '-------Teil 1--------
@@ -412,7 +413,7 @@ Public Class Tool
             For Each zn As Zone In Me.Zones
                 ' One zone with a code between None and Part1NoError is enough for Part1Failed.
                 ' This takes priority over all later states.
-                If zn.Diagnostic.Status > eZoneDiagStatus.zdeNone And zn.Diagnostic.Status < eZoneDiagStatus.zdePart1NoError Then
+                If zn.Diagnostic.Status > eZoneDiagStatus.zdeDiagNotDone And zn.Diagnostic.Status < eZoneDiagStatus.zdePart1NoError Then
                     counter += 1
                     Exit For
                 End If
@@ -464,11 +465,11 @@ Public Class Tool
     ''' </summary>
     Public Function ExportDiagnosticReport(Optional ByVal CheckOnly As Boolean = True) As Boolean
         Try
-            If isUSBStickAvailable() Or Base.Tools.isToolServerAvailable Then
+            If clsMain.isUSBStickAvailable() Or Base.Tools.isToolServerAvailable Then
                 ' The report path is built from the USB directory even when only the server is
                 ' available. In that case the file is used only for the existence check and the
                 ' delete.
-                Dim reportFile As New FileInfo(Path.Combine(GetUSBDirName, Me.Name & ".FDF"))
+                Dim reportFile As New FileInfo(Path.Combine(clsMain.GetUSBDirName, Me.Name & ".FDF"))
                 '-------Es soll nur geprüft werden ob das File schon existiert--------
                 If CheckOnly Then
                     Return Not reportFile.Exists
@@ -483,7 +484,7 @@ Public Class Tool
                 Me.Save()
                 ' The USB stick is preferred. The server receives the saved file's text only when
                 ' no stick is present.
-                If isUSBStickAvailable() Then
+                If clsMain.isUSBStickAvailable() Then
                     File.WriteAllBytes(reportFile.FullName, File.ReadAllBytes(m_File.FullName))
                 Else
                     Base.ToolClient.SendGraphToServer(Me.Name & ".FDF", File.ReadAllText(m_File.FullName))
@@ -503,9 +504,9 @@ Public Class Tool
     ''' </summary>
     Public Function ExportCurveData(Optional ByVal CheckOnly As Boolean = True) As Boolean
         Try
-            If isUSBStickAvailable() Then
+            If clsMain.isUSBStickAvailable() Then
                 'Der Export wird auf den USB-Stick durchgeführt
-                Dim file As New FileInfo(Path.Combine(GetUSBDirName, Me.Name & "_CURVE_DATA.CSV"))
+                Dim file As New FileInfo(Path.Combine(clsMain.GetUSBDirName, Me.Name & "_CURVE_DATA.CSV"))
                 '-------Es soll nur geprüft werden ob das File schon existiert--------
                 If CheckOnly Then
                     Return Not file.Exists
@@ -1471,7 +1472,7 @@ Public Class Tool
         Get
             Dim retvalue As Double
             For Each zn As Zone In Me.Zones
-                If zn.isActiv AndAlso zn.ZoneTyp = eZoneTyp.ztControlling Then
+                If zn.isActiv AndAlso zn.ZoneTyp = eZoneTyp.ztRegulation Then
                     retvalue += zn.CurrentInstalledValue * Base.SystemSettings.MainsVoltage
                 End If
             Next
@@ -1483,7 +1484,7 @@ Public Class Tool
         Get
             Dim retvalue As Double
             For Each zn As Zone In Me.Zones
-                If zn.isActiv AndAlso zn.ZoneTyp = eZoneTyp.ztControlling Then
+                If zn.isActiv AndAlso zn.ZoneTyp = eZoneTyp.ztRegulation Then
                     ' Actual power is current times the rate level in percent times mains voltage.
                     ' For example, 4 × 50 % × 230 gives 460.
                     retvalue += zn.CurrentActualValue * (zn.RateLevelActualSoft / 100.0) * Base.SystemSettings.MainsVoltage
@@ -1501,7 +1502,7 @@ Public Class Tool
             If Base.SystemState.OperationMode = eOperationMode.RegulationZonesOn Then
                 m_KilowattHours = 0
                 For Each zn As Zone In Me.Zones
-                    If zn.isActiv AndAlso zn.ZoneTyp = eZoneTyp.ztControlling Then m_KilowattHours += zn.KilowattHours
+                    If zn.isActiv AndAlso zn.ZoneTyp = eZoneTyp.ztRegulation Then m_KilowattHours += zn.KilowattHours
                 Next
             End If
             Return m_KilowattHours
@@ -1741,7 +1742,7 @@ Public Class Tool
     Public ReadOnly Property isAdaptionInProcess() As Boolean
         Get
             For Each zn As Zone In Me.Zones
-                If zn.isActiv AndAlso zn.isZoneInAdaption Then
+                If zn.isActiv AndAlso zn.isAdaptionInProcess Then
                     Return True
                 End If
             Next

@@ -206,7 +206,7 @@ Public Class ToolClient
         m_SendToServerResult = eSendToServerResult.Undefined
         Try
             Dim IP As String = clsMain.Base.UdpDiscovery.GetToolServerIP
-            CentralLog.Log(CentralLog.eSeverity.Info, CentralLog.eCategory.Tools, "Send tool to: " & IP)
+            CentralLog.Log(CentralLog.eSeverity.Low, CentralLog.eCategory.Tools, "Send tool to: " & IP)
             If IP = "" Then Exit Sub
             m_ServerIP = IP
             Dim client As New TcpClient(m_ServerIP, m_Port)
@@ -242,7 +242,7 @@ Public Class ToolClient
 
         Catch ex As Exception
             m_worked = False
-            CentralLog.Log(CentralLog.eSeverity.Warning, CentralLog.eCategory.Tools, "Sending tool failed: " & ex.ToString)
+            CentralLog.Log(CentralLog.eSeverity.Medium, CentralLog.eCategory.Tools, "Sending tool failed: " & ex.ToString)
         Finally
             RaiseEvent ToolClientEvent(0)
         End Try

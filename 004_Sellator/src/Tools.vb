@@ -27,7 +27,7 @@ Public Class Tools
             If ToolName = "" Then
                 For Each item As ToolFileItem In GetToolFileItems(SellatorBase.eToolLocation.tlLocal)
                     ' Only tool files are opened, configuration files are skipped.
-                    If item.ToolFileTyp = ToolFileItem.eToolFileType.tftToolFile Then
+                    If item.ToolFileTyp = ToolFileItem.eToolFileType.SellatorToolFile Then
                         Dim Tool As Tool = clsMain.Base.Tools.GetLocalToolByFilename(item.Filename)
                         ' The RFID must match exactly, including case.
                         If Tool.RFID = RFID Then

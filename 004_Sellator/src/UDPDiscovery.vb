@@ -60,7 +60,7 @@ Public Class UDPDiscovery
     m_UPDPort = mUpdPort
     m_MyDiscoveryData = New DiscoveryData
     m_MyDiscoveryData.ZoneCount = clsMain.Base.SystemSettings.DeviceZoneCount
-    If clsMain.PlattformType = SellatorBase.ePlattformType.CompactFlash Then
+    If clsMain.PlattformType = SellatorBase.ePlattformType.WindowsCE Then
       m_MyDiscoveryData.Name = "fitron TP"
     ElseIf clsMain.PlattformType = SellatorBase.ePlattformType.WindowsDesktop Then
       m_MyDiscoveryData.Name = "JetMaster TP"
@@ -124,7 +124,7 @@ Public Class UDPDiscovery
       m_Thread.Start()
 
     Catch ex As Exception
-      CentralLog.Log(CentralLog.eSeverity.Critical, CentralLog.eCategory.Maintenance, "DiscoveryStartCrash " & ex.Message)
+      CentralLog.Log(CentralLog.eSeverity.High, CentralLog.eCategory.Maintenance, "DiscoveryStartCrash " & ex.Message)
     End Try
   End Sub
 
@@ -145,7 +145,7 @@ Public Class UDPDiscovery
         End If
       End While
     Catch ex As Exception
-      CentralLog.Log(CentralLog.eSeverity.Critical, CentralLog.eCategory.Maintenance, "Discovery crashed: " & ex.Message)
+      CentralLog.Log(CentralLog.eSeverity.High, CentralLog.eCategory.Maintenance, "Discovery crashed: " & ex.Message)
     End Try
     Try
       m_UDPSender.Close()
@@ -169,7 +169,7 @@ Public Class UDPDiscovery
     Dim s As String = System.Text.ASCIIEncoding.ASCII.GetString(recievedBytes, 0, recievedBytes.Length)
     Dim scs As New DiscoveryData(s, RemoteEndpoint.Address.ToString)
 
-    CentralLog.Log(CentralLog.eSeverity.Information, CentralLog.eCategory.Maintenance, scs.IpAddress & " " & scs.ToString)
+    CentralLog.Log(CentralLog.eSeverity.Low, CentralLog.eCategory.Maintenance, scs.IpAddress & " " & scs.ToString)
 
     If m_IsServer = False Then
     If Object.Equals(RemoteEndpoint.Address, System.Net.IPAddress.Parse(clsMain.Base.NetworkTools.IPNumber)) Then Return

@@ -1447,7 +1447,7 @@ Public Class Zone
                 Return False
             End If
             Select Case m_RunMode
-                Case eZoneRunMode.zrmAdaptionStarting, eZoneRunMode.zrmAdaptionPreHeating
+                Case eZoneRunMode.zrmAdaptionStarting
                     Return True
                 Case Else
                     ' With the flag, the read, finished and auto-start phases also count as
@@ -2950,7 +2950,7 @@ Public Class Zone
                 m_LeckargeControlMemory = New ArrayList
                 m_LeckargeControlRateLevelAvg = 0
             Else
-                If Base.SystemState.BoostState = eBoostState.asNotActive Then
+                If Base.SystemState.BoostState = eBoostState.asDisabled Then
                     If Not Me.isBoostCoolingPending Then
                         ' m_LeckargeControlReadyFlag = 1 means no readiness is saved. Any other
                         ' value is the readiness saved when boost began (CInt gives -1 for True

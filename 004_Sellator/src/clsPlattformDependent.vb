@@ -1,4 +1,4 @@
-Public Class clsPlattformDependent
+Partial Public Class clsPlattformDependent
         ''' <summary>
         ''' Compile-time constant, so this build always targets embedded Linux.
         ''' </summary>

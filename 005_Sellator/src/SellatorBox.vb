@@ -263,7 +263,7 @@ Public Class SellatorBox
         R = New Rectangle(TempX * m_ColWidth + CONSTBorderWidth, TempY * m_RowHeight + m_TopPartHeight + CONSTBorderWidth, m_ColWidth - CONSTBorderWidth * 2, 2 * m_TopPartHeight - CONSTBorderWidth * 2)
         If (CurrentZone.isTempWarning Or CurrentZone.isCurrentWarning Or CurrentZone.isAdaptionInProcess(False)) And CurrentZone.isActiv Then
             Graphics.FillRectangle(TopPartBrush2w, R)
-        ElseIf CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.Standard Then
+        ElseIf CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation Then
             Graphics.FillRectangle(TopPartBrush2, R)
         Else
             Graphics.FillRectangle(PrimBrush, R)
@@ -288,7 +288,7 @@ Public Class SellatorBox
             ' number sits at one third and the group key or "M" at two thirds.
             CurrentFont = MinimizeFontSize(Graphics, m_FontTemplate, New Size(m_ColWidth, m_TopPartHeight - CONSTBorderWidth * 2), CurrentZone.DisplayNo)
             SizeF = [Graphics].MeasureString(CurrentZone.DisplayNo, CurrentFont)
-            If CurrentZone.GroupKey = "" And CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.Standard Then
+            If CurrentZone.GroupKey = "" And CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation Then
                 X = TempX * m_ColWidth + m_ColWidth / 2
                 Y = TempY * m_RowHeight + m_TopPartHeight / 2 - CurrentFont.Size / 2
                 [Graphics].DrawString(CurrentZone.DisplayNo.ToString(), CurrentFont, TopPartBrushT, X, Y, StringFormat)
@@ -298,7 +298,7 @@ Public Class SellatorBox
                 [Graphics].DrawString(CurrentZone.DisplayNo.ToString(), CurrentFont, TopPartBrushT, X, Y, StringFormat)
                 X = TempX * m_ColWidth + m_ColWidth / 3 * 2
                 Y = TempY * m_RowHeight + m_TopPartHeight / 2 - CurrentFont.Size / 2
-                [Graphics].DrawString(IIf(CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.Standard, CurrentZone.GroupKey.ToString(), "M"), CurrentFont, TopPartBrushT, X, Y, StringFormat)
+                [Graphics].DrawString(IIf(CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation, CurrentZone.GroupKey.ToString(), "M"), CurrentFont, TopPartBrushT, X, Y, StringFormat)
             End If
         End If
 
@@ -352,7 +352,7 @@ Public Class SellatorBox
                     [Graphics].DrawString(CurrentZone.TempSetPointDisplay.ToString("##0"), CurrentFont, ValueTextBrush, X, Y, StringFormat)
                 End If
             End If
-            If m_ShowRateLevelBar And CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.Standard Then
+            If m_ShowRateLevelBar And CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation Then
                 ' The bar starts 4 px in (the border width) plus a 2 px inset.
                 Dim TempX1 As Integer = (TempX * m_ColWidth + 4) + 2
                 Dim TempY1 As Integer = (TempY * m_RowHeight + m_TopPartHeight + CONSTBorderWidth) + 2
@@ -416,13 +416,13 @@ Public Class SellatorBox
         R = New Rectangle(TempX * m_ColWidth + CONSTBorderWidth, TempY * m_RowHeight + m_TopPartHeight + CONSTBorderWidth, m_ColWidth - CONSTBorderWidth * 2, 2 * m_TopPartHeight - CONSTBorderWidth * 2)
         If (CurrentZone.isTempWarning Or CurrentZone.isAdaptionInProcess(False)) And CurrentZone.isActiv Then
             Graphics.FillRectangle(TopPartBrush2w, R)
-        ElseIf CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.Standard Then
+        ElseIf CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation Then
             Graphics.FillRectangle(TopPartBrush2, R)
         Else
             Graphics.FillRectangle(PrimBrush, R)
         End If
 
-        If CurrentZone.GroupKey = "" And CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.Standard Then
+        If CurrentZone.GroupKey = "" And CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation Then
             X = TempX * m_ColWidth + m_ColWidth / 2
             Y = TempY * m_RowHeight + m_TopPartHeight / 2 - m_FontTemplate.Size / 2
             If m_BoxType > eBoxType.bt96 Then Y -= 1
@@ -435,7 +435,7 @@ Public Class SellatorBox
             X = TempX * m_ColWidth + m_ColWidth / 3 * 2
             Y = TempY * m_RowHeight + m_TopPartHeight / 2 - m_FontTemplate.Size / 2
             If m_BoxType > eBoxType.bt96 Then Y -= 1
-            [Graphics].DrawString(IIf(CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.Standard, CurrentZone.GroupKey.ToString(), "M"), m_FontTemplate, TopPartBrushT, X, Y, StringFormat)
+            [Graphics].DrawString(IIf(CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation, CurrentZone.GroupKey.ToString(), "M"), m_FontTemplate, TopPartBrushT, X, Y, StringFormat)
         End If
 
         If (CurrentZone.isActiv) Then

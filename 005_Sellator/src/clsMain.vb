@@ -1,6 +1,6 @@
 Imports System.IO
 
-Public Class clsMain
+Partial Public Class clsMain
     Public Shared IsDesignTime = True
     Public Shared WithEvents Base As SellatorBase
     Public Shared GlobalScale As New SizeF(1.28, 1.25)
@@ -8,7 +8,11 @@ Public Class clsMain
     Public Shared isSellatorMouldDoctorFeatureEnabled As Boolean = True
     Public Shared isSellatorPictureViewFeatureEnabled As Boolean = True
     Public Shared isLOGBOOKFeatureEnabled As Boolean = True
-    Friend Shared Hardware As Device
+    Friend Shared ReadOnly Property Hardware As Device
+        Get
+            Return clsPlattformDependent.Hardware
+        End Get
+    End Property
     Public Shared frmLogin As frmLogin = Nothing
 
     Public Shared frmZoneDialog As frmZoneDialog = Nothing
@@ -36,6 +40,48 @@ Public Class clsMain
             Return Base.GetDisplayTemp(MaxSensortTemp)
         End Get
     End Property
+
+    ' Folders of the program, set by SellatorBase.
+    Public Shared AppPath, SystemPath, ToolsPath, SystemBackupPath, FlagPath, HelpPath, DiagnosticPath As DirectoryInfo
+    Public Shared PlattformType As SellatorBase.ePlattformType
+    Public Shared ClassCreationTime As DateTime
+    Public Shared NANDoubleArray As Double()
+    Public Shared ApplicationType As IProtocol.eApplicationType
+
+    ''' <summary>
+    ''' Root of the USB stick; the stick counts as present while this folder exists.
+    ''' </summary>
+    Public Shared USBDirName As String = "/UDisk/"
+
+    Public Shared Function isLinux() As Boolean
+        Return PlattformType = SellatorBase.ePlattformType.LinuxEmbedded
+    End Function
+
+    Public Shared Function isUSBStickAvailable() As Boolean
+        Return Directory.Exists(USBDirName)
+    End Function
+
+    Public Shared Function GetUSBDirName() As String
+        Return USBDirName
+    End Function
+
+    ''' <summary>
+    ''' Logbooks are kept on the USB stick.
+    ''' </summary>
+    Public Shared Function GetLogPath() As String
+        Return GetUSBDirName()
+    End Function
+
+    ''' <summary>
+    ''' Numbers in mould and settings files are written culture-independent.
+    ''' </summary>
+    Public Shared Function StringToDouble(ByVal s As String) As Double
+        Return Double.Parse(s, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    Public Shared Function DoubleToString(ByVal d As Double) As String
+        Return d.ToString(Globalization.CultureInfo.InvariantCulture)
+    End Function
 
     Public Enum ePowerDisplay
         pdWatt
@@ -249,16 +295,14 @@ Public Class clsMain
 
         tmpDoMasterClearFlagFile = Nothing
 
-        Base = New SellatorBase(di, SellatorBase.ePlattformType.CrossPlattformCodeV7, False)
+        Base = New SellatorBase(di, clsPlattformDependent.CONSTPlattFormTyp, False)
 
         Select Case Base.SystemSettings.LoadIniStatus
-            Case eLoadIniStatus.BackupRecovered
+            Case eLoadIniStatus.Backup_Restored
                 ShowMessagebox(Base.Language.GetText("msgBackupRestored", "Achtung, Backup der Einstellungen wurde wiederhergestellt!"), Base.Language.GetText("msgWarning", "Warnung"), MessageBoxButtons.OK)
-            Case eLoadIniStatus.BackupMissing
+            Case eLoadIniStatus.Ok
                 'Nichts weiter weiter tun!
-            Case eLoadIniStatus.NoError
-                'Nichts weiter weiter tun!
-            Case eLoadIniStatus.UnknownError
+            Case eLoadIniStatus.AllFailed
                 'Nichts weiter weiter tun!
         End Select
 

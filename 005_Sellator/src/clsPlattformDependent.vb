@@ -6,8 +6,7 @@ Imports System.Runtime.InteropServices
 Imports Sellator.DRV_TR16
 Imports System.Drawing
 #Region "Plattformdependent"
-Public Class clsPlattformDependent
-    Public Const CONSTPlattFormTyp As SellatorBase.ePlattformType = SellatorBase.ePlattformType.PicoMod2
+Partial Public Class clsPlattformDependent
     Public Shared IsPicomod7A As Boolean = (Environment.OSVersion.Version.Major < 7) And (Environment.OSVersion.Platform = PlatformID.WinCE)
     Public Shared Function CreateRotatedFont(ByVal fontname As String, ByVal height As Integer, ByVal g As System.Drawing.Graphics) As System.Drawing.Font
         Return New System.Drawing.Font(fontname, height)

@@ -37,9 +37,9 @@ Public Class frmSystemDateTime
 
 
     Private Sub GetSystemDateTime()
-        Select Case clsMain.Base.Plattform
+        Select Case clsMain.PlattformType
             ' -------------- Win32 ------------------
-            Case SellatorBase.ePlattformType.Win32
+            Case SellatorBase.ePlattformType.WindowsDesktop
                 Dim st As SYSTEMTIME = New SYSTEMTIME
                 GetLocalTime(st)
                 m_NewDateTime = New Date(st.Year, st.Month, st.Day, st.Hour, 0, 0)
@@ -51,14 +51,14 @@ Public Class frmSystemDateTime
                 m_NewDateTime = m_NewDateTime.AddMinutes(st.Minute - min + 5)
 
                 ' --------- CE PocketPC ---------------------
-            Case SellatorBase.ePlattformType.PocketPC
+            Case SellatorBase.ePlattformType.WindowsCE
                 m_NewDateTime = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, 0, 0)
                 ' Auf 5 Minuten gerundete Zeit
                 Dim min As Integer = Now.Minute Mod 5
                 m_NewDateTime = m_NewDateTime.AddMinutes(Now.Minute - min + 5)
 
                 ' Linux
-            Case SellatorBase.ePlattformType.Linux
+            Case SellatorBase.ePlattformType.LinuxEmbedded
                 ' On Linux the current time is used unrounded, seconds included, so the first
                 ' 5-minute step lands off the grid.
                 m_NewDateTime = Now
