@@ -124,6 +124,16 @@ Public Class DRV_TR16
         m_SensorTyp = eSensorType.Standard
         clsMain.SlaveIP = slaveIp
         clsMain.SlaveZoneCount = slaveZoneCount
+        ' The GPIO lines SetOutputContact and CheckInputContact use, for the service screen.
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.OUTPUT, 3, 11, "Phase 1"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.OUTPUT, 1, 18, "Phase 2"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.OUTPUT, 1, 13, "Phase 3"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.OUTPUT, 1, 20, "Phase 4"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.OUTPUT, 0, 11, "Single phase"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.INPUT, 3, 2, "Input 1 / Diag 1"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.INPUT, 1, 12, "Input 3"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.INPUT, 1, 14, "Input 4"))
+        DebugPinInfo.Add(New IODebugInfo(IODebugInfo.eDirection.INPUT, 0, 10, "Single phase"))
     End Sub
 
     ''' <summary>
@@ -1696,7 +1706,7 @@ Public Class DRV_TR16
     Private Function ShouldIgnoreController(ctrlNo As Integer, dataSource As CanEvent.Source) As Boolean
         Dim offset
         Dim ctrlCount
-        If dataSource = CanEvent.Source.Device Then
+        If dataSource = CanEvent.Source.Lokal Then
             offset = clsMain.DeviceZoneCount - clsMain.SlaveZoneCount
         Else
             offset = clsMain.DeviceZoneCount + clsMain.SlaveZoneCount
@@ -1917,7 +1927,7 @@ Public Class DRV_TR16
         For i As Integer = 0 To Controller.Count - 1
             Dim curCtrl As DeviceController =
                 Controller.Item(i)
-            If isPhysController(curCtrl) Then
+            If curCtrl.isPhysController Then
                 Dim iPhases(0 To 2) As Long
 
                 Dim actCtrlCounter As Integer =
@@ -1930,17 +1940,17 @@ Public Class DRV_TR16
                     Dim addOnMyBaseController As DeviceController =
                         Controller.Item(i + j)
                     If j <> 0 Then
-                        If isPhysController(addOnMyBaseController) Then
+                        If addOnMyBaseController.isPhysController Then
                             Exit For
                         End If
                     End If
 
                     For Each addOnZone As DeviceZone In addOnMyBaseController.Zones
                         actCtrlCounter += 1
-                        ' -1 marks a zone without a phase and ends the remaining zones of that
-                        ' controller. The position counter has already advanced past it.
+                        ' -1 marks a zone without a phase, which is left out of every mask. The
+                        ' position counter has already advanced past it.
                         If m_Phases(addOnZone.No - 1) = -1 Then
-                            Exit For
+                            Continue For
                         End If
 
                         ' Phase values must be 0, 1 or 2, because they index iPhases.

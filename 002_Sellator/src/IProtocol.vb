@@ -39,6 +39,8 @@ Public Interface IProtocol
     Event LogEntry(ByVal LogText As String)
     Event LogDebugEntry(ByVal DebugLogText As String)
     Event LogMoxaConnection(ByVal connected As Boolean)
+    Event DataError As DataErrorEventHandler
+    Event RequestFromDevice As RequestFromDeviceEventHandler
 
 
     ReadOnly Property Name As String

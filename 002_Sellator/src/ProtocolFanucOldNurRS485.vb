@@ -321,6 +321,17 @@ Public Class ProtocolFanucOldNurRS485
                     End If
                     Exit Sub
                 End If
+                'delete message from Buffer before it is answered, so a failing answer does not keep it at the head
+                If m_Buffer.Length = EndBytePosition + 1 Then
+                    m_Buffer = Nothing
+                Else
+                    Dim NeuePufferLänge As Integer
+                    'Neues Array für Buffer
+                    NeuePufferLänge = m_Buffer.Length - EndBytePosition - 2 + 1
+                    Dim Newm_Buffer(0 To NeuePufferLänge - 1) As Byte
+                    Array.Copy(m_Buffer, EndBytePosition + 1, Newm_Buffer, 0, m_Buffer.Length - EndBytePosition - 1)
+                    m_Buffer = Newm_Buffer
+                End If
                 'verarbeite aktuelle Nachricht
                 DeviceNo = ActualMessageBytes(0)
                 FunctionCode = ActualMessageBytes(1)
@@ -466,18 +477,6 @@ Public Class ProtocolFanucOldNurRS485
                     m_UDPServer.Send(RequestValueBytes, RequestValueBytes.Length, m_UDP_SGM_IPAddress, m_UDPPort)
                 End If
 
-
-                'delete message from Buffer
-                If m_Buffer.Length = EndBytePosition + 1 Then
-                    m_Buffer = Nothing
-                Else
-                    Dim NeuePufferLänge As Integer
-                    'Neues Array für Buffer
-                    NeuePufferLänge = m_Buffer.Length - EndBytePosition - 2 + 1
-                    Dim Newm_Buffer(0 To NeuePufferLänge - 1) As Byte
-                    Array.Copy(m_Buffer, EndBytePosition + 1, Newm_Buffer, 0, m_Buffer.Length - EndBytePosition - 1)
-                    m_Buffer = Newm_Buffer
-                End If
 
                 Nachrichtvollständig = (m_Buffer Is Nothing)
 

@@ -19,10 +19,10 @@ Public Class ProtocolOPCUALocal
 		Return Name
 	End Function
 #Region "Defaults"
-	Event RequestFromDevice As IProtocol.RequestFromDeviceEventHandler
+	Event RequestFromDevice As IProtocol.RequestFromDeviceEventHandler Implements IProtocol.RequestFromDevice
 	Public Event DataReceived As IProtocol.DataReceivedEventHandler Implements IProtocol.DataReceived
 	Public Event DataSend As IProtocol.DataSendEventHandler Implements IProtocol.DataSend
-	Public Event DataError As IProtocol.DataErrorEventHandler
+	Public Event DataError As IProtocol.DataErrorEventHandler Implements IProtocol.DataError
 	Public Event DebugInfo As IProtocol.DebugInfoEventHandler Implements IProtocol.DebugInfo
 	Public Event LogEntry As IProtocol.LogEntryEventHandler Implements IProtocol.LogEntry
 	Public Event LogDebugEntry As IProtocol.LogDebugEntryEventHandler Implements IProtocol.LogDebugEntry

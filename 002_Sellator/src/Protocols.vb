@@ -44,11 +44,11 @@ Public Class Protocols
 		tmp = New ProtocolARBURG(eProtocolTyp.ptARBURG, eInterfaceTyp.itTTY, "4800,8,E,1,A1;4800,8,E,1,A2", "4800,8,E,1,A1")	'RS232
 		Add(tmp)
 
-		tmp = New ProtocolFanuc(eProtocolTyp.ptFANUC, eInterfaceTyp.itRS485, "9600,7,E,1;9600,8,N,1;19200,7,E,1;19200,8,N,1;38400,7,E,1;38400,8,N,1", "9600,8,N,1")
+		tmp = New ProtocolFanucOldNurRS485(eProtocolTyp.ptFANUC, eInterfaceTyp.itRS485, "9600,7,E,1;9600,8,N,1;19200,7,E,1;19200,8,N,1;38400,7,E,1;38400,8,N,1", "9600,8,N,1")
 		Add(tmp)
 
 		' For this entry the setting strings are TCP port numbers, not serial settings.
-		tmp = New ProtocolFanuc(eProtocolTyp.ptFANUC, eInterfaceTyp.itTCP, "4001;4002;4003;5001;5002;5003", "4001")  'TCP/IP
+		tmp = New ProtocolFanucOldNurRS485(eProtocolTyp.ptFANUC, eInterfaceTyp.itTCP, "4001;4002;4003;5001;5002;5003", "4001")  'TCP/IP
 		Add(tmp)
 
 		tmp = New ProtocolModbus(eProtocolTyp.ptSellatorModbus, eInterfaceTyp.itTCP, "FTP-Settings", "FTP-Settings")  'TCP/IP
@@ -75,7 +75,7 @@ Public Class Protocols
 			Dim licenceFileName As String = "Protocol" & CType(Typ, Integer).ToString & ".LIC"
 			Dim assemblyString As String = System.Reflection.Assembly.GetExecutingAssembly().GetName.CodeBase
 			' CodeBase is a file URI. The prefix is cut off so that GetDirectoryName gets a path.
-			If assemblyString.StartsWith("file:///") Then assemblyString = assemblyString.Substring("file:///".Length)
+			If assemblyString.StartsWith("file:///") Then assemblyString = assemblyString.Substring("file://".Length)
 			Return IO.File.Exists(IO.Path.Combine(IO.Path.GetDirectoryName(assemblyString), licenceFileName))
 
 		Catch ex As Exception
@@ -91,7 +91,7 @@ Public Class Protocols
 	Public Function GetSerialProtocolByIndex(Idx As Integer) As IProtocol
 		Dim tmp As IProtocol = Nothing
 		Dim cnt As Integer = 0
-		For Each item In Me
+		For Each item As IProtocol In Me
 			If item.InterfaceTyp <> eInterfaceTyp.itTCP Then
 				cnt += 1
 				If cnt = Idx Then tmp = item
@@ -107,7 +107,7 @@ Public Class Protocols
 	Public Function GetEthernetProtocolByIndex(Idx As Integer) As IProtocol
 		Dim tmp As IProtocol = Nothing
 		Dim cnt As Integer = 0
-		For Each item In Me
+		For Each item As IProtocol In Me
 			If item.InterfaceTyp = eInterfaceTyp.itTCP Then
 				cnt += 1
 				If cnt = Idx Then tmp = item

@@ -3,22 +3,23 @@
 ''' methods; mode and calibration state are set by callers.
 ''' </summary>
 Public Class DeviceZone
+    ''' <summary>
+    ''' Numbered like the module's ZoneMode and the low nibble of status word 2.
+    ''' </summary>
     Public Enum eOperationMode
         Off = 0
-        Manual = 1
-        AutomaticPID = 2
-        Adaption = 3
+        AdaptionAfterCommissioning = 1
+        Normal = 2
+        Diagnostic = 3
     End Enum
 
     Public Enum eSubOperationMode
         NotDefined = -1
-        PrepareAdaption = 0
-        PrepareAdaptionStep2 = 1
-        Adaption = 2
-        PrepareAutomatic = 3
-        Automatic = 4
-        PrepareManual = 5
-        Manual = 6
+        NormalError = 0
+        NormalOK = 1
+        AdaptionStartCurrent = 2
+        AdaptionCurrent = 3
+        WaitForDiagnosticFinished = 4
     End Enum
 
     Public Enum eCalibrationMode
@@ -33,26 +34,27 @@ Public Class DeviceZone
     Public Enum eAdaptionResult
         NotDefined = 0
         InProcess = 1
-        Success = 2
-        Failed = 3
+        Successful = 2
+        Unsuccessful = 3
         Aborted = 4
+        NotPossible = 5
     End Enum
 
     Public Enum eZoneError
         NoError = 0
-        TRIACFailed = 1
-        WatchDogFailed = 2
-        SensorBreak = 3
-        POL = 4
-        CableBreak = 5
-        PhaseError = 6
-        KTYError = 7
+        zeHeatingElementError = 1
+        zeDeviceError = 2
+        zeSensorError = 3
+        zeTooHighLeakCurrent = 4
+        zeCableBreak = 5
+        zePhaseError = 6
+        zeKTYError = 7
     End Enum
 
     Public Enum eSensorState
-        SensorOK = 0
-        SensorReverse = 1
-        SensorBreak = 2
+        Normal = 0
+        ShortCircuit = 1
+        OpenCircuit = 2
     End Enum
 
 
@@ -121,14 +123,14 @@ Public Class DeviceZone
         ' with this zone's number.
         For v = 0 To clsMain.GetItemCountForValueTypeEnum() - 1
             Dim aValue = New CANBusValue(v, No)
-            m_Values.AddValue(aValue)
+            m_Values.Add(aValue)
         Next
     End Sub
 
     Friend Function CreateDriverValue(ValueKey As String) As CANBusValue
         ' The key is upper-cased, so keys that differ only in case give the same key.
         Dim NewDriverValue = New CANBusValue(ValueKey.ToUpper, m_No)
-        m_Values.AddValue(NewDriverValue)
+        m_Values.Add(NewDriverValue)
         Return NewDriverValue
     End Function
 
@@ -175,7 +177,7 @@ Public Class DeviceZone
 
     ''' <summary>
     ''' The error code is a bit position, not a flag value, and m_ZoneError holds a mask. For
-    ''' example, CableBreak (5) sets bit 5, adding 32, and NoError (0) sets bit 0. Read it
+    ''' example, zeCableBreak (5) sets bit 5, adding 32, and NoError (0) sets bit 0. Read it
     ''' through CheckZoneError, not as an eZoneError.
     ''' </summary>
     Friend Sub UpdateSetZoneError(ZoneError As eZoneError, isError As Boolean)
@@ -287,22 +289,21 @@ Public Class DeviceZone
         Set(value As eOperationMode)
             m_OperationMode = value
 
-            ' Only Adaption touches the result; other modes keep the last adaption result.
-            If m_OperationMode = eOperationMode.Adaption Then
+            ' Only Diagnostic touches the result; other modes keep the last adaption result.
+            If m_OperationMode = eOperationMode.Diagnostic Then
                 m_LastAdaptionResult = eAdaptionResult.InProcess
             End If
 
-            ' Each mode restarts its sub-mode at the preparation step, even when the mode is
-            ' unchanged. A value outside the enum leaves the sub-mode as it was.
+            ' Each mode restarts its sub-mode at the step the driver starts it from, even when the
+            ' mode is unchanged: Normal first clears a heating element error. A value outside the
+            ' enum leaves the sub-mode as it was.
             Select Case m_OperationMode
-                Case eOperationMode.Off
+                Case eOperationMode.Off, eOperationMode.Diagnostic
                     m_SubOperationMode = eSubOperationMode.NotDefined
-                Case eOperationMode.Adaption
-                    m_SubOperationMode = eSubOperationMode.PrepareAdaption
-                Case eOperationMode.Manual
-                    m_SubOperationMode = eSubOperationMode.PrepareManual
-                Case eOperationMode.AutomaticPID
-                    m_SubOperationMode = eSubOperationMode.PrepareAutomatic
+                Case eOperationMode.AdaptionAfterCommissioning
+                    m_SubOperationMode = eSubOperationMode.AdaptionStartCurrent
+                Case eOperationMode.Normal
+                    m_SubOperationMode = eSubOperationMode.NormalError
                 Case Else
             End Select
 

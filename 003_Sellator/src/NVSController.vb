@@ -390,9 +390,8 @@ Public Class NVSController
             Case eCommandIdentifier.Ping
 
                 ' Byte 1 carries the board state in its upper four bits and the digital inputs
-                ' in its lower four. For example, 0x21 gives 33 / 16 ≈ 2.06, which converts to
-                ' Ready (2).
-                m_NVSCurrentStatus.currentState = b(1) / 16
+                ' in its lower four. For example, 0x29 gives Ready (2).
+                m_NVSCurrentStatus.currentState = b(1) >> 4
 
                 ' Status Byte
 

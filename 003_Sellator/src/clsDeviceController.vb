@@ -43,23 +43,23 @@ Public Class DeviceController
         m_Parent = Parent
         ' Controller-level values pass 0 as the second argument, where each zone passes its
         ' own zone number.
-        m_HardwareVersionValue = New CANBusValue(CANBusValue.eValueType.vtHardwareVersion, 0)
-        m_SoftwareVersionValue = New CANBusValue(CANBusValue.eValueType.vtSoftwareVersion, 0)
-        m_BootloaderVersionValue = New CANBusValue(CANBusValue.eValueType.vtBootLoaderVersion, 0)
-        m_FrequencyValue = New CANBusValue(CANBusValue.eValueType.vtFrequency, 0)
-        m_SaveParameterValue = New CANBusValue(CANBusValue.eValueType.vtSaveParameter, 0)
+        m_HardwareVersionValue = New CANBusValue(CANBusValue.eValueType.HardwareVersion, 0)
+        m_SoftwareVersionValue = New CANBusValue(CANBusValue.eValueType.FirmwareVersion, 0)
+        m_BootloaderVersionValue = New CANBusValue(CANBusValue.eValueType.BootLoaderVersion, 0)
+        m_FrequencyValue = New CANBusValue(CANBusValue.eValueType.Frequency, 0)
+        m_SaveParameterValue = New CANBusValue(CANBusValue.eValueType.StoreParameters, 0)
 
-        m_Phase1ZonesValue = New CANBusValue(CANBusValue.eValueType.vtPhase1Zones, 0)
-        m_Phase2ZonesValue = New CANBusValue(CANBusValue.eValueType.vtPhase2Zones, 0)
-        m_Phase3ZonesValue = New CANBusValue(CANBusValue.eValueType.vtPhase3Zones, 0)
+        m_Phase1ZonesValue = New CANBusValue(CANBusValue.eValueType.Phase1Zones, 0)
+        m_Phase2ZonesValue = New CANBusValue(CANBusValue.eValueType.Phase2Zones, 0)
+        m_Phase3ZonesValue = New CANBusValue(CANBusValue.eValueType.Phase3Zones, 0)
 
-        m_LeakageCurrentValue = New CANBusValue(CANBusValue.eValueType.vtLeakageCurrent, 0)
-        m_StartCurrentMeasurementValue = New CANBusValue(CANBusValue.eValueType.vtStartCurrentMeasurement, 0)
+        m_LeakageCurrentValue = New CANBusValue(CANBusValue.eValueType.LeakageCurrentBorder, 0)
+        m_StartCurrentMeasurementValue = New CANBusValue(CANBusValue.eValueType.StartCurrentMeasure, 0)
 
-        m_Dips = New CANBusValue(CANBusValue.eValueType.vtDips, 0)
-        m_DiagnosticStateMachine = New CANBusValue(CANBusValue.eValueType.vtDiagnosticStateMachine, 0)
-        m_DiagnosticStart = New CANBusValue(CANBusValue.eValueType.vtDiagnosticStart, 0)
-        m_SinglePhaseOnly = New CANBusValue(CANBusValue.eValueType.vtSinglePhaseOnly, 0)
+        m_Dips = New CANBusValue(CANBusValue.eValueType.Dips, 0)
+        m_DiagnosticStateMachine = New CANBusValue(CANBusValue.eValueType.DiagnosticStateMachine, 0)
+        m_DiagnosticStart = New CANBusValue(CANBusValue.eValueType.DiagnosticStart, 0)
+        m_SinglePhaseOnly = New CANBusValue(CANBusValue.eValueType.SinglePhaseOnly, 0)
 
         ' Values holds thirteen entries in the order added below. SinglePhaseOnly is created
         ' above but not added, so code that walks Values never sees it; use its own property
@@ -199,6 +199,16 @@ Public Class DeviceController
     Public ReadOnly Property SinglePhaseOnly As CANBusValue
         Get
             Return m_SinglePhaseOnly
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Every fourth controller of the device, by list position, is the physical module that takes
+    ''' the module-level writes (phase masks, leak border, single phase, diagnostic start).
+    ''' </summary>
+    Public ReadOnly Property isPhysController As Boolean
+        Get
+            Return m_Parent.Controller.IndexOf(Me) Mod 4 = 0
         End Get
     End Property
 

@@ -1,9 +1,15 @@
-Friend Class clsMain
+Partial Public Class clsMain
 
-    Public Shared CtrlZoneCount As Integer
+    Public Shared DeviceZoneCount As Integer
 
 #Region "Master / Slave"
-    Public Shared ControllerTyp As Device.eControllerType
+    Public Shared ControllerType As Device.eControllerType
+    Public Shared SlaveZoneCount As Integer
+    Public Shared SlavePhases As Byte()
+    ''' <summary>
+    ''' Set when the pairing link to the slave reports Disconnected; nothing clears it.
+    ''' </summary>
+    Public Shared ParingDisconnect As Boolean
 
 #End Region
 

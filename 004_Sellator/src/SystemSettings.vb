@@ -1342,19 +1342,20 @@ Public Class SystemSettings
     Private Sub ReadBackup()
 
 
-        Dim BackupDir As String = Path.Combine(Path.GetDirectoryName(System.Windows.Forms.Application.ExecutablePath), "System")
+        Dim BackupDir As String = Path.Combine(clsMain.Base.ApplicationPath, "System")
         BackupDir = Path.Combine(BackupDir, "Backup")
         Dim sFilename As String = Path.Combine(BackupDir, "Fitron-5")
 
         For i As Integer = 1 To 5
             If File.Exists(Path.Combine(BackupDir, "Fitron-" & i)) Then
                 sFilename = Path.Combine(BackupDir, "Fitron-" & i)
-            ElseIf sFilename <> "" Then
+            ElseIf File.Exists(sFilename) Then
                 If ReadXMLFile(sFilename) Then
                     Return
                 Else
                     File.Delete(sFilename)
                     ReadBackup()
+                    Return
                 End If
             End If
         Next
@@ -1385,6 +1386,7 @@ Public Class SystemSettings
         End If
 
         TempFile.MoveTo(SystemFile.FullName)
+        CreateBackupIni()
 
         m_ChangesMade = False
     End Sub

@@ -236,7 +236,7 @@ Public Class SystemState
             End Select
             ' The hardware diagnostic is started or stopped on every assignment, including a
             ' repeat of the same mode. It runs only while the mode is DiagnoseStopped.
-            If clsMain.Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.Avaliable Then
+            If clsMain.Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.Supported Then
                 If m_OperationMode = eOperationMode.DiagnoseStopped Then
                     clsMain.Base.Hardware.StartHardwareDiagnostic()
                 Else

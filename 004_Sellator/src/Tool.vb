@@ -899,7 +899,6 @@ Public Class Tool
                 m_DMSData.Channels(n - 1).Save(writer)
             Next
             .WriteEndElement()
-            .WriteEndElement() 'Tool
             .WriteEndElement() 'fitronTP
             .WriteEndDocument()
             .Close()

@@ -84,6 +84,7 @@ Public Class ToolClient
             m_param1 = RFID
         End If
 
+        m_retValue = Nothing
         m_thread = New Thread(Sub() _GetListFromServer())
         m_thread.Start()
         RaiseEvent ToolClientEvent(20000)
@@ -167,10 +168,11 @@ Public Class ToolClient
             Dim list As Byte() = New Byte(0) {}
             If GetResponse(stream, list) = NetworkCommand.FileResponse Then
                 Dim fileInfo As New FileInfo(destFilename)
-                Dim writer = fileInfo.OpenWrite
+                Dim writer = fileInfo.Create
                 writer.Write(list, 0, list.Length)
                 writer.Flush()
                 writer.Close()
+                m_worked = True
             End If
             stream.Close()
             client.Close()
@@ -181,7 +183,6 @@ Public Class ToolClient
         Finally
             RaiseEvent ToolClientEvent(0)
         End Try
-        m_worked = True
     End Sub
 
     Friend Function SendToolToServer(toolname As String, filename As String) As eSendToServerResult
@@ -257,6 +258,7 @@ Public Class ToolClient
         payload = New Byte(ln - 1) {}
         Do While ln > 0
             Dim tmp As Integer = stream.Read(payload, ptr, ln)
+            If tmp <= 0 Then Throw New IOException("Tool server closed the connection")
             ptr = ptr + tmp
             ln = ln - tmp
         Loop

@@ -135,7 +135,7 @@ Public Class ToolFileItem
                 Return Not FileExists Or newLocation = SellatorBase.eToolLocation.tlServer
             End If
             'Ab hier die Datei kopieren
-            If FileExists Then IO.File.Delete(FileExistsFilename)
+            If FileExists And Location <> SellatorBase.eToolLocation.tlServer Then IO.File.Delete(FileExistsFilename)
 
             'Wegen neuem Format für ToolVerson
             If Location = SellatorBase.eToolLocation.tlUSB And m_isOLD_JETmasterTP_Format Then

@@ -56,8 +56,8 @@ Public Class Zone
             tmp.m_isAdaptionDone = AdaDone
         End Sub
         Private Function GetPIDs(Controller As Device.eControllerType) As Intern_PID
-            ' PCC and TMC share the PLUG parameter set.
-            If Controller = Device.eControllerType.PCC OrElse Controller = Device.eControllerType.TMC Then
+            ' PCC, TMC and TRM8 share the PLUG parameter set.
+            If Controller = Device.eControllerType.PCC OrElse Controller = Device.eControllerType.TMC OrElse Controller = Device.eControllerType.TRM8 Then
                 Return m_PIDList(Device.eControllerType.PLUG)
             Else
                 Return m_PIDList(Controller)
@@ -1783,7 +1783,7 @@ Public Class Zone
     End Property
     Public ReadOnly Property DiagnosticOhmicResistor As Double
         Get
-            If Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.HWV3 Then
+            If Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.Supported Then
                 ' Raw readings below 0.05 count as no heater connected.
                 If (Me.m_DiagnosticRawCurrent < 0.05) Then
                     Return 0
@@ -1807,7 +1807,7 @@ Public Class Zone
     End Property
     Public ReadOnly Property DiagnosticCurrent As Double
         Get
-            If Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.HWV3 Then
+            If Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.Supported Then
                 If ((((Me.DiagnosticOhmicResistor = 0))) OrElse (Me.DiagnosticOhmicResistor = 0)) Then
                     Return 0
                 End If
@@ -1818,7 +1818,7 @@ Public Class Zone
     End Property
     Public ReadOnly Property DiagnosticWorkActualValue As Double
         Get
-            If Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.HWV3 Then
+            If Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.Supported Then
                 If ((((Me.DiagnosticOhmicResistor = 0))) OrElse (Me.DiagnosticOhmicResistor = 0)) Then
                     Return 0
                 End If

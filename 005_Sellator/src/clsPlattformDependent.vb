@@ -41,6 +41,7 @@ Partial Public Class clsPlattformDependent
     Public Shared Function InitHardware(ByVal ZoneCount As Integer) As Boolean
         Dim PhaseConnector As Integer()
         Hardware = New DRV_TR16(Base.SystemSettings.SlaveIp, Base.SystemSettings.SlaveZoneCount)
+        Base.Hardware = Hardware
         ReDim PhaseConnector(ZoneCount - 1)
         For Each ConnectorItem As ZoneConnector In Base.ZoneConnectors
             ' ZoneNo and Connector are 1-based but the driver array is 0-based. A ZoneNo above

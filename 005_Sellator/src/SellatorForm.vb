@@ -1,0 +1,48 @@
+''' <summary>
+''' Base of all dialogs of the touch screen: no frame, the dark blue background, centred. Forms
+''' are laid out on the 800x480 design area clsMain.GlobalSize; one that fits into it is scaled
+''' by clsMain.GlobalScale when it loads (the on-screen keyboards scale their pictures the same
+''' way). Larger forms, such as the maximized ones, are left as they are.
+''' </summary>
+Public Class SellatorForm
+    Inherits Form
+
+    Private m_isScaled As Boolean = False
+
+    Public Sub New()
+        Me.FormBorderStyle = FormBorderStyle.None
+        Me.ControlBox = False
+        Me.ShowInTaskbar = False
+        Me.StartPosition = FormStartPosition.CenterScreen
+        Me.BackColor = Color.FromArgb(31, 70, 125)
+    End Sub
+
+    ''' <summary>
+    ''' The scaling is done before the Load handlers run, so a handler that centres the form
+    ''' with Me.Width already sees the final size.
+    ''' </summary>
+    Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
+        If Not m_isScaled Then
+            m_isScaled = True
+            If Me.Width <= clsMain.GlobalSize.Width And Me.Height <= clsMain.GlobalSize.Height Then
+                Me.Scale(clsMain.GlobalScale)
+            End If
+        End If
+        MyBase.OnLoad(e)
+    End Sub
+
+    ''' <summary>
+    ''' The text of Key in the current language, or DefaultText while there is no Base or no
+    ''' loaded language (message boxes can come before both exist).
+    ''' </summary>
+    Public Shared Function GetText(ByVal Key As String, ByVal DefaultText As String) As String
+        Try
+            If clsMain.Base IsNot Nothing AndAlso clsMain.Base.Language IsNot Nothing Then
+                Dim Text As String = clsMain.Base.Language.GetText(Key, DefaultText)
+                If Text IsNot Nothing Then Return Text
+            End If
+        Catch ex As Exception
+        End Try
+        Return DefaultText
+    End Function
+End Class

@@ -1,0 +1,140 @@
+''' <summary>
+''' Message box of the touch screen. ShowMessageBox waits for one of the buttons and returns its
+''' DialogResult; ShowMessageBoxLong shows the message without waiting, until Close. Both work
+''' before clsMain.Base and its language exist, and from any thread: a call off the UI thread is
+''' passed to the thread of the first open form.
+''' </summary>
+Public Class frmMessageBox
+    Inherits SellatorForm
+
+    Private WithEvents Header As SellatorHeader
+    Private WithEvents labMessage As SellatorLabel
+    Private m_Buttons As New List(Of SellatorButton)
+    Private m_Result As DialogResult = DialogResult.None
+
+    Public Sub New()
+        Me.ClientSize = New Size(440, 220)
+        Me.TopMost = True
+
+        Header = New SellatorHeader
+        Header.Location = New Point(3, 3)
+        Header.Size = New Size(Me.ClientSize.Width - 6, 30)
+        Me.Controls.Add(Header)
+
+        labMessage = New SellatorLabel
+        labMessage.Location = New Point(10, 40)
+        labMessage.Size = New Size(Me.ClientSize.Width - 20, Me.ClientSize.Height - 100)
+        labMessage.Font = New Font("Arial", 11.0!, FontStyle.Bold)
+        labMessage.TextAlign = ContentAlignment.MiddleCenter
+        Me.Controls.Add(labMessage)
+    End Sub
+
+    Public ReadOnly Property Result As DialogResult
+        Get
+            Return m_Result
+        End Get
+    End Property
+
+    Public Function ShowMessageBox(ByVal Caption As String, ByVal Message As String, Optional ByVal Buttons As MessageBoxButtons = MessageBoxButtons.OK) As DialogResult
+        Dim Owner As Form = GetUIForm()
+        If Owner IsNot Nothing AndAlso Owner.InvokeRequired Then
+            Return CType(Owner.Invoke(New Func(Of String, String, MessageBoxButtons, DialogResult)(AddressOf ShowMessageBox), Caption, Message, Buttons), DialogResult)
+        End If
+        PrepareBox(Caption, Message, Buttons)
+        Me.ShowDialog()
+        Return m_Result
+    End Function
+
+    Public Sub ShowMessageBoxLong(ByVal Caption As String, ByVal Message As String, ByVal Buttons As MessageBoxButtons)
+        Dim Owner As Form = GetUIForm()
+        If Owner IsNot Nothing AndAlso Owner.InvokeRequired Then
+            Owner.Invoke(New Action(Of String, String, MessageBoxButtons)(AddressOf ShowMessageBoxLong), Caption, Message, Buttons)
+            Exit Sub
+        End If
+        PrepareBox(Caption, Message, Buttons)
+        If Not Me.Visible Then Me.Show()
+        Me.Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' The first open form other than this box whose window exists, or Nothing.
+    ''' </summary>
+    Private Function GetUIForm() As Form
+        Try
+            For Each OpenForm As Form In Application.OpenForms
+                If OpenForm IsNot Me AndAlso OpenForm.IsHandleCreated Then Return OpenForm
+            Next
+        Catch ex As Exception
+        End Try
+        Return Nothing
+    End Function
+
+    Private Sub PrepareBox(ByVal Caption As String, ByVal Message As String, ByVal Buttons As MessageBoxButtons)
+        m_Result = DialogResult.None
+        Header.Text = Caption
+        labMessage.Text = Message
+
+        Dim Results() As DialogResult
+        Select Case Buttons
+            Case MessageBoxButtons.OKCancel
+                Results = New DialogResult() {DialogResult.OK, DialogResult.Cancel}
+            Case MessageBoxButtons.YesNo
+                Results = New DialogResult() {DialogResult.Yes, DialogResult.No}
+            Case MessageBoxButtons.YesNoCancel
+                Results = New DialogResult() {DialogResult.Yes, DialogResult.No, DialogResult.Cancel}
+            Case MessageBoxButtons.RetryCancel
+                Results = New DialogResult() {DialogResult.Retry, DialogResult.Cancel}
+            Case MessageBoxButtons.AbortRetryIgnore
+                Results = New DialogResult() {DialogResult.Abort, DialogResult.Retry, DialogResult.Ignore}
+            Case Else
+                Results = New DialogResult() {DialogResult.OK}
+        End Select
+
+        For Each OldButton As SellatorButton In m_Buttons
+            Me.Controls.Remove(OldButton)
+            OldButton.Dispose()
+        Next
+        m_Buttons.Clear()
+
+        ' The buttons sit side by side, right-aligned at the bottom.
+        Dim ButtonWidth As Integer = 100
+        Dim Left As Integer = Me.ClientSize.Width - Results.Length * (ButtonWidth + 10)
+        For Each ButtonResult As DialogResult In Results
+            Dim NewButton As New SellatorButton
+            NewButton.ButtonType = SellatorButton.eButtonType.btSmallEmpty
+            NewButton.Name = "btn" & ButtonResult.ToString
+            NewButton.Text = ButtonText(ButtonResult)
+            NewButton.Tag = ButtonResult
+            NewButton.Size = New Size(ButtonWidth, 45)
+            NewButton.Location = New Point(Left, Me.ClientSize.Height - 55)
+            AddHandler NewButton.Click, AddressOf HandleButtonClick
+            Me.Controls.Add(NewButton)
+            m_Buttons.Add(NewButton)
+            Left += ButtonWidth + 10
+        Next
+    End Sub
+
+    Private Function ButtonText(ByVal ButtonResult As DialogResult) As String
+        Select Case ButtonResult
+            Case DialogResult.Yes : Return GetText("btnYes", "Yes")
+            Case DialogResult.No : Return GetText("btnNo", "No")
+            Case DialogResult.Cancel : Return GetText("btnCancel", "Cancel")
+            Case DialogResult.Retry : Return GetText("btnRetry", "Retry")
+            Case DialogResult.Abort : Return GetText("btnAbort", "Abort")
+            Case DialogResult.Ignore : Return GetText("btnIgnore", "Ignore")
+            Case Else : Return GetText("btnOK", "OK")
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' A modal box ends with the pressed button; a long box only hides, its owner closes it.
+    ''' </summary>
+    Private Sub HandleButtonClick(ByVal sender As Object, ByVal e As System.EventArgs)
+        m_Result = CType(CType(sender, SellatorButton).Tag, DialogResult)
+        If Me.Modal Then
+            Me.Close()
+        Else
+            Me.Hide()
+        End If
+    End Sub
+End Class

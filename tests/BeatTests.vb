@@ -1,0 +1,108 @@
+Imports System.IO
+Imports System.Threading
+
+' The beat's join between the mould's zones and the heating module's zones, through frmMain's own
+' Shared beat code and the stand-in heating module: stubs/bin first on PATH (its candump runs the
+' simulated module), /RW present, inside the private namespace like the other SellatorBase tests.
+<Collection("SellatorBase")>
+Public Class BeatTests
+
+    Private Shared s_HardwareStarted As Boolean
+
+    ' The hardware is created once, as the program does at start.
+    Private Shared Function Hardware() As Device
+        Dim b As SellatorBase = InterfaceTestHost.Base()
+        If Not s_HardwareStarted Then
+            s_HardwareStarted = True
+            Assert.True(clsPlattformDependent.InitHardware(b.SystemSettings.DeviceZoneCount), "heating module stand-in did not start (stubs/bin on PATH, /RW)")
+        End If
+        ' other tests may put an uninitialised driver into the shared holder
+        clsPlattformDependent.Hardware = CType(b.Hardware, DRV_TR16)
+        Return b.Hardware
+    End Function
+
+    ' The file the stand-in reads the zones with a broken sensor from.
+    Private Shared ReadOnly Property BreakFile As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("HEATSIM_SENSORBREAK"),
+                Path.Combine(If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/sellator-stubs"), "sensorbreak"))
+        End Get
+    End Property
+
+    ' Runs Body with a new mould in which only zone No is active, at SetPoint, zones on and
+    ' regulating; zones off and the previous mould come back afterwards.
+    Private Shared Sub WithMould(No As Integer, SetPoint As Double, Body As Action(Of Tool, Zone, DeviceZone, Device))
+        Dim hw As Device = Hardware()
+        Dim b As SellatorBase = clsMain.Base
+        Dim previous As Tool = b.Tools.ActiveTool
+        Dim t As New Tool("BeatTest")
+        Try
+            For Each zn As Zone In t.Zones
+                zn.isActiv = zn.No = No
+            Next
+            t.GetZoneByNo(No).TempSetPoint = SetPoint
+            b.Tools.ActiveTool = t
+            b.SystemState.OperationMode = SellatorBase.eOperationMode.RegulationZonesOn
+            b.SystemState.SystemRegulationMode = SellatorBase.eSystemRegulationMode.Regulating
+            Body(t, t.GetZoneByNo(No), hw.Zones.GetZoneByNo(No), hw)
+        Finally
+            b.SystemState.OperationMode = SellatorBase.eOperationMode.RegulationZonesOff
+            frmMain.Beat(hw)
+            b.Tools.ActiveTool = previous
+            For Each ext As String In New String() {".FTF", ".bak", ".tmp"}
+                File.Delete(Path.Combine(clsMain.ToolsPath.FullName, "BeatTest" & ext))
+            Next
+        End Try
+    End Sub
+
+    ' Beats (twice a second) until Condition holds; False when it did not within Seconds.
+    Private Shared Function BeatUntil(hw As Device, Condition As Func(Of Boolean), Seconds As Integer) As Boolean
+        Dim endTime As Date = Now.AddSeconds(Seconds)
+        Do
+            frmMain.Beat(hw)
+            If Condition() Then Return True
+            Thread.Sleep(500)
+        Loop While Now < endTime
+        Return False
+    End Function
+
+    <Fact>
+    Public Sub SetpointReachesDeviceZone()
+        WithMould(1, 180, Sub(t, zn, dz, hw)
+                              frmMain.Beat(hw)
+                              Assert.Equal(DeviceZone.eOperationMode.Normal, dz.OperationMode)
+                              Assert.Equal(180.0, dz.Values.GetPublicValue(CANBusValue.eValueType.HeatingTempSetpoint).Value(False))
+                              ' the module's zone heats toward it
+                              Assert.True(BeatUntil(hw, Function() dz.TempActual > 30, 30))
+                          End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceZoneTemperatureReachesZone()
+        WithMould(2, 100, Sub(t, zn, dz, hw)
+                              Assert.True(BeatUntil(hw, Function() dz.TempActual > 0, 20))
+                              Dim reading As Double = dz.TempActual
+                              frmMain.JoinZones(t, hw)
+                              Assert.Equal(reading, zn.TempActualValue)
+                              Assert.Equal(SellatorBase.eSensorState.seNoError, zn.SensorState)
+                          End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SensorBreakRaisesAlarmOutput()
+        WithMould(3, 25, Sub(t, zn, dz, hw)
+                             t.TempUpperLevel = 20
+                             t.TempLowerLevel = 20
+                             t.HeatCurrentAlarmBand = 100
+                             Assert.True(BeatUntil(hw, Function() dz.TempActual > 0 AndAlso Not frmMain.SetAlarmOutputs(hw), 20))
+                             File.WriteAllText(BreakFile, "3")
+                             Try
+                                 Assert.True(BeatUntil(hw, Function() zn.SensorState = SellatorBase.eSensorState.seSensorBreak, 20))
+                                 Assert.True(frmMain.SetAlarmOutputs(hw))
+                             Finally
+                                 File.Delete(BreakFile)
+                             End Try
+                         End Sub)
+    End Sub
+
+End Class

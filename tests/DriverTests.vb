@@ -1,0 +1,66 @@
+Imports System.IO
+Imports System.Net.NetworkInformation
+Imports System.Threading
+
+''' <summary>
+''' DRV_TR16 against the simulated heating module (stubs/HeatingModule behind stubs/bin/candump and
+''' cansend). Runs only inside a private mount and network namespace with stubs/bin first on PATH and
+''' /RW present (shared/HOSTS.md 8); anywhere else it fails before the driver starts anything.
+''' </summary>
+Public Class DriverTests
+
+    Private Shared Sub RequireStandIns()
+        Dim candump = Environment.GetEnvironmentVariable("PATH").Split(":"c).Select(Function(d) Path.Combine(d, "candump")).FirstOrDefault(Function(f) File.Exists(f))
+        Assert.True(candump IsNot Nothing AndAlso candump.Replace("\", "/").EndsWith("stubs/bin/candump"), "stubs/bin must be first on PATH")
+        Assert.True(Directory.Exists("/RW"), "/RW must exist")
+        Assert.True(NetworkInterface.GetAllNetworkInterfaces().All(Function(n) n.NetworkInterfaceType = NetworkInterfaceType.Loopback), "run inside unshare -m -n")
+    End Sub
+
+    Private Shared Function Beat(drv As DRV_TR16, Condition As Func(Of Boolean), Seconds As Integer) As Boolean
+        Dim Until As Date = Now.AddSeconds(Seconds)
+        Do While Now < Until
+            drv.SystemBeat(True)
+            If Condition() Then Return True
+            Thread.Sleep(100)
+        Loop
+        Return Condition()
+    End Function
+
+    <Fact>
+    Public Sub ZonesHeatTowardTheirSetpointOnceSwitchedOn()
+        RequireStandIns()
+        Dim breakFile As String = Path.Combine(If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/sellator-stubs"), "sensorbreak")
+        If File.Exists(breakFile) Then File.Delete(breakFile)
+
+        Dim drv As New DRV_TR16("")
+        Assert.True(drv.Init(8, New Integer() {0, 0, 1, 1, 2, 2, 0, 1}))
+
+        Assert.True(Beat(drv, Function() drv.DeviceReady, 30), "versions read")
+        For Each ctrl As DeviceController In drv.Controller
+            Assert.Contains("TR16", ctrl.SoftwareVersionValue.VersionsString(True))
+            Assert.NotEqual("", ctrl.BootloaderVersionValue.VersionsString(True))
+            Assert.NotEqual("", ctrl.HardwareVersionValue.VersionsString(True))
+        Next
+
+        Dim startTemps = drv.Zones.Select(Function(z) z.TempActual).ToArray()
+        For Each z As DeviceZone In drv.Zones
+            z.Values.GetPublicValue(CANBusValue.eValueType.HeatingTempSetpoint).SendWriteRequest(200)
+            z.OperationMode = DeviceZone.eOperationMode.Normal
+        Next
+
+        Assert.True(Beat(drv, Function() drv.Zones.All(Function(z) z.Values.GetPublicValue(CANBusValue.eValueType.HeatingTempSetpoint).ValueRequestState = CANBusValue.eValueRequestState.Read_HasValue), 10), "setpoint writes acknowledged")
+        Assert.True(Beat(drv, Function() drv.Zones.All(Function(z) z.TempActual > startTemps(z.No - 1) + 2), 30), "every zone heats")
+        Assert.True(drv.Zones.All(Function(z) z.SubOperationMode = DeviceZone.eSubOperationMode.NormalOK AndAlso z.SensorState = DeviceZone.eSensorState.Normal))
+
+        ' A broken sensor of zone 3: reading at the maximum and the sensor error bit.
+        File.WriteAllText(breakFile, "3")
+        Try
+            Dim zone3 As DeviceZone = drv.Zones.GetZoneByNo(3)
+            Assert.True(Beat(drv, Function() zone3.SensorState = DeviceZone.eSensorState.ShortCircuit AndAlso zone3.CheckZoneError(DeviceZone.eZoneError.zeSensorError), 10), "sensor break seen")
+            Assert.Equal(DeviceZone.eSensorState.Normal, drv.Zones.GetZoneByNo(4).SensorState)
+        Finally
+            File.Delete(breakFile)
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,65 @@
+Imports System.IO
+
+' The program keeps its state in Shared fields (clsMain.Base, paths, USB folder): tests run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Test helpers: a private app folder holding the shipped System files, a USB stick folder that does not
+''' exist until a test creates it, and a full start of SellatorBase in that folder. The full start runs
+''' /sbin/ip (UDPDiscovery): only inside the sandbox the test script sets up.
+''' </summary>
+Public Module TestApp
+
+    ''' <summary>
+    ''' A new app folder with System/ copied from the test output (LanguageTexts.txt, FactoryDefaultTool.FTF,
+    ''' MasterClear/); Prepare may put more files in it before the start.
+    ''' </summary>
+    Public Function NewAppFolder() As DirectoryInfo
+        Dim app As New DirectoryInfo(Path.Combine(Path.GetTempPath(), "sellator-" & Guid.NewGuid.ToString("N")))
+        CopyTree(New DirectoryInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System")), Path.Combine(app.FullName, "System"))
+        clsMain.USBDirName = Path.Combine(app.FullName, "usbstick") & "/"
+        Return app
+    End Function
+
+    ''' <summary>
+    ''' Full start of the program's core in the folder, with the driver object the moulds need (created, never
+    ''' initialised: no CAN bus is touched).
+    ''' </summary>
+    Public Function Start(ByVal app As DirectoryInfo) As SellatorBase
+        Dim b As New SellatorBase(app, SellatorBase.ePlattformType.LinuxEmbedded, False)
+        clsPlattformDependent.Hardware = New DRV_TR16("", 0)
+        b.Hardware = clsPlattformDependent.Hardware
+        Return b
+    End Function
+
+    Public Function StartNew() As SellatorBase
+        Return Start(NewAppFolder())
+    End Function
+
+    ''' <summary>
+    ''' The USB stick folder, created: the stick counts as plugged in.
+    ''' </summary>
+    Public Function PlugUSBStick() As DirectoryInfo
+        Return Directory.CreateDirectory(clsMain.USBDirName)
+    End Function
+
+    ''' <summary>
+    ''' Reads a file another stream of the program still holds open for writing.
+    ''' </summary>
+    Public Function ReadShared(ByVal fileName As String) As String
+        Using sr As New StreamReader(New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return sr.ReadToEnd()
+        End Using
+    End Function
+
+    Private Sub CopyTree(ByVal source As DirectoryInfo, ByVal target As String)
+        Directory.CreateDirectory(target)
+        For Each f As FileInfo In source.GetFiles()
+            f.CopyTo(Path.Combine(target, f.Name))
+        Next
+        For Each d As DirectoryInfo In source.GetDirectories()
+            CopyTree(d, Path.Combine(target, d.Name))
+        Next
+    End Sub
+
+End Module
