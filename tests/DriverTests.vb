@@ -34,6 +34,9 @@ Public Class DriverTests
 
         Dim drv As New DRV_TR16("")
         Assert.True(drv.Init(8, New Integer() {0, 0, 1, 1, 2, 2, 0, 1}))
+        ' A real module is on the bus before the program; the simulator Init started needs a moment,
+        ' or the first beat's error resets are lost and the zones wait for them for ever.
+        Thread.Sleep(3000)
 
         Assert.True(Beat(drv, Function() drv.DeviceReady, 30), "versions read")
         For Each ctrl As DeviceController In drv.Controller

@@ -1,7 +1,7 @@
 Imports System.IO
 
-' The program keeps its state in Shared fields (clsMain.Base, paths, USB folder): tests run one at a time.
-<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+' The program keeps its state in Shared fields (clsMain.Base, paths, USB folder): tests run one at a time
+' (the assembly attribute DisableTestParallelization is set once, in DialogTests.vb).
 
 ''' <summary>
 ''' Test helpers: a private app folder holding the shipped System files, a USB stick folder that does not

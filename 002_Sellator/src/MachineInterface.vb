@@ -144,7 +144,6 @@ Public Class MachineInterface
             If SettingsChanged Then Base.SystemSettings.Save()
         Catch ex As Exception
             ' not saved: the write is not permanent
-            Console.WriteLine("DBGSAVE " & ex.ToString)
             For Each zr As ZoneRequest In Req.ZoneRequests
                 If zr.RequestTyp = ZoneRequest.eRequestTyp.rtWriteParameterPermanent Then zr.RequestResult = ZoneRequest.eRequestResult.rrNotSupported
             Next

@@ -886,13 +886,13 @@ Public Class SellatorBase
     End Function
 
     ''' <summary>
-    ''' Refused while someone is logged on, so Logoff must come first. Level zero is always refused.
-    ''' On success the 10-minute logoff timer starts.
+    ''' Refused while someone is logged on, so Logoff must come first. Level zero and the master key
+    ''' level (no password, USB key only) are always refused. On success the 10-minute logoff timer starts.
     ''' </summary>
     Public Function Logon(ByVal UserLevel As eUserLevel, ByVal Password As String) As Boolean
         If Not m_IsUserLoggedOn Then
             Select Case UserLevel
-                Case eUserLevel.ulLevelZero
+                Case eUserLevel.ulLevelZero, eUserLevel.ulMasterKey
                     Return False
                 Case Else
                     Dim isPWEqual As Boolean = Password = Me.SystemSettings.GetPassword(UserLevel)

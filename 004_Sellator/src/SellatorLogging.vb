@@ -161,7 +161,7 @@ Public Class LogBook
                 Dim DirInfo As New DirectoryInfo(GetLogPath)
 
                 ' Newest first, so the files beyond the limit are always the oldest ones.
-                Dim LogFilesInfos = From v In DirInfo.GetFiles(m_Tool.Name + "*.RAW") Order By v.CreationTime Descending
+                Dim LogFilesInfos = From v In DirInfo.GetFiles(m_Tool.Name + "#*.RAW") Order By v.CreationTime Descending
 
                 For Each Logfile In LogFilesInfos
                     If LogFiles.Count < 50 Then 'max Logbücher

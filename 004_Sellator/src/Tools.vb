@@ -326,16 +326,16 @@ Public Class Tools
         Dim Path As New IO.DirectoryInfo(IO.Path.Combine(clsMain.AppPath.FullName, "V1_Tools"))
         If Path.Exists Then
             ' Each imported file is marked by copying it to ".DONE" and deleting the XML, so a
-            ' rerun skips it. The target is built from the upper-cased full path.
+            ' rerun skips it.
             For Each V1File As FileInfo In Path.GetFiles("*.XML")
                 If Me.ImportJETmasterV1ToolFile(V1File) Then
                     retVal += 1
                     ' FileInfo.CopyTo without overwrite throws if the target exists, so an
                     ' older ".DONE" file is removed first.
-                    If System.IO.File.Exists(V1File.FullName.ToUpper.Replace(".XML", ".DONE")) Then
-                        System.IO.File.Delete(V1File.FullName.ToUpper.Replace(".XML", ".DONE"))
+                    If System.IO.File.Exists(IO.Path.ChangeExtension(V1File.FullName, ".DONE")) Then
+                        System.IO.File.Delete(IO.Path.ChangeExtension(V1File.FullName, ".DONE"))
                     End If
-                    V1File.CopyTo(V1File.FullName.ToUpper.Replace(".XML", ".DONE"))
+                    V1File.CopyTo(IO.Path.ChangeExtension(V1File.FullName, ".DONE"))
                     V1File.Delete()
 
                 End If

@@ -1556,7 +1556,7 @@ Public Class Zone
                 ' Is isSensorError?
                 If Me.hasSensorError = True Then
                     Return True
-                ElseIf Me.TempActualValue < Me.TempSetPoint - TempUpperLevel Then
+                ElseIf Me.TempActualValue < Me.TempSetPoint - TempLowerLevel Then
                     Return True
                 Else
                     Return False
@@ -2496,12 +2496,10 @@ Public Class Zone
                 If Me.ParallelZoneNo <> Me.No Then
                     Me.ParallelZoneNo = Me.No
                 End If
-                ' Becoming a monitoring zone unlinks this zone and a zone following it. The search
-                ' stops at the first zone found.
+                ' Becoming a monitoring zone unlinks this zone and every zone following it.
                 For Each tmpZone As Zone In Me.m_Parent.Zones
                     If tmpZone.hasParallelZone AndAlso (tmpZone.ParallelZoneNo = Me.No) Then
                         tmpZone.ParallelZoneNo = tmpZone.No
-                        Exit For
                     End If
                 Next
 

@@ -1,12 +1,7 @@
 ''' <summary>
-''' Label of the touch screen dialogs: white bold text on the dialog background.
+''' Label of the touch screen dialogs. The designer files set colours and fonts themselves, so
+''' it keeps the Label defaults.
 ''' </summary>
 Public Class SellatorLabel
     Inherits Label
-
-    Public Sub New()
-        Me.ForeColor = Color.White
-        Me.BackColor = Color.Transparent
-        Me.Font = New Font("Arial", 12.0!, FontStyle.Bold)
-    End Sub
 End Class

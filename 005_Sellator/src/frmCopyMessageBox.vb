@@ -30,6 +30,7 @@ Public Class frmCopyMessageBox
         labMessage.Location = New Point(10, 40)
         labMessage.Size = New Size(Me.ClientSize.Width - 20, Me.ClientSize.Height - 100)
         labMessage.Font = New Font("Arial", 11.0!, FontStyle.Bold)
+        labMessage.ForeColor = Color.White
         labMessage.TextAlign = ContentAlignment.MiddleCenter
 
         btnCopy = NewButton("btnCopy", 100)

@@ -20,6 +20,7 @@ Public Class frmHelp
         labNoHelp.Dock = DockStyle.Fill
         labNoHelp.TextAlign = ContentAlignment.MiddleCenter
         labNoHelp.Font = New Font("Arial", 16.0!, FontStyle.Bold)
+        labNoHelp.ForeColor = Color.White
 
         Me.Controls.Add(picHelp)
         Me.Controls.Add(labNoHelp)

@@ -37,6 +37,7 @@ Public Class frmLogin
         labPassword.Name = "labPassword"
         labPassword.BackColor = Color.White
         labPassword.ForeColor = Color.Black
+        labPassword.Font = New Font("Arial", 14.0!, FontStyle.Bold)
         labPassword.TextAlign = ContentAlignment.MiddleLeft
         labPassword.Location = New Point(167, 117)
         labPassword.Size = New Size(302, 34)
@@ -44,6 +45,8 @@ Public Class frmLogin
         labStatus = New SellatorLabel
         labStatus.Name = "labStatus"
         labStatus.TextAlign = ContentAlignment.MiddleLeft
+        labStatus.ForeColor = Color.White
+        labStatus.Font = New Font("Arial", 12.0!, FontStyle.Bold)
         labStatus.Location = New Point(10, 170)
         labStatus.Size = New Size(460, 60)
 

@@ -88,10 +88,40 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' The one start-up call site for the selected machine protocol (issue 8) and the NVS and DMS
-    ''' controllers (issue 7). It runs after the hardware exists.
+    ''' Starts the selected machine protocol and the NVS and DMS controllers at the addresses of
+    ''' the settings. It runs after the hardware exists, on the UI thread (the NVS timers need the
+    ''' message loop).
     ''' </summary>
     Private Sub StartInterfaces()
+        With clsPlattformDependent.Hardware
+            .NVSController = New NVSController(Base.SystemSettings.NVSAddress, Base.SystemSettings.NVSPort, clsMain.CONSTMaxNVSChannels, clsMain.AppPath.FullName, False)
+            .NVSController.StartServer()
+            .DMSCtrl = New DMSCtrl
+            .DMSCtrl.m_DmsData = Base.Tools.ActiveTool.DmsData
+            .DMSCtrl.StartServer(Base.SystemSettings.DMSIpAdress, Base.SystemSettings.DMSPort)
+            AddHandler .NVSController.NVSCycleStarted, AddressOf .DMSCtrl.ExternCylce
+        End With
+        AddHandler Base.ToolClient.ToolClientEvent, AddressOf OnToolClientEvent
+        MachineInterface.Start(Base)
+    End Sub
+
+    Private Sub StopInterfaces()
+        MachineInterface.Close()
+        With clsPlattformDependent.Hardware
+            .NVSController.ShutDown()
+            .NVSController.StopServer()
+            .DMSCtrl.StopServer()
+        End With
+    End Sub
+
+    Private Shared m_ToolClientDone As New AutoResetEvent(False)
+
+    ''' <summary>
+    ''' ToolClient raises its wait time when a request starts and 0 when it ends; the caller reads
+    ''' the result right after the first event, so the first waits for the second.
+    ''' </summary>
+    Private Shared Sub OnToolClientEvent(ByVal WaitTimeInMS As Integer)
+        If WaitTimeInMS = 0 Then m_ToolClientDone.Set() Else m_ToolClientDone.WaitOne(WaitTimeInMS)
     End Sub
 
     Private Sub frmMain_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
@@ -105,6 +135,7 @@ Public Class frmMain
         End If
         If Base.SystemSettings.ChangesMade Then Base.SystemSettings.Save()
         If Base.Tools.ActiveTool.ChangesMade Then Base.Tools.ActiveTool.Save()
+        StopInterfaces()
     End Sub
 
     ''' <summary>
@@ -346,6 +377,11 @@ Public Class frmMain
             Return
         End If
         m_Box.SetTool(NewTool, BoxTypeFor(NewTool.Zones.Count))
+        With clsPlattformDependent.Hardware
+            If .DMSCtrl IsNot Nothing Then .DMSCtrl.m_DmsData = NewTool.DmsData
+            NewTool.DmsData.HandleToolChange()
+            If .NVSController IsNot Nothing Then .NVSController.SendConfig(CType(NewTool.NVSType, NVSController.eControlType), NewTool.NVSWaySensorLenght)
+        End With
         UpdateView()
     End Sub
 
@@ -353,6 +389,9 @@ Public Class frmMain
         If InvokeRequired Then
             BeginInvoke(New MethodInvoker(AddressOf OnOperationModeChanged))
             Return
+        End If
+        If clsPlattformDependent.Hardware.DMSCtrl IsNot Nothing Then
+            clsPlattformDependent.Hardware.DMSCtrl.ChangedRunMode(Base.SystemState.OperationMode = SellatorBase.eOperationMode.RegulationZonesOn, Base.Tools.ActiveTool.NVSChannels.Count > 0)
         End If
         UpdateView()
     End Sub

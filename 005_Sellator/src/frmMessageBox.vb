@@ -25,6 +25,7 @@ Public Class frmMessageBox
         labMessage.Location = New Point(10, 40)
         labMessage.Size = New Size(Me.ClientSize.Width - 20, Me.ClientSize.Height - 100)
         labMessage.Font = New Font("Arial", 11.0!, FontStyle.Bold)
+        labMessage.ForeColor = Color.White
         labMessage.TextAlign = ContentAlignment.MiddleCenter
         Me.Controls.Add(labMessage)
     End Sub

@@ -71,11 +71,13 @@ Public Class frmZoneDialog
         NewLab.Name = Name
         NewLab.Location = New Point(Left, Top)
         NewLab.Size = New Size(Width, 30)
+        NewLab.Font = New Font("Arial", 12.0!, FontStyle.Bold)
         If isValue Then
             NewLab.BackColor = Color.White
             NewLab.ForeColor = Color.Black
             NewLab.TextAlign = ContentAlignment.MiddleCenter
         Else
+            NewLab.ForeColor = Color.White
             NewLab.TextAlign = ContentAlignment.MiddleLeft
         End If
         Me.Controls.Add(NewLab)
