@@ -9,6 +9,8 @@ Imports System.Threading
 
 Module Program
     Private ReadOnly m_OutLock As New Object
+    ' The raw stdout stream: Mono's Console.Out swallows write errors, so a closed pipe would go unnoticed.
+    Private ReadOnly m_Out As New StreamWriter(Console.OpenStandardOutput())
 
     Sub Main(args() As String)
         Dim state As String = If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/sellator-stubs")
@@ -41,8 +43,8 @@ Module Program
     Private Sub PrintFrame(id As Integer, data() As Byte)
         SyncLock m_OutLock
             Try
-                Console.Out.Write(ModuleSim.CandumpLine(id, data) & vbLf)
-                Console.Out.Flush()
+                m_Out.Write(ModuleSim.CandumpLine(id, data) & vbLf)
+                m_Out.Flush()
             Catch ex As IOException
                 ' The program that read this output is gone: end with it.
                 Environment.Exit(0)
