@@ -12,7 +12,7 @@ if [ "$SANDBOX_ACTIVE" = 1 ]; then
 fi
 if [ "$SANDBOX_SETUP" != 1 ]; then
     mkdir -p /RW "$st"
-    SANDBOX_SETUP=1 exec unshare -m -n -p -f --mount-proc --propagation private "$stubs/sandbox.sh" "$@"
+    SANDBOX_SETUP=1 exec unshare -m -n -p -f --kill-child --mount-proc --propagation private "$stubs/sandbox.sh" "$@"
 fi
 
 mount -t tmpfs tmpfs "$st"

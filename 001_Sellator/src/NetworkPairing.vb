@@ -315,7 +315,7 @@ Public Class NetworkPairing
             Console.WriteLine(ex.Message)
             Console.WriteLine(ex.StackTrace)
             RaiseEvent StatusChange(NetworkPairingStatus.Disconnected, 0)
-            Throw New Exception("BAD DATA")
+            If Not m_IsMaster Then Throw New Exception("BAD DATA")
         End Try
     End Sub
 
