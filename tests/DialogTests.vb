@@ -135,10 +135,11 @@ Public Class DialogTests
 
     Private Class TouchKeyboard
         Inherits SellatorTextKeyboard
-        ''' <summary>A touch on the key in Row/Column of the unscaled 60-pixel grid.</summary>
+        ''' <summary>A touch near the top edge of the key in Row/Column of the unscaled 60-pixel grid,
+        ''' scaled as the picture is (width and height apart).</summary>
         Public Sub Touch(Row As Integer, Column As Integer, RowOffset As Integer)
             Dim x As Integer = CInt((RowOffset + Column * 60 + 30) * clsMain.GlobalScale.Width)
-            Dim y As Integer = CInt((3 + Row * 60 + 30) * clsMain.GlobalScale.Width)
+            Dim y As Integer = CInt((3 + Row * 60 + 4) * clsMain.GlobalScale.Height)
             OnMouseUp(New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
         End Sub
     End Class

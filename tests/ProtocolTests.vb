@@ -168,11 +168,12 @@ Public Class ProtocolTests
     End Sub
 
     <Fact>
-    Public Sub OPCUAStandInHandsZonesOnAndBoostOnToTheProgram()
+    Public Sub OPCUAStandInZonesOnAndBoostOnChangeSystemState()
         Dim b As SellatorBase = InterfaceTestHost.Base()
-        Dim seen As New List(Of SellatorBase.eOPCUAAction)
-        Dim handler As SellatorBase.OPCActionEventHandler = Sub(a, v) seen.Add(a)
+        ' the main window's own handler, without the window
+        Dim handler As SellatorBase.OPCActionEventHandler = AddressOf frmMain.ApplyOPCUAAction
         AddHandler b.OPCUAAction, handler
+        b.SystemState.OperationMode = SellatorBase.eOperationMode.RegulationZonesOff
         Dim opc As IProtocol = MachineInterface.Protocols.GetEthernetProtocolByIndex(5)
         Assert.True(opc.Init(0, 4, "", opc.DefaultSettingString, 1))
         Try
@@ -188,15 +189,21 @@ Public Class ProtocolTests
             End While
             Using reader As New StreamReader(client.GetStream), writer As New StreamWriter(client.GetStream)
                 writer.AutoFlush = True
-                writer.WriteLine("ZonesOn")
-                Assert.Equal("OK", reader.ReadLine())
+                ' the stand-in answers after the handler has run
                 writer.WriteLine("BoostOn")
                 Assert.Equal("OK", reader.ReadLine())
+                Assert.Equal(SellatorBase.eBoostState.asDisabled, b.SystemState.BoostState)
+                writer.WriteLine("ZonesOn")
+                Assert.Equal("OK", reader.ReadLine())
+                Assert.Equal(SellatorBase.eOperationMode.RegulationZonesOn, b.SystemState.OperationMode)
+                writer.WriteLine("BoostOn")
+                Assert.Equal("OK", reader.ReadLine())
+                Assert.NotEqual(SellatorBase.eBoostState.asDisabled, b.SystemState.BoostState)
             End Using
             client.Close()
-            Assert.Equal(New SellatorBase.eOPCUAAction() {SellatorBase.eOPCUAAction.ZonesOn, SellatorBase.eOPCUAAction.BoostOn}, seen.ToArray)
         Finally
             RemoveHandler b.OPCUAAction, handler
+            b.SystemState.OperationMode = SellatorBase.eOperationMode.RegulationZonesOff
             opc.Close()
         End Try
     End Sub

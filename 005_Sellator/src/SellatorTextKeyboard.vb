@@ -63,8 +63,8 @@ Public Class SellatorTextKeyboard
     ''' are inclusive, so a point on a shared edge goes to the lower cell, and a point outside all
     ''' 16 cells gives 0. At scale 1 with row offset 10, X 260 becomes 250, which is cell 4.
     ''' </summary>
-    Private Function GetKeyIndex(ByVal XorY As Integer, ByVal TOPorLEFTOffset As Integer) As Integer
-        XorY = CInt(XorY / clsMain.GlobalScale.Width)
+    Private Function GetKeyIndex(ByVal XorY As Integer, ByVal TOPorLEFTOffset As Integer, ByVal Scale As Single) As Integer
+        XorY = CInt(XorY / Scale)
         Dim Index As Integer = 0
         For Counter As Integer = 0 To 15
             Dim x As Integer = Counter * 60
@@ -82,9 +82,9 @@ Public Class SellatorTextKeyboard
         Try
             ' Rows past the fifth index beyond the offset and key arrays; the exception ends in
             ' the empty catch and the tap is ignored.
-            Dim i1 As Integer = GetKeyIndex(e.Y, m_YPosOffset)
+            Dim i1 As Integer = GetKeyIndex(e.Y, m_YPosOffset, clsMain.GlobalScale.Height)
             Dim x1 As Integer = e.X - m_XPosOffset(i1)
-            Dim i2 As Integer = GetKeyIndex(e.X, m_XPosOffset(i1))
+            Dim i2 As Integer = GetKeyIndex(e.X, m_XPosOffset(i1), clsMain.GlobalScale.Width)
 
             ' BACK is column 10 and column 11 lies past the end of row 0, so both cells act as
             ' backspace.

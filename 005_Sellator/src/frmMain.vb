@@ -401,6 +401,21 @@ Public Class frmMain
             BeginInvoke(New SellatorBase.OPCActionEventHandler(AddressOf OnOPCUAAction), Action, Value)
             Return
         End If
+        ApplyOPCUAAction(Action, Value)
+        Select Case Action
+            Case SellatorBase.eOPCUAAction.Identify
+                Activate()
+                clsMain.ShowMessagebox(Base.Language.GetText("msgIdentify", "This device was identified by OPC UA."), "OPC UA")
+            Case SellatorBase.eOPCUAAction.Shutdown
+                Close()
+        End Select
+        UpdateView()
+    End Sub
+
+    ''' <summary>
+    ''' The OPC UA actions that need no window: zones, boost, reduction and the time.
+    ''' </summary>
+    Public Shared Sub ApplyOPCUAAction(ByVal Action As SellatorBase.eOPCUAAction, ByVal Value As Object)
         Base.LastOpcuaRequest = Now
         With Base.SystemState
             Dim zonesOn As Boolean = .OperationMode = SellatorBase.eOperationMode.RegulationZonesOn
@@ -423,14 +438,8 @@ Public Class frmMain
                     Dim t As New Thread(Sub() frmSystemDateTime.DelayedSetSystemDateTime(newTime, True))
                     t.IsBackground = True
                     t.Start()
-                Case SellatorBase.eOPCUAAction.Identify
-                    Activate()
-                    clsMain.ShowMessagebox(Base.Language.GetText("msgIdentify", "This device was identified by OPC UA."), "OPC UA")
-                Case SellatorBase.eOPCUAAction.Shutdown
-                    Close()
             End Select
         End With
-        UpdateView()
     End Sub
 
     Private Sub m_Box_ZoneClick(ByVal CurrentZone As Zone) Handles m_Box.ZoneClick
