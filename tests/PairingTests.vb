@@ -76,10 +76,11 @@ Public Class PairingTests
 
     Private Shared Function WaitFor(Condition As Func(Of Boolean), Seconds As Integer) As Boolean
         Dim Until As Date = Now.AddSeconds(Seconds)
-        Do Until Condition() OrElse Now > Until
+        Do Until Now > Until
+            If Condition() Then Return True
             Thread.Sleep(20)
         Loop
-        Return Condition()
+        Return False
     End Function
 
     ' Frames from the slave as the driver reads them: Remote, id as a master node.
