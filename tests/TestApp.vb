@@ -26,6 +26,9 @@ Public Module TestApp
     ''' initialised: no CAN bus is touched).
     ''' </summary>
     Public Function Start(ByVal app As DirectoryInfo) As SellatorBase
+        If Environment.GetEnvironmentVariable("SANDBOX_ACTIVE") <> "1" Then
+            Throw New InvalidOperationException("Run the tests through stubs/test.sh: SellatorBase runs /sbin/ip")
+        End If
         Dim b As New SellatorBase(app, SellatorBase.ePlattformType.LinuxEmbedded, False)
         clsPlattformDependent.Hardware = New DRV_TR16("", 0)
         b.Hardware = clsPlattformDependent.Hardware
