@@ -11,7 +11,7 @@ Imports System.Net.Sockets
 
 Namespace Global.SellatorOPCServer
     Public Class OPCMain
-        Public Const DefaultPort As Integer = 4840
+        Private Const DefaultPort As Integer = 4840
 
         Private m_Listener As TcpListener
         Private m_Client As TcpClient
@@ -26,7 +26,7 @@ Namespace Global.SellatorOPCServer
             End Set
         End Property
 
-        Public Shared Function Port() As Integer
+        Private Shared Function Port() As Integer
             Dim p As Integer
             If Integer.TryParse(Environment.GetEnvironmentVariable("SELLATOR_OPCUA_PORT"), p) Then Return p
             Return DefaultPort

@@ -20,10 +20,6 @@ Public MustInherit Class ProtocolStandIn
         m_DefaultSetting = DefaultSetting
     End Sub
 
-    Public Overrides Function ToString() As String
-        Return m_Name & " (" & m_InterfaceTyp.ToString.Substring(2) & ")"
-    End Function
-
     Public ReadOnly Property Name As String Implements IProtocol.Name
         Get
             Return m_Name

@@ -4,18 +4,13 @@
 ''' its RequestResult; anything not rrOK makes the protocol answer with its exception frame.
 ''' </summary>
 Public Class DeviceRequest
-    Private m_Source As IProtocol
     Private m_ZoneRequests As New List(Of ZoneRequest)
 
+    ''' <summary>
+    ''' The protocol passes itself; no handler here needs it.
+    ''' </summary>
     Public Sub New(Source As IProtocol)
-        m_Source = Source
     End Sub
-
-    Public ReadOnly Property Source As IProtocol
-        Get
-            Return m_Source
-        End Get
-    End Property
 
     Public ReadOnly Property ZoneRequests As List(Of ZoneRequest)
         Get

@@ -6,7 +6,7 @@ Public Class MachineInterface
     ''' <summary>
     ''' Port handed to a serial protocol's Init; the settings hold none.
     ''' </summary>
-    Public Shared SerialPortName As String = "/dev/ttyS1"
+    Private Const SerialPortName As String = "/dev/ttyS1"
 
     Private Shared m_Protocols As Protocols
     Private Shared m_Started As New List(Of IProtocol)
@@ -84,7 +84,7 @@ Public Class MachineInterface
                     Case ZoneRequest.eParameterTyp.ptFanucLimitValueHigh
                         If Zone IsNot Nothing Then
                             If isWrite Then
-                                Zone.InterfaceTempUpperLevel = FromDisplayDiff(zr.Value)
+                                Zone.InterfaceTempUpperLevel = Base.GetSystemTempDiffOnly(zr.Value)
                                 ToolChanged = True
                             Else
                                 zr.Value = Base.GetDisplayTempDiffOnly(Zone.InterfaceTempUpperLevel)
@@ -149,9 +149,4 @@ Public Class MachineInterface
             Next
         End Try
     End Sub
-
-    Private Shared Function FromDisplayDiff(Value As Double) As Double
-        If clsMain.Base.SystemSettings.TempUnit = SellatorBase.eTempUnit.tuFahrenheit Then Return Value / 1.8
-        Return Value
-    End Function
 End Class

@@ -15,7 +15,7 @@ Public Class frmMain
     Private m_lstMoulds As New ListBox
     Private m_MouldLocation As SellatorBase.eToolLocation = SellatorBase.eToolLocation.tlLocal
 
-    Private btnZones, btnDiag, btnBoost, btnReduction, btnConfirm, btnMoulds, btnLogon, btnDateTime, btnPictures, btnHelp, btnService As SellatorButton
+    Private btnZones, btnDiag, btnBoost, btnReduction, btnConfirm, btnLogon, btnService As SellatorButton
     Private btnLocal, btnUSB As SellatorButton
 
     ''' <summary>
@@ -37,11 +37,11 @@ Public Class frmMain
         btnBoost = AddButton(Me, "btnBoost", "Boost", 0, 1, AddressOf btnBoost_Click)
         btnReduction = AddButton(Me, "btnReduction", "Reduction", 1, 1, AddressOf btnReduction_Click)
         btnConfirm = AddButton(Me, "btnReductionConfirm", "Confirm reduction", 0, 2, AddressOf btnConfirm_Click)
-        btnMoulds = AddButton(Me, "btnMoulds", "Moulds", 1, 2, AddressOf btnMoulds_Click)
+        AddButton(Me, "btnMoulds", "Moulds", 1, 2, AddressOf btnMoulds_Click)
         btnLogon = AddButton(Me, "btnLogon", "Logon/Logoff", 0, 3, AddressOf btnLogon_Click)
-        btnDateTime = AddButton(Me, "btnDateTime", "Date/Time", 1, 3, AddressOf btnDateTime_Click)
-        btnPictures = AddButton(Me, "btnPictures", "Pictures", 0, 4, AddressOf btnPictures_Click)
-        btnHelp = AddButton(Me, "btnHelp", "Help", 1, 4, AddressOf btnHelp_Click)
+        AddButton(Me, "btnDateTime", "Date/Time", 1, 3, AddressOf btnDateTime_Click)
+        AddButton(Me, "btnPictures", "Pictures", 0, 4, AddressOf btnPictures_Click)
+        AddButton(Me, "btnHelp", "Help", 1, 4, AddressOf btnHelp_Click)
         btnService = AddButton(Me, "btnService", "Service", 0, 5, AddressOf btnService_Click)
 
         ' The mould panel lies over the zone box while it is open.
