@@ -17,12 +17,8 @@ Public Class SellatorButton
 
     Private m_ButtonType As eButtonType = eButtonType.btBigEmpty
     Private m_Checked As Boolean = False
-    Private m_ClickDelay As Integer = 0
     Private m_LastClick As DateTime = DateTime.MinValue
     Private m_isPressed As Boolean = False
-    Private m_DesignTimeVisible As Byte = 0
-    Private m_DesktopCompatible As Byte = 0
-    Private m_SendStartCurrentMeasurementEvent As Boolean = False
     Private m_UserActiveImage As Image
     Private m_UserDisableImage As Image
     Private m_UserPassivImage As Image
@@ -54,43 +50,17 @@ Public Class SellatorButton
     End Property
 
     Public Property ClickDelay As Integer
-        Get
-            Return m_ClickDelay
-        End Get
-        Set(ByVal value As Integer)
-            m_ClickDelay = value
-        End Set
-    End Property
 
+    ''' <summary>
+    ''' Set by the designer files; the button does not use them.
+    ''' </summary>
     Public Property DesignTimeVisible As Byte
-        Get
-            Return m_DesignTimeVisible
-        End Get
-        Set(ByVal value As Byte)
-            m_DesignTimeVisible = value
-        End Set
-    End Property
-
     Public Property DesktopCompatible As Byte
-        Get
-            Return m_DesktopCompatible
-        End Get
-        Set(ByVal value As Byte)
-            m_DesktopCompatible = value
-        End Set
-    End Property
 
     ''' <summary>
     ''' When True a click also asks the hardware to start a current measurement.
     ''' </summary>
     Public Property SendStartCurrentMeasurementEvent As Boolean
-        Get
-            Return m_SendStartCurrentMeasurementEvent
-        End Get
-        Set(ByVal value As Boolean)
-            m_SendStartCurrentMeasurementEvent = value
-        End Set
-    End Property
 
     Public Property UserActiveImage As Image
         Get
@@ -123,11 +93,11 @@ Public Class SellatorButton
     End Property
 
     Protected Overrides Sub OnClick(ByVal e As System.EventArgs)
-        If m_ClickDelay > 0 AndAlso Now.Subtract(m_LastClick).TotalMilliseconds < m_ClickDelay Then
+        If ClickDelay > 0 AndAlso Now.Subtract(m_LastClick).TotalMilliseconds < ClickDelay Then
             Exit Sub
         End If
         m_LastClick = Now
-        If m_SendStartCurrentMeasurementEvent Then
+        If SendStartCurrentMeasurementEvent Then
             Try
                 If clsMain.Base IsNot Nothing AndAlso clsMain.Base.Hardware IsNot Nothing Then
                     clsMain.Base.Hardware.StartCurrentMeasurement()

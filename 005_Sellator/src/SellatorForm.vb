@@ -45,4 +45,47 @@ Public Class SellatorForm
         End Try
         Return DefaultText
     End Function
+
+    ''' <summary>
+    ''' The title bar across the top of a dialog, Margin pixels from its edges.
+    ''' </summary>
+    Protected Function NewHeader(ByVal Margin As Integer, ByVal Height As Integer) As SellatorHeader
+        Dim Header As New SellatorHeader
+        Header.Location = New Point(Margin, Margin)
+        Header.Size = New Size(Me.ClientSize.Width - 2 * Margin, Height)
+        Me.Controls.Add(Header)
+        Return Header
+    End Function
+
+    Protected Function NewButton(ByVal Name As String, ByVal Left As Integer, ByVal Top As Integer, ByVal Width As Integer, ByVal Height As Integer, _
+                                 Optional ByVal ButtonType As SellatorButton.eButtonType = SellatorButton.eButtonType.btSmallEmpty) As SellatorButton
+        Dim Button As New SellatorButton
+        Button.ButtonType = ButtonType
+        Button.Name = Name
+        Button.Location = New Point(Left, Top)
+        Button.Size = New Size(Width, Height)
+        Me.Controls.Add(Button)
+        Return Button
+    End Function
+
+    ''' <summary>
+    ''' A label in bold Arial: white text on the form, or for a value black text on white.
+    ''' </summary>
+    Protected Function NewLabel(ByVal Name As String, ByVal Left As Integer, ByVal Top As Integer, ByVal Width As Integer, ByVal Height As Integer, _
+                                ByVal FontSize As Single, ByVal Align As ContentAlignment, ByVal isValue As Boolean) As SellatorLabel
+        Dim Label As New SellatorLabel
+        Label.Name = Name
+        Label.Location = New Point(Left, Top)
+        Label.Size = New Size(Width, Height)
+        Label.Font = New Font("Arial", FontSize, FontStyle.Bold)
+        Label.TextAlign = Align
+        If isValue Then
+            Label.BackColor = Color.White
+            Label.ForeColor = Color.Black
+        Else
+            Label.ForeColor = Color.White
+        End If
+        Me.Controls.Add(Label)
+        Return Label
+    End Function
 End Class

@@ -11,8 +11,8 @@ Public Class frmCopyMessageBox
         CopyAll
     End Enum
 
-    Private WithEvents Header As SellatorHeader
-    Private WithEvents labMessage As SellatorLabel
+    Private Header As SellatorHeader
+    Private labMessage As SellatorLabel
     Private WithEvents btnCopy As SellatorButton
     Private WithEvents btnCopyAll As SellatorButton
     Private WithEvents btnCancel As SellatorButton
@@ -22,31 +22,12 @@ Public Class frmCopyMessageBox
         Me.ClientSize = New Size(440, 220)
         Me.TopMost = True
 
-        Header = New SellatorHeader
-        Header.Location = New Point(3, 3)
-        Header.Size = New Size(Me.ClientSize.Width - 6, 30)
-
-        labMessage = New SellatorLabel
-        labMessage.Location = New Point(10, 40)
-        labMessage.Size = New Size(Me.ClientSize.Width - 20, Me.ClientSize.Height - 100)
-        labMessage.Font = New Font("Arial", 11.0!, FontStyle.Bold)
-        labMessage.ForeColor = Color.White
-        labMessage.TextAlign = ContentAlignment.MiddleCenter
-
-        btnCopy = NewButton("btnCopy", 100)
-        btnCopyAll = NewButton("btnCopyAll", 210)
-        btnCancel = NewButton("btnCancel", 320)
-        Me.Controls.AddRange(New Control() {Header, labMessage, btnCopy, btnCopyAll, btnCancel})
+        Header = NewHeader(3, 30)
+        labMessage = NewLabel("labMessage", 10, 40, Me.ClientSize.Width - 20, Me.ClientSize.Height - 100, 11.0!, ContentAlignment.MiddleCenter, False)
+        btnCopy = NewButton("btnCopy", 100, Me.ClientSize.Height - 55, 100, 45)
+        btnCopyAll = NewButton("btnCopyAll", 210, Me.ClientSize.Height - 55, 100, 45)
+        btnCancel = NewButton("btnCancel", 320, Me.ClientSize.Height - 55, 100, 45)
     End Sub
-
-    Private Function NewButton(ByVal Name As String, ByVal Left As Integer) As SellatorButton
-        Dim Button As New SellatorButton
-        Button.ButtonType = SellatorButton.eButtonType.btSmallEmpty
-        Button.Name = Name
-        Button.Size = New Size(100, 45)
-        Button.Location = New Point(Left, Me.ClientSize.Height - 55)
-        Return Button
-    End Function
 
     Public Function ShowCopyMessageBox(ByVal Caption As String, ByVal Message As String) As CopyMessageBoxResult
         Header.Text = Caption

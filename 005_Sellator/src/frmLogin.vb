@@ -6,13 +6,13 @@
 Public Class frmLogin
     Inherits SellatorForm
 
-    Private WithEvents Header As SellatorHeader
+    Private Header As SellatorHeader
     Private WithEvents btnUser As SellatorButton
     Private WithEvents btnSetupMan As SellatorButton
     Private WithEvents btnAdmin As SellatorButton
     Private WithEvents btnPassword As SellatorButton
-    Private WithEvents labPassword As SellatorLabel
-    Private WithEvents labStatus As SellatorLabel
+    Private labPassword As SellatorLabel
+    Private labStatus As SellatorLabel
     Private WithEvents btnLogon As SellatorButton
     Private WithEvents btnUSBKey As SellatorButton
     Private WithEvents btnLogoff As SellatorButton
@@ -24,49 +24,21 @@ Public Class frmLogin
     Public Sub New()
         Me.ClientSize = New Size(480, 330)
 
-        Header = New SellatorHeader
-        Header.Location = New Point(5, 5)
-        Header.Size = New Size(Me.ClientSize.Width - 10, 35)
+        Header = NewHeader(5, 35)
 
-        btnUser = NewButton("btnUser", 10, 50, 145)
-        btnSetupMan = NewButton("btnSetupMan", 167, 50, 145)
-        btnAdmin = NewButton("btnAdmin", 324, 50, 145)
-        btnPassword = NewButton("btnPassword", 10, 110, 145)
+        btnUser = NewButton("btnUser", 10, 50, 145, 48)
+        btnSetupMan = NewButton("btnSetupMan", 167, 50, 145, 48)
+        btnAdmin = NewButton("btnAdmin", 324, 50, 145, 48)
+        btnPassword = NewButton("btnPassword", 10, 110, 145, 48)
 
-        labPassword = New SellatorLabel
-        labPassword.Name = "labPassword"
-        labPassword.BackColor = Color.White
-        labPassword.ForeColor = Color.Black
-        labPassword.Font = New Font("Arial", 14.0!, FontStyle.Bold)
-        labPassword.TextAlign = ContentAlignment.MiddleLeft
-        labPassword.Location = New Point(167, 117)
-        labPassword.Size = New Size(302, 34)
+        labPassword = NewLabel("labPassword", 167, 117, 302, 34, 14.0!, ContentAlignment.MiddleLeft, True)
+        labStatus = NewLabel("labStatus", 10, 170, 460, 60, 12.0!, ContentAlignment.MiddleLeft, False)
 
-        labStatus = New SellatorLabel
-        labStatus.Name = "labStatus"
-        labStatus.TextAlign = ContentAlignment.MiddleLeft
-        labStatus.ForeColor = Color.White
-        labStatus.Font = New Font("Arial", 12.0!, FontStyle.Bold)
-        labStatus.Location = New Point(10, 170)
-        labStatus.Size = New Size(460, 60)
-
-        btnLogon = NewButton("btnLogon", 10, 260, 110)
-        btnUSBKey = NewButton("btnUSBKey", 126, 260, 110)
-        btnLogoff = NewButton("btnLogoff", 242, 260, 110)
-        btnExit = NewButton("btnExit", 369, 260, 100)
-
-        Me.Controls.AddRange(New Control() {Header, btnUser, btnSetupMan, btnAdmin, btnPassword, labPassword, labStatus, _
-                                            btnLogon, btnUSBKey, btnLogoff, btnExit})
+        btnLogon = NewButton("btnLogon", 10, 260, 110, 48)
+        btnUSBKey = NewButton("btnUSBKey", 126, 260, 110, 48)
+        btnLogoff = NewButton("btnLogoff", 242, 260, 110, 48)
+        btnExit = NewButton("btnExit", 369, 260, 100, 48)
     End Sub
-
-    Private Function NewButton(ByVal Name As String, ByVal Left As Integer, ByVal Top As Integer, ByVal Width As Integer) As SellatorButton
-        Dim Button As New SellatorButton
-        Button.ButtonType = SellatorButton.eButtonType.btSmallEmpty
-        Button.Name = Name
-        Button.Location = New Point(Left, Top)
-        Button.Size = New Size(Width, 48)
-        Return Button
-    End Function
 
     ''' <summary>
     ''' The level the password is for: user, setup man or admin.

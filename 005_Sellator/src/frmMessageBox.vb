@@ -7,8 +7,8 @@
 Public Class frmMessageBox
     Inherits SellatorForm
 
-    Private WithEvents Header As SellatorHeader
-    Private WithEvents labMessage As SellatorLabel
+    Private Header As SellatorHeader
+    Private labMessage As SellatorLabel
     Private m_Buttons As New List(Of SellatorButton)
     Private m_Result As DialogResult = DialogResult.None
 
@@ -16,25 +16,9 @@ Public Class frmMessageBox
         Me.ClientSize = New Size(440, 220)
         Me.TopMost = True
 
-        Header = New SellatorHeader
-        Header.Location = New Point(3, 3)
-        Header.Size = New Size(Me.ClientSize.Width - 6, 30)
-        Me.Controls.Add(Header)
-
-        labMessage = New SellatorLabel
-        labMessage.Location = New Point(10, 40)
-        labMessage.Size = New Size(Me.ClientSize.Width - 20, Me.ClientSize.Height - 100)
-        labMessage.Font = New Font("Arial", 11.0!, FontStyle.Bold)
-        labMessage.ForeColor = Color.White
-        labMessage.TextAlign = ContentAlignment.MiddleCenter
-        Me.Controls.Add(labMessage)
+        Header = NewHeader(3, 30)
+        labMessage = NewLabel("labMessage", 10, 40, Me.ClientSize.Width - 20, Me.ClientSize.Height - 100, 11.0!, ContentAlignment.MiddleCenter, False)
     End Sub
-
-    Public ReadOnly Property Result As DialogResult
-        Get
-            Return m_Result
-        End Get
-    End Property
 
     Public Function ShowMessageBox(ByVal Caption As String, ByVal Message As String, Optional ByVal Buttons As MessageBoxButtons = MessageBoxButtons.OK) As DialogResult
         Dim Owner As Form = GetUIForm()
@@ -101,16 +85,11 @@ Public Class frmMessageBox
         Dim ButtonWidth As Integer = 100
         Dim Left As Integer = Me.ClientSize.Width - Results.Length * (ButtonWidth + 10)
         For Each ButtonResult As DialogResult In Results
-            Dim NewButton As New SellatorButton
-            NewButton.ButtonType = SellatorButton.eButtonType.btSmallEmpty
-            NewButton.Name = "btn" & ButtonResult.ToString
-            NewButton.Text = ButtonText(ButtonResult)
-            NewButton.Tag = ButtonResult
-            NewButton.Size = New Size(ButtonWidth, 45)
-            NewButton.Location = New Point(Left, Me.ClientSize.Height - 55)
-            AddHandler NewButton.Click, AddressOf HandleButtonClick
-            Me.Controls.Add(NewButton)
-            m_Buttons.Add(NewButton)
+            Dim ResultButton As SellatorButton = NewButton("btn" & ButtonResult.ToString, Left, Me.ClientSize.Height - 55, ButtonWidth, 45)
+            ResultButton.Text = ButtonText(ButtonResult)
+            ResultButton.Tag = ButtonResult
+            AddHandler ResultButton.Click, AddressOf HandleButtonClick
+            m_Buttons.Add(ResultButton)
             Left += ButtonWidth + 10
         Next
     End Sub

@@ -7,9 +7,9 @@ Public Class frmSelectImage
 
     Private Shared ReadOnly CONSTImageExtensions() As String = New String() {".JPG", ".JPEG", ".PNG", ".BMP", ".GIF"}
 
-    Private WithEvents Header As SellatorHeader
+    Private Header As SellatorHeader
     Private WithEvents lstFiles As ListBox
-    Private WithEvents picPreview As PictureBox
+    Private picPreview As PictureBox
     Private WithEvents btnEnter As SellatorButton
     Private WithEvents btnExit As SellatorButton
     Private m_Files As New List(Of String)
@@ -18,9 +18,7 @@ Public Class frmSelectImage
     Public Sub New()
         Me.ClientSize = clsMain.GlobalSize
 
-        Header = New SellatorHeader
-        Header.Location = New Point(5, 5)
-        Header.Size = New Size(Me.ClientSize.Width - 10, 35)
+        Header = NewHeader(5, 35)
 
         lstFiles = New ListBox
         lstFiles.Font = New Font("Arial", 14.0!, FontStyle.Bold)
@@ -33,21 +31,11 @@ Public Class frmSelectImage
         picPreview.Size = New Size(Me.ClientSize.Width - 400, Me.ClientSize.Height - 125)
         picPreview.SizeMode = PictureBoxSizeMode.Zoom
         picPreview.BackColor = Color.White
+        Me.Controls.AddRange(New Control() {lstFiles, picPreview})
 
-        btnEnter = New SellatorButton
-        btnEnter.Name = "btnEnter"
-        btnEnter.ButtonType = SellatorButton.eButtonType.btSmallEmpty
-        btnEnter.Size = New Size(70, 70)
-        btnEnter.Location = New Point(Me.ClientSize.Width - 155, Me.ClientSize.Height - 75)
+        btnEnter = NewButton("btnEnter", Me.ClientSize.Width - 155, Me.ClientSize.Height - 75, 70, 70)
         btnEnter.Enabled = False
-
-        btnExit = New SellatorButton
-        btnExit.Name = "btnExit"
-        btnExit.ButtonType = SellatorButton.eButtonType.btSmallEmpty
-        btnExit.Size = New Size(70, 70)
-        btnExit.Location = New Point(Me.ClientSize.Width - 75, Me.ClientSize.Height - 75)
-
-        Me.Controls.AddRange(New Control() {Header, lstFiles, picPreview, btnEnter, btnExit})
+        btnExit = NewButton("btnExit", Me.ClientSize.Width - 75, Me.ClientSize.Height - 75, 70, 70)
     End Sub
 
     Public Function ShowSelectImageDialog() As String

@@ -34,65 +34,39 @@ Public Class frmZoneDialog
     Public Sub New()
         Me.ClientSize = New Size(480, 360)
 
-        Header = New SellatorHeader
-        Header.Location = New Point(5, 5)
-        Header.Size = New Size(Me.ClientSize.Width - 10, 35)
-        Me.Controls.Add(Header)
+        Header = NewHeader(5, 35)
 
-        labSetPointText = NewLabel("labSetPointText", 10, 55, 130, False)
-        labSetPoint = NewLabel("labSetPoint", 145, 55, 80, True)
-        btnSetPointMinus10 = NewButton("btnSetPointMinus10", "-10", 235, 50)
-        btnSetPointMinus1 = NewButton("btnSetPointMinus1", "-1", 295, 50)
-        btnSetPointAdd1 = NewButton("btnSetPointAdd1", "+1", 355, 50)
-        btnSetPointAdd10 = NewButton("btnSetPointAdd10", "+10", 415, 50)
+        labSetPointText = NewLabel("labSetPointText", 10, 55, 130, 30, 12.0!, ContentAlignment.MiddleLeft, False)
+        labSetPoint = NewLabel("labSetPoint", 145, 55, 80, 30, 12.0!, ContentAlignment.MiddleCenter, True)
+        btnSetPointMinus10 = NewAdjustButton("btnSetPointMinus10", "-10", 235, 50)
+        btnSetPointMinus1 = NewAdjustButton("btnSetPointMinus1", "-1", 295, 50)
+        btnSetPointAdd1 = NewAdjustButton("btnSetPointAdd1", "+1", 355, 50)
+        btnSetPointAdd10 = NewAdjustButton("btnSetPointAdd10", "+10", 415, 50)
 
-        labUpperText = NewLabel("labUpperText", 10, 110, 130, False)
-        labUpper = NewLabel("labUpper", 145, 110, 80, True)
-        btnUpperMinus = NewButton("btnUpperMinus", "-1", 295, 105)
-        btnUpperAdd = NewButton("btnUpperAdd", "+1", 355, 105)
+        labUpperText = NewLabel("labUpperText", 10, 110, 130, 30, 12.0!, ContentAlignment.MiddleLeft, False)
+        labUpper = NewLabel("labUpper", 145, 110, 80, 30, 12.0!, ContentAlignment.MiddleCenter, True)
+        btnUpperMinus = NewAdjustButton("btnUpperMinus", "-1", 295, 105)
+        btnUpperAdd = NewAdjustButton("btnUpperAdd", "+1", 355, 105)
 
-        labLowerText = NewLabel("labLowerText", 10, 165, 130, False)
-        labLower = NewLabel("labLower", 145, 165, 80, True)
-        btnLowerMinus = NewButton("btnLowerMinus", "-1", 295, 160)
-        btnLowerAdd = NewButton("btnLowerAdd", "+1", 355, 160)
+        labLowerText = NewLabel("labLowerText", 10, 165, 130, 30, 12.0!, ContentAlignment.MiddleLeft, False)
+        labLower = NewLabel("labLower", 145, 165, 80, 30, 12.0!, ContentAlignment.MiddleCenter, True)
+        btnLowerMinus = NewAdjustButton("btnLowerMinus", "-1", 295, 160)
+        btnLowerAdd = NewAdjustButton("btnLowerAdd", "+1", 355, 160)
 
         chkActive = NewCheckBox("chkActive", 10, 215)
         chkManual = NewCheckBox("chkManual", 165, 215)
         chkMonitoring = NewCheckBox("chkMonitoring", 320, 215)
 
-        btnEnter = NewButton("btnEnter", "Enter", 320, 290)
+        btnEnter = NewAdjustButton("btnEnter", "Enter", 320, 290)
         btnEnter.Width = 75
-        btnExit = NewButton("btnExit", "Exit", 400, 290)
+        btnExit = NewAdjustButton("btnExit", "Exit", 400, 290)
         btnExit.Width = 75
     End Sub
 
-    Private Function NewLabel(ByVal Name As String, ByVal Left As Integer, ByVal Top As Integer, ByVal Width As Integer, ByVal isValue As Boolean) As SellatorLabel
-        Dim NewLab As New SellatorLabel
-        NewLab.Name = Name
-        NewLab.Location = New Point(Left, Top)
-        NewLab.Size = New Size(Width, 30)
-        NewLab.Font = New Font("Arial", 12.0!, FontStyle.Bold)
-        If isValue Then
-            NewLab.BackColor = Color.White
-            NewLab.ForeColor = Color.Black
-            NewLab.TextAlign = ContentAlignment.MiddleCenter
-        Else
-            NewLab.ForeColor = Color.White
-            NewLab.TextAlign = ContentAlignment.MiddleLeft
-        End If
-        Me.Controls.Add(NewLab)
-        Return NewLab
-    End Function
-
-    Private Function NewButton(ByVal Name As String, ByVal Text As String, ByVal Left As Integer, ByVal Top As Integer) As SellatorButton
-        Dim Button As New SellatorButton
-        Button.ButtonType = SellatorButton.eButtonType.btTimeAdjust
-        Button.Name = Name
+    Private Function NewAdjustButton(ByVal Name As String, ByVal Text As String, ByVal Left As Integer, ByVal Top As Integer) As SellatorButton
+        Dim Button As SellatorButton = NewButton(Name, Left, Top, 55, 42, SellatorButton.eButtonType.btTimeAdjust)
         Button.Text = Text
-        Button.Location = New Point(Left, Top)
-        Button.Size = New Size(55, 42)
         AddHandler Button.Click, AddressOf HandleButtons
-        Me.Controls.Add(Button)
         Return Button
     End Function
 
@@ -115,12 +89,9 @@ Public Class frmZoneDialog
             .Value = m_Zone.TempSetPointDisplay
             .TempMonitoringUpper = m_Zone.TempMonitoringUpperDisplay
             .TempMonitoringLower = m_Zone.TempMonitoringLowerDisplay
-            .ZoneName = m_Zone.Name
             .Activ = m_Zone.isActiv
             .AdjusterMode = m_Zone.isAdjusterModeManual
             .ZoneType = m_Zone.ZoneTyp
-            .GroupKey = m_Zone.GroupKey
-            .MonitoringZoneAlarmAction = m_Zone.MonitoringZoneAlarmAction
             chkActive.Checked = .Activ
             chkManual.Checked = .AdjusterMode
             chkMonitoring.Checked = .ZoneType = eZoneTyp.ztMonitoring
