@@ -12,43 +12,17 @@ Namespace Global.OpenNETCF.Net.Ftp
         Private m_Host As String
         Private m_Credentials As NetworkCredential
         Private m_Directory As String = ""
-        Private m_ConnectionTimeout As Integer = 30000
-        Private m_BufferSize As Integer = 4096
-        Private m_TransferType As Integer = 0
 
         Public Sub New(ByVal Host As String)
             m_Host = Host
         End Sub
 
-        Public Property ConnectionTimeout() As Integer
-            Get
-                Return m_ConnectionTimeout
-            End Get
-            Set(ByVal value As Integer)
-                m_ConnectionTimeout = value
-            End Set
-        End Property
-
-        Public Property BufferSize() As Integer
-            Get
-                Return m_BufferSize
-            End Get
-            Set(ByVal value As Integer)
-                m_BufferSize = value
-            End Set
-        End Property
-
+        Public Property ConnectionTimeout As Integer = 30000
+        Public Property BufferSize As Integer = 4096
         ''' <summary>
         ''' 0 transfers files byte for byte (binary), any other value as text.
         ''' </summary>
-        Public Property TransferType() As Integer
-            Get
-                Return m_TransferType
-            End Get
-            Set(ByVal value As Integer)
-                m_TransferType = value
-            End Set
-        End Property
+        Public Property TransferType As Integer = 0
 
         ''' <summary>
         ''' Logs in by listing the root directory; throws at once when that fails. Connected is
@@ -56,23 +30,19 @@ Namespace Global.OpenNETCF.Net.Ftp
         ''' </summary>
         Public Sub BeginConnect(ByVal User As String, ByVal Password As String)
             m_Credentials = New NetworkCredential(User, Password)
-            m_Directory = ""
             GetFileList(False)
             System.Threading.ThreadPool.QueueUserWorkItem(Sub(state) RaiseEvent Connected())
         End Sub
 
         Public Sub ChangeDirectory(ByVal Dir As String)
-            If Dir.StartsWith("/") Then
-                m_Directory = Dir.Trim("/"c)
-            Else
-                m_Directory = (m_Directory & "/" & Dir).Trim("/"c)
-            End If
+            m_Directory = (m_Directory & "/" & Dir).Trim("/"c)
         End Sub
 
+        ''' <summary>
+        ''' The names in the current directory. The flag (always False here) is not used.
+        ''' </summary>
         Public Function GetFileList(ByVal Detailed As Boolean) As String
-            Dim Method As String = WebRequestMethods.Ftp.ListDirectory
-            If Detailed Then Method = WebRequestMethods.Ftp.ListDirectoryDetails
-            Using Response As FtpWebResponse = CreateRequest("", Method).GetResponse()
+            Using Response As FtpWebResponse = CreateRequest("", WebRequestMethods.Ftp.ListDirectory).GetResponse()
                 Using Reader As New StreamReader(Response.GetResponseStream())
                     Return Reader.ReadToEnd()
                 End Using
@@ -86,7 +56,7 @@ Namespace Global.OpenNETCF.Net.Ftp
         Public Sub SendFile(ByVal Source As Stream, ByVal RemoteName As String)
             Dim Request As FtpWebRequest = CreateRequest(RemoteName, WebRequestMethods.Ftp.UploadFile)
             Using Target As Stream = Request.GetRequestStream()
-                Source.CopyTo(Target, Math.Max(m_BufferSize, 1))
+                Source.CopyTo(Target, Math.Max(BufferSize, 1))
             End Using
             Request.GetResponse().Close()
         End Sub
@@ -104,8 +74,8 @@ Namespace Global.OpenNETCF.Net.Ftp
             Dim Request As FtpWebRequest = WebRequest.Create("ftp://" & m_Host & "/" & Path)
             Request.Method = Method
             Request.Credentials = m_Credentials
-            Request.Timeout = m_ConnectionTimeout
-            Request.UseBinary = (m_TransferType = 0)
+            Request.Timeout = ConnectionTimeout
+            Request.UseBinary = (TransferType = 0)
             Request.KeepAlive = False
             Return Request
         End Function

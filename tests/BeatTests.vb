@@ -21,14 +21,6 @@ Public Class BeatTests
         Return b.Hardware
     End Function
 
-    ' The file the stand-in reads the zones with a broken sensor from.
-    Private Shared ReadOnly Property BreakFile As String
-        Get
-            Return If(Environment.GetEnvironmentVariable("HEATSIM_SENSORBREAK"),
-                Path.Combine(If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/sellator-stubs"), "sensorbreak"))
-        End Get
-    End Property
-
     ' Runs Body with a new mould in which only zone No is active, at SetPoint, zones on and
     ' regulating; zones off and the previous mould come back afterwards.
     Private Shared Sub WithMould(No As Integer, SetPoint As Double, Body As Action(Of Tool, Zone, DeviceZone, Device))
@@ -49,21 +41,13 @@ Public Class BeatTests
             b.SystemState.OperationMode = SellatorBase.eOperationMode.RegulationZonesOff
             frmMain.Beat(hw)
             b.Tools.ActiveTool = previous
-            For Each ext As String In New String() {".FTF", ".bak", ".tmp"}
-                File.Delete(Path.Combine(clsMain.ToolsPath.FullName, "BeatTest" & ext))
-            Next
+            DeleteMouldFiles("BeatTest")
         End Try
     End Sub
 
     ' Beats (twice a second) until Condition holds; False when it did not within Seconds.
     Private Shared Function BeatUntil(hw As Device, Condition As Func(Of Boolean), Seconds As Integer) As Boolean
-        Dim endTime As Date = Now.AddSeconds(Seconds)
-        Do
-            frmMain.Beat(hw)
-            If Condition() Then Return True
-            Thread.Sleep(500)
-        Loop While Now < endTime
-        Return False
+        Return WaitFor(Condition, Seconds, Sub() frmMain.Beat(hw), 500)
     End Function
 
     <Fact>
@@ -95,12 +79,12 @@ Public Class BeatTests
                              t.TempLowerLevel = 20
                              t.HeatCurrentAlarmBand = 100
                              Assert.True(BeatUntil(hw, Function() dz.TempActual > 0 AndAlso Not frmMain.SetAlarmOutputs(hw), 20))
-                             File.WriteAllText(BreakFile, "3")
+                             File.WriteAllText(SensorBreakFile, "3")
                              Try
                                  Assert.True(BeatUntil(hw, Function() zn.SensorState = SellatorBase.eSensorState.seSensorBreak, 20))
                                  Assert.True(frmMain.SetAlarmOutputs(hw))
                              Finally
-                                 File.Delete(BreakFile)
+                                 File.Delete(SensorBreakFile)
                              End Try
                          End Sub)
     End Sub

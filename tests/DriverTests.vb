@@ -17,19 +17,13 @@ Public Class DriverTests
     End Sub
 
     Private Shared Function Beat(drv As DRV_TR16, Condition As Func(Of Boolean), Seconds As Integer) As Boolean
-        Dim Until As Date = Now.AddSeconds(Seconds)
-        Do While Now < Until
-            drv.SystemBeat(True)
-            If Condition() Then Return True
-            Thread.Sleep(100)
-        Loop
-        Return Condition()
+        Return WaitFor(Condition, Seconds, Sub() drv.SystemBeat(True), 100)
     End Function
 
     <Fact>
     Public Sub ZonesHeatTowardTheirSetpointOnceSwitchedOn()
         RequireStandIns()
-        Dim breakFile As String = Path.Combine(If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/sellator-stubs"), "sensorbreak")
+        Dim breakFile As String = SensorBreakFile
         If File.Exists(breakFile) Then File.Delete(breakFile)
 
         Dim drv As New DRV_TR16("")

@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Threading
 Imports System.Threading.Tasks
 
 ''' <summary>
@@ -72,15 +71,6 @@ Public Class PairingTests
     ' A CAN frame message: func 0 (master to slave) or 1 (slave to master), id little-endian, 8 data bytes.
     Private Shared Function Frame(Func As Byte, Id As UInteger) As Byte()
         Return New Byte() {Func}.Concat(BitConverter.GetBytes(Id)).Concat(Data).ToArray
-    End Function
-
-    Private Shared Function WaitFor(Condition As Func(Of Boolean), Seconds As Integer) As Boolean
-        Dim Until As Date = Now.AddSeconds(Seconds)
-        Do Until Now > Until
-            If Condition() Then Return True
-            Thread.Sleep(20)
-        Loop
-        Return False
     End Function
 
     ' Frames from the slave as the driver reads them: Remote, id as a master node.

@@ -2,7 +2,6 @@ Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Threading
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -30,107 +29,85 @@ Public Class SideControllerTests
     End Function
 
     Private Shared Function WaitFor(Condition As Func(Of Boolean), Seconds As Integer) As Boolean
-        Dim Until As Date = Now.AddSeconds(Seconds)
-        Do While Now < Until
-            Application.DoEvents()
-            If Condition() Then Return True
-            Thread.Sleep(20)
-        Loop
-        Return Condition()
+        Return TestApp.WaitFor(Condition, Seconds, AddressOf Application.DoEvents)
     End Function
 
-    ' Runs Body with a new mould with Count NVS channels as the active one; the previous mould comes
-    ' back afterwards.
-    Private Shared Sub WithNVSMould(Count As Integer, Body As Action(Of Tool))
+    ' Runs Body with a new mould with Count NVS channels as the active one and an NVSController
+    ' connecting to the board stand-in (Extra: input bits it adds to every ping). Afterwards the
+    ' controller and the board stop and the previous mould comes back.
+    Private Shared Sub WithNVSBoard(Count As Integer, Extra As String, Body As Action(Of Tool, NVSController, Process))
         Dim b As SellatorBase = InterfaceTestHost.Base()
         Dim previous As Tool = b.Tools.ActiveTool
         Dim t As New Tool("NVSTest")
+        Dim Port As Integer = FreePort()
+        Dim Board As Process = StartStandIn("NvsBoard", Port, Extra)
+        Dim Nvs As New NVSController("127.0.0.1", 0, clsMain.CONSTMaxNVSChannels, Path.GetTempPath(), False)
         Try
             t.SetNewNVSChannelCount(Count)
             b.Tools.ActiveTool = t
-            Body(t)
-        Finally
-            b.Tools.ActiveTool = previous
-            For Each ext As String In New String() {".FTF", ".bak", ".tmp"}
-                File.Delete(Path.Combine(clsMain.ToolsPath.FullName, "NVSTest" & ext))
-            Next
-        End Try
-    End Sub
-
-    Private Shared Function NewNVSController() As NVSController
-        Return New NVSController("127.0.0.1", 0, clsMain.CONSTMaxNVSChannels, Path.GetTempPath(), False)
-    End Function
-
-    <Fact>
-    Public Sub NVSBoardGetsTheMouldsConfigurationAndReportsReady()
-        WithNVSMould(3, Sub(Mould) NVSBoardGetsTheMouldsConfiguration(Mould))
-    End Sub
-
-    Private Shared Sub NVSBoardGetsTheMouldsConfiguration(Mould As Tool)
-        ' channel 2 opens 0.5 s into the cycle and closes at 3 s
-        Mould.NVSChannels(1).SetOpenValue(1, 0.5D)
-        Mould.NVSChannels(1).SetCloseValue(1, 3D)
-        Dim Port As Integer = FreePort()
-        Dim Board As Process = StartStandIn("NvsBoard", Port)
-        Dim Nvs As NVSController = NewNVSController()
-        Try
             Nvs.StartServer("127.0.0.1", Port)
-            Nvs.SendConfig(NVSController.eControlType.Time_WithoutEndContacts)
-
-            Assert.True(WaitFor(Function() Nvs.isConnected AndAlso Nvs.ChannelCount >= Mould.NVSChannels.Count, 10))
-            Assert.True(WaitFor(Function() Not Nvs.ConfigPending AndAlso Nvs.NVSCurrentStatus.currentState = NVSController.eNVSState.Ready, 15))
-            ' the board runs its cycle with the downloaded steps: channel 2 opens, channel 1 stays shut
-            Assert.True(WaitFor(Function() Nvs.NVSCurrentStatus.Channel(1).isOpen, 15))
-            Assert.False(Nvs.NVSCurrentStatus.Channel(0).isOpen)
-            Assert.True(WaitFor(Function() Not Nvs.NVSCurrentStatus.Channel(1).isOpen, 15))
+            Body(t, Nvs, Board)
         Finally
             Nvs.StopServer()
             Nvs.ShutDown()
-            Board.Kill()
+            If Not Board.HasExited Then Board.Kill()
+            b.Tools.ActiveTool = previous
+            DeleteMouldFiles("NVSTest")
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub NVSBoardGetsTheMouldsConfigurationAndReportsReady()
+        WithNVSBoard(3, "", Sub(Mould, Nvs, Board)
+                                ' channel 2 opens 0.5 s into the cycle and closes at 3 s
+                                Mould.NVSChannels(1).SetOpenValue(1, 0.5D)
+                                Mould.NVSChannels(1).SetCloseValue(1, 3D)
+                                Nvs.SendConfig(NVSController.eControlType.Time_WithoutEndContacts)
+
+                                Assert.True(WaitFor(Function() Nvs.isConnected AndAlso Nvs.ChannelCount >= Mould.NVSChannels.Count, 10))
+                                Assert.True(WaitFor(Function() Not Nvs.ConfigPending AndAlso Nvs.NVSCurrentStatus.currentState = NVSController.eNVSState.Ready, 15))
+                                ' the board runs its cycle with the downloaded steps: channel 2 opens, channel 1 stays shut
+                                Assert.True(WaitFor(Function() Nvs.NVSCurrentStatus.Channel(1).isOpen, 15))
+                                Assert.False(Nvs.NVSCurrentStatus.Channel(0).isOpen)
+                                Assert.True(WaitFor(Function() Not Nvs.NVSCurrentStatus.Channel(1).isOpen, 15))
+                            End Sub)
     End Sub
 
     <Fact>
     Public Sub NVSReadyBoardWithInputsSetStaysReady()
-        WithNVSMould(1, Sub(Mould) NVSReadyBoardWithInputs())
-    End Sub
-
-    Private Shared Sub NVSReadyBoardWithInputs()
-        Dim Port As Integer = FreePort()
         ' input bit 0 (emergency stop) on; the board adds bit 3 (machine clearance) while running
-        Dim Board As Process = StartStandIn("NvsBoard", Port, "1")
-        Dim Nvs As NVSController = NewNVSController()
-        Try
-            Nvs.StartServer("127.0.0.1", Port)
-            Nvs.SendConfig(NVSController.eControlType.Time_WithoutEndContacts)
+        WithNVSBoard(1, "1", Sub(Mould, Nvs, Board)
+                                 Nvs.SendConfig(NVSController.eControlType.Time_WithoutEndContacts)
 
-            Assert.True(WaitFor(Function() Nvs.isCycleStarted AndAlso Nvs.NVSCurrentStatus.machineClearence, 25))
-            Assert.Equal(NVSController.eNVSState.Ready, Nvs.NVSCurrentStatus.currentState)
-            Assert.True(Nvs.NVSCurrentStatus.DIs(3))
-        Finally
-            Nvs.StopServer()
-            Nvs.ShutDown()
-            Board.Kill()
-        End Try
+                                 Assert.True(WaitFor(Function() Nvs.isCycleStarted AndAlso Nvs.NVSCurrentStatus.machineClearence, 25))
+                                 Assert.Equal(NVSController.eNVSState.Ready, Nvs.NVSCurrentStatus.currentState)
+                                 Assert.True(Nvs.NVSCurrentStatus.DIs(3))
+                             End Sub)
     End Sub
 
     <Fact>
     Public Sub NVSBoardStoppedIsDisconnected()
-        WithNVSMould(1, Sub(Mould) NVSBoardStopped())
+        WithNVSBoard(1, "", Sub(Mould, Nvs, Board)
+                                Assert.True(WaitFor(Function() Nvs.isConnected, 10))
+                                Board.Kill()
+                                Assert.True(WaitFor(Function() Not Nvs.isConnected, 15))
+                            End Sub)
     End Sub
 
-    Private Shared Sub NVSBoardStopped()
+    ' Runs Body with a DMSCtrl for Data connected to the box stand-in; afterwards the controller and
+    ' the box stop.
+    Private Shared Sub WithDMSBox(Data As DMSData, Body As Action(Of DMSCtrl, Process))
         Dim Port As Integer = FreePort()
-        Dim Board As Process = StartStandIn("NvsBoard", Port)
-        Dim Nvs As NVSController = NewNVSController()
+        Dim Box As Process = StartStandIn("DmsBox", Port)
+        Dim Dms As New DMSCtrl
         Try
-            Nvs.StartServer("127.0.0.1", Port)
-            Assert.True(WaitFor(Function() Nvs.isConnected, 10))
-            Board.Kill()
-            Assert.True(WaitFor(Function() Not Nvs.isConnected, 15))
+            Dms.m_DmsData = Data
+            Dms.StartServer("127.0.0.1", Port)
+            Assert.True(WaitFor(Function() Dms.isConnected, 10))
+            Body(Dms, Box)
         Finally
-            Nvs.StopServer()
-            Nvs.ShutDown()
+            Dms.StopServer()
+            If Not Box.HasExited Then Box.Kill()
         End Try
     End Sub
 
@@ -141,50 +118,33 @@ Public Class SideControllerTests
         Data.CycleTime = 1
         Data.MaximumBadCountReferenceCount = 20
         Data.MaximumBadCountPercentage = 5 ' more than one bad channel-cycle in 20
-        Dim Port As Integer = FreePort()
-        Dim Box As Process = StartStandIn("DmsBox", Port)
-        Dim Dms As New DMSCtrl
-        Try
-            Dms.m_DmsData = Data
-            Dms.StartServer("127.0.0.1", Port)
-            Assert.True(WaitFor(Function() Dms.isConnected, 10))
-            Dms.ChangedRunMode(True, False)
+        WithDMSBox(Data, Sub(Dms, Box)
+                             Dms.ChangedRunMode(True, False)
 
-            ' a whole good cycle becomes the reference of both channels
-            Dim Reference As List(Of Decimal) = Nothing
-            Assert.True(WaitFor(Function()
-                                    Reference = Data.Channels(0).HistoryValuesCopy(0)
-                                    Return Reference.Count >= 45 AndAlso Reference.Max() >= 210
-                                End Function, 15))
-            Data.Channels(0).SetReferenceValues(Reference)
-            Data.Channels(1).SetReferenceValues(Data.Channels(1).HistoryValuesCopy(0))
-            Assert.False(Data.AlarmConditionGoodBad)
+                             ' a whole good cycle becomes the reference of both channels
+                             Dim Reference As List(Of Decimal) = Nothing
+                             Assert.True(WaitFor(Function()
+                                                     Reference = Data.Channels(0).HistoryValuesCopy(0)
+                                                     Return Reference.Count >= 45 AndAlso Reference.Max() >= 210
+                                                 End Function, 15))
+                             Data.Channels(0).SetReferenceValues(Reference)
+                             Data.Channels(1).SetReferenceValues(Data.Channels(1).HistoryValuesCopy(0))
+                             Assert.False(Data.AlarmConditionGoodBad)
 
-            Assert.True(WaitFor(Function() Data.BadCurve, 15))
-            Assert.False(Data.RecentBadCurve(2))
-            Assert.True(WaitFor(Function() Data.AlarmConditionGoodBad, 20))
-        Finally
-            Dms.StopServer()
-            Box.Kill()
-        End Try
+                             Assert.True(WaitFor(Function() Data.BadCurve, 15))
+                             Assert.False(Data.RecentBadCurve(2))
+                             Assert.True(WaitFor(Function() Data.AlarmConditionGoodBad, 20))
+                         End Sub)
     End Sub
 
     <Fact>
     Public Sub DMSBoxStoppedIsDisconnected()
         Dim Data As New DMSData
         Data.ChannelCount = 1
-        Dim Port As Integer = FreePort()
-        Dim Box As Process = StartStandIn("DmsBox", Port)
-        Dim Dms As New DMSCtrl
-        Try
-            Dms.m_DmsData = Data
-            Dms.StartServer("127.0.0.1", Port)
-            Assert.True(WaitFor(Function() Dms.isConnected, 10))
-            Box.Kill()
-            Assert.True(WaitFor(Function() Not Dms.isConnected, 15))
-        Finally
-            Dms.StopServer()
-        End Try
+        WithDMSBox(Data, Sub(Dms, Box)
+                             Box.Kill()
+                             Assert.True(WaitFor(Function() Not Dms.isConnected, 15))
+                         End Sub)
     End Sub
 
 End Class

@@ -55,6 +55,39 @@ Public Module TestApp
         End Using
     End Function
 
+    ''' <summary>
+    ''' Checks Condition every Pause ms until it holds or Seconds have passed, running Round first each
+    ''' time (a beat, or Application.DoEvents for Windows Forms timers). False when it never held.
+    ''' </summary>
+    Public Function WaitFor(ByVal Condition As Func(Of Boolean), ByVal Seconds As Integer, Optional ByVal Round As Action = Nothing, Optional ByVal Pause As Integer = 20) As Boolean
+        Dim Until As Date = Now.AddSeconds(Seconds)
+        Do While Now < Until
+            If Round IsNot Nothing Then Round()
+            If Condition() Then Return True
+            System.Threading.Thread.Sleep(Pause)
+        Loop
+        Return Condition()
+    End Function
+
+    ''' <summary>
+    ''' Deletes a test mould's file and the .bak/.tmp files saving it leaves in the tools folder.
+    ''' </summary>
+    Public Sub DeleteMouldFiles(ByVal Name As String)
+        For Each ext As String In New String() {".FTF", ".bak", ".tmp"}
+            File.Delete(Path.Combine(clsMain.ToolsPath.FullName, Name & ext))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The file the heating module stand-in reads the zones with a broken sensor from.
+    ''' </summary>
+    Public ReadOnly Property SensorBreakFile As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("HEATSIM_SENSORBREAK"),
+                Path.Combine(If(Environment.GetEnvironmentVariable("STUB_STATE"), "/tmp/sellator-stubs"), "sensorbreak"))
+        End Get
+    End Property
+
     Private Sub CopyTree(ByVal source As DirectoryInfo, ByVal target As String)
         Directory.CreateDirectory(target)
         For Each f As FileInfo In source.GetFiles()

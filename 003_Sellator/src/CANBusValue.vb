@@ -60,7 +60,6 @@ Public Class CANBusValue
     Private m_Value As Double
     Private m_VersionsString As String = ""
     Private m_ValueRequestState As eValueRequestState = eValueRequestState.Void
-    Private m_IgnoreWriteTOCANBus As Boolean = False
 
     ''' <summary>
     ''' When the last request went out without an answer yet; Nothing when none is pending.
@@ -123,7 +122,7 @@ Public Class CANBusValue
     ''' <summary>
     ''' Controller values use sub-index 0; a zone's values its 1-based position in its controller.
     ''' </summary>
-    Public ReadOnly Property SubIndex As Integer
+    Private ReadOnly Property SubIndex As Integer
         Get
             If m_ZoneNo = 0 Then Return 0
             Return ((m_ZoneNo - 1) Mod Device.ZonesPerController) + 1
@@ -139,14 +138,10 @@ Public Class CANBusValue
         End Set
     End Property
 
-    Public Property IgnoreWriteTOCANBus As Boolean
-        Get
-            Return m_IgnoreWriteTOCANBus
-        End Get
-        Set(value As Boolean)
-            m_IgnoreWriteTOCANBus = value
-        End Set
-    End Property
+    ''' <summary>
+    ''' Nothing in the program sets it: always False.
+    ''' </summary>
+    Public ReadOnly Property IgnoreWriteTOCANBus As Boolean
 
     ''' <summary>
     ''' Whole seconds since the pending request was sent; 0 when nothing is pending.
