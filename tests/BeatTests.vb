@@ -1,5 +1,8 @@
+Imports System.Drawing
 Imports System.IO
+Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Forms
 
 ' The beat's join between the mould's zones and the heating module's zones, through frmMain's own
 ' Shared beat code and the stand-in heating module: stubs/bin first on PATH (its candump runs the
@@ -83,9 +86,57 @@ Public Class BeatTests
                              Try
                                  Assert.True(BeatUntil(hw, Function() zn.SensorState = SellatorBase.eSensorState.seSensorBreak, 20))
                                  Assert.True(frmMain.SetAlarmOutputs(hw))
+                                 Assert.True(BoxShowsText(t, "m_ConstFB"), "FB")
                              Finally
                                  File.Delete(SensorBreakFile)
                              End Try
+                             zn.CANUpdateTempActualValue(-5, clsMain.MaxSensortTemp)
+                             Assert.Equal(SellatorBase.eSensorState.seReverseConnect, zn.SensorState)
+                             Assert.True(BoxShowsText(t, "m_ConstPOL"), "POL")
+                         End Sub)
+    End Sub
+
+    ' True when the zone box of the mould draws the language text kept in Field: changing the text
+    ' changes the picture.
+    Private Shared Function BoxShowsText(t As Tool, Field As String) As Boolean
+        Dim box As New SellatorBox With {.Size = New Size(400, 200)}
+        box.SetTool(t, SellatorBox.eBoxType.bt8)
+        Dim Text As FieldInfo = GetType(Language).GetField(Field, BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim Before As Byte() = Picture(box)
+        Text.SetValue(clsMain.Base.Language, "XXXX")
+        Try
+            Return Not Picture(box).SequenceEqual(Before)
+        Finally
+            Text.SetValue(clsMain.Base.Language, "")
+        End Try
+    End Function
+
+    Private Shared Function Picture(box As SellatorBox) As Byte()
+        Using bmp As New Bitmap(box.Width, box.Height), g As Graphics = Graphics.FromImage(bmp), ms As New MemoryStream
+            box.MyPaint(New PaintEventArgs(g, box.ClientRectangle))
+            bmp.Save(ms, Imaging.ImageFormat.Png)
+            Return ms.ToArray
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ZoneDialogSwitchesAZoneToManualAtItsRateLevel()
+        WithMould(4, 25, Sub(t, zn, dz, hw)
+                             Dim Frm As New frmZoneDialog
+                             AddHandler Frm.Shown, Sub()
+                                                       CType(Frm.Controls.Find("chkManual", True)(0), CheckBox).Checked = True
+                                                       For Each Name As String In {"btnSetPointAdd10", "btnSetPointAdd10", "btnSetPointAdd10", "btnEnter"}
+                                                           CType(Frm.Controls.Find(Name, True)(0), Button).PerformClick()
+                                                       Next
+                                                   End Sub
+                             Assert.Equal(DialogResult.OK, Frm.ShowZoneDialog(zn))
+                             Assert.Equal(30, zn.RateLevelManual)
+                             Assert.Equal(25.0, zn.TempSetPoint)
+                             Assert.True(BoxShowsText(t, "m_ConstSTL"), "STL")
+                             frmMain.Beat(hw)
+                             Assert.Equal(DeviceZone.eOperationMode.AdaptionAfterCommissioning, dz.OperationMode)
+                             Assert.Equal(30.0, dz.Values.GetPublicValue(CANBusValue.eValueType.HeatingOutput).Value(False))
+                             Assert.True(BeatUntil(hw, Function() dz.TempActual > 40, 30))
                          End Sub)
     End Sub
 

@@ -21,8 +21,9 @@ Friend Module InterfaceTestHost
         End If
         Directory.CreateDirectory(Path.Combine(AppDir, "System"))
         Directory.CreateDirectory(Path.Combine(AppDir, "Tools"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System", "LanguageTexts.txt"), Path.Combine(AppDir, "System", "LanguageTexts.txt"), True)
         File.WriteAllText(Path.Combine(AppDir, "System", "FitronTP.ini"),
-            "<?xml version=""1.0""?><fitronTP><SystemSettings DeviceZoneCount=""4"" LastToolFileName=""TestMould.FTF"" " &
+            "<?xml version=""1.0""?><fitronTP><SystemSettings DeviceZoneCount=""4"" Language=""2"" LastToolFileName=""TestMould.FTF"" " &
             "ProtocolSerial=""0"" ProtocolEthernet=""1"" ProtocolSettingsEthernet=""" & FanucPort & """ TempUnit=""0"" /></fitronTP>")
         File.WriteAllText(Path.Combine(AppDir, "Tools", "TestMould.FTF"), MouldXml("TestMould", "", 200, -5))
         Environment.SetEnvironmentVariable("SELLATOR_OPCUA_PORT", OPCUAPort.ToString)

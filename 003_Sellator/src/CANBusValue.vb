@@ -223,6 +223,8 @@ Public Class CANBusValue
     End Sub
 
     Public Sub ConfirmWrite()
+        ' A value written again before this answer came stays to be sent.
+        If m_ValueRequestState = eValueRequestState.Write_DataAvailible Then Return
         m_TransmitTime = Nothing
         m_ValueRequestState = eValueRequestState.Read_HasValue
     End Sub

@@ -143,7 +143,6 @@ Public Class SellatorBase
         seNoError
         seSensorBreak
         seReverseConnect
-        Fbh
     End Enum
 
     Public Enum eTempTendecy

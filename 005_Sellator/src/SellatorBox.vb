@@ -325,7 +325,7 @@ Public Class SellatorBox
                     [Graphics].DrawString(CurrentZone.TempActualValueDisplay.ToString("##0"), CurrentFont, ValueTextBrush, X, Y, StringFormat)
                 End If
             Else
-                If CurrentZone.SensorState = SellatorBase.eSensorState.Fbh Then
+                If CurrentZone.SensorState = SellatorBase.eSensorState.seSensorBreak Then
                     [Graphics].DrawString(clsMain.Base.Language.GetSensor_FB, CurrentFont, ValueTextBrush, X, Y, StringFormat)
                 Else
                     [Graphics].DrawString(clsMain.Base.Language.GetSensor_POL, CurrentFont, ValueTextBrush, X, Y, StringFormat)
@@ -454,7 +454,7 @@ Public Class SellatorBox
                     [Graphics].DrawString(CurrentZone.TempActualValueDisplay.ToString("##0"), m_FontTemplate, ValueTextBrush, X, Y, StringFormat)
                 End If
             Else
-                If CurrentZone.SensorState = SellatorBase.eSensorState.Fbh Then
+                If CurrentZone.SensorState = SellatorBase.eSensorState.seSensorBreak Then
                     [Graphics].DrawString(clsMain.Base.Language.GetSensor_FB, m_FontTemplate, ValueTextBrush, X, Y, StringFormat)
                 Else
                     [Graphics].DrawString(clsMain.Base.Language.GetSensor_POL, m_FontTemplate, ValueTextBrush, X, Y, StringFormat)

@@ -1,7 +1,8 @@
 ''' <summary>
-''' Shows and changes one zone: set point, the two monitoring limits, active, manual mode and the
-''' zone type. All changes go to the zone's ZoneDialogTemp; Enter takes them over into the zone,
-''' Exit drops them. Temperatures are shown and stepped in the display unit.
+''' Shows and changes one zone: set point (in manual mode the manual rate level in %), the two
+''' monitoring limits, active, manual mode and the zone type. All changes go to the zone's
+''' ZoneDialogTemp; Enter takes them over into the zone, Exit drops them. Temperatures are shown
+''' and stepped in the display unit.
 ''' </summary>
 Public Class frmZoneDialog
     Inherits SellatorForm
@@ -86,7 +87,7 @@ Public Class frmZoneDialog
         m_Zone.ResetDialogTempValues()
         m_isLoading = True
         With m_Zone.DialogTempValues
-            .Value = m_Zone.TempSetPointDisplay
+            .Value = ZoneValue(m_Zone.isAdjusterModeManual)
             .TempMonitoringUpper = m_Zone.TempMonitoringUpperDisplay
             .TempMonitoringLower = m_Zone.TempMonitoringLowerDisplay
             .Activ = m_Zone.isActiv
@@ -100,7 +101,6 @@ Public Class frmZoneDialog
 
         Header.Text = m_Zone.Caption
         Header.GroupText = GetText("Dict_Zone", "Zone") & " " & m_Zone.DisplayNo.ToString
-        labSetPointText.Text = GetText("labSetPoint", "Set point")
         labUpperText.Text = GetText("labMonitoringUpper", "Upper limit")
         labLowerText.Text = GetText("labMonitoringLower", "Lower limit")
         chkActive.Text = GetText("chkZoneActive", "Active")
@@ -118,6 +118,7 @@ Public Class frmZoneDialog
 
     Private Sub ShowValues()
         With m_Zone.DialogTempValues
+            labSetPointText.Text = If(.AdjusterMode, GetText("labRateLevelManual", "Rate level %"), GetText("labSetPoint", "Set point"))
             labSetPoint.Text = .Value.ToString("0.#")
             labUpper.Text = .TempMonitoringUpper.ToString("0.#")
             labLower.Text = .TempMonitoringLower.ToString("0.#")
@@ -129,7 +130,11 @@ Public Class frmZoneDialog
     ''' </summary>
     Private Sub TakeOverChanges()
         With m_Zone.DialogTempValues
-            If .Value <> .UnChangedValue Then m_Zone.TempSetPoint = clsMain.Base.GetSystemTemp(.Value)
+            If .AdjusterMode Then
+                If .Value <> m_Zone.RateLevelManual Then m_Zone.RateLevelManual = CInt(.Value)
+            ElseIf .Value <> m_Zone.TempSetPointDisplay Then
+                m_Zone.TempSetPoint = clsMain.Base.GetSystemTemp(.Value)
+            End If
             If .TempMonitoringUpper <> m_Zone.TempMonitoringUpperDisplay Then m_Zone.TempMonitoringUpper = clsMain.Base.GetSystemTempDiffOnly(.TempMonitoringUpper)
             If .TempMonitoringLower <> m_Zone.TempMonitoringLowerDisplay Then m_Zone.TempMonitoringLower = clsMain.Base.GetSystemTempDiffOnly(.TempMonitoringLower)
             If .Activ <> m_Zone.isActiv Then m_Zone.isActiv = .Activ
@@ -139,11 +144,19 @@ Public Class frmZoneDialog
     End Sub
 
     ''' <summary>
-    ''' The set point stays between 0 and the sensor's maximum (when the hardware tells it); the
-    ''' limits do not go below 0.
+    ''' In manual mode the value row is the manual rate level in %, otherwise the set point.
+    ''' </summary>
+    Private Function ZoneValue(ByVal Manual As Boolean) As Double
+        Return If(Manual, m_Zone.RateLevelManual, m_Zone.TempSetPointDisplay)
+    End Function
+
+    ''' <summary>
+    ''' The set point stays between 0 and the sensor's maximum (when the hardware tells it), the
+    ''' rate level between 0 and 100 %; the limits do not go below 0.
     ''' </summary>
     Private Function LimitSetPoint(ByVal Value As Double) As Double
         If Value < 0 Then Value = 0
+        If m_Zone.DialogTempValues.AdjusterMode Then Return Math.Min(Value, 100)
         Try
             If Value > clsMain.MaxSensortTempDisplay Then Value = clsMain.MaxSensortTempDisplay
         Catch ex As Exception
@@ -179,8 +192,10 @@ Public Class frmZoneDialog
         If m_isLoading Or m_Zone Is Nothing Then Exit Sub
         With m_Zone.DialogTempValues
             .Activ = chkActive.Checked
+            If .AdjusterMode <> chkManual.Checked Then .Value = ZoneValue(chkManual.Checked)
             .AdjusterMode = chkManual.Checked
             .ZoneType = If(chkMonitoring.Checked, eZoneTyp.ztMonitoring, eZoneTyp.ztRegulation)
         End With
+        ShowValues()
     End Sub
 End Class
