@@ -151,6 +151,44 @@ Public Class CoreTests
         Assert.Equal(0, b.Tools.ImportV1Tools())
     End Sub
 
+    ' The device init "SN123 12" through the program's own start (tests/StartDriver answers the message boxes and
+    ' closes the main window), with its own heating module stand-in and the side controllers at 127.0.0.1.
+    <Fact>
+    Public Sub DeviceInit_ImportsV1Moulds_NewZonesGetTheirPhases_ProcessEndsWithItsWindow()
+        Dim app = NewAppFolder()
+        For Each f In {"Sellator.exe", "StartDriver.exe"}
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f), Path.Combine(app.FullName, f))
+        Next
+        Dim factory = File.ReadAllText(Path.Combine(app.FullName, "System", "MasterClear", "FitronTP.ini"))
+        File.WriteAllText(Path.Combine(app.FullName, "System", "FitronTP.ini"),
+            Text.RegularExpressions.Regex.Replace(factory, "172\.25\.254\.\d+", "127.0.0.1"), Text.Encoding.Unicode)
+        Dim v1 = Directory.CreateDirectory(Path.Combine(app.FullName, "V1_Tools"))
+        For Each m In {"ANNA", "BERT"}
+            File.WriteAllText(Path.Combine(v1.FullName, m & ".XML"), "<Werkzeugdaten><Werkzeug>" & m &
+                "</Werkzeug><AktiveZonenAnzahl>" & If(m = "ANNA", 4, 6) & "</AktiveZonenAnzahl>" &
+                "<Zone Nr=""1""><SollTemperatur>220</SollTemperatur></Zone></Werkzeugdaten>")
+        Next
+        Dim psi As New ProcessStartInfo("mono", "StartDriver.exe SN123 12") With {
+            .WorkingDirectory = app.FullName, .UseShellExecute = False, .RedirectStandardOutput = True}
+        psi.EnvironmentVariables("STUB_STATE") = Directory.CreateDirectory(Path.Combine(app.FullName, "stubstate")).FullName
+        Using p = Process.Start(psi)
+            Dim output = p.StandardOutput.ReadToEndAsync()
+            Dim ended = p.WaitForExit(60000)
+            If Not ended Then p.Kill()
+            output.Wait(5000)
+            Assert.True(ended, "still running after its main window: " & output.Result)
+            Assert.Contains("MSG 2 moulds imported!", output.Result)
+            Assert.Contains("ZONES 12", output.Result)
+            Assert.Matches("PHASES (\d,){8}2,0,1,2\s", output.Result)
+        End Using
+        For Each m In {"ANNA", "BERT"}
+            Dim ftf = File.ReadAllText(Path.Combine(app.FullName, "Tools", m & ".FTF"))
+            Assert.Equal(If(m = "ANNA", 4, 6), Text.RegularExpressions.Regex.Matches(ftf, "<Zone ").Count)
+            Assert.True(File.Exists(Path.Combine(v1.FullName, m & ".DONE")))
+        Next
+        Assert.Contains("SN=SN123", File.ReadAllText(Path.Combine(app.FullName, "V1Update.txt")))
+    End Sub
+
     ' ---------- users ----------
 
     <Fact>

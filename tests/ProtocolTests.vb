@@ -28,6 +28,7 @@ Friend Module InterfaceTestHost
         File.WriteAllText(Path.Combine(AppDir, "Tools", "TestMould.FTF"), MouldXml("TestMould", "", 200, -5))
         Environment.SetEnvironmentVariable("SELLATOR_OPCUA_PORT", OPCUAPort.ToString)
         m_Base = New SellatorBase(New DirectoryInfo(AppDir), SellatorBase.ePlattformType.LinuxEmbedded)
+        m_Base.UdpDiscovery.stopRunning()
         ' the heating device as the program holds it (never Init: no CAN bus); saving a mould reads it
         Assert.NotNull(m_Base.Tools.ActiveTool)
         m_Base.Hardware = New DRV_TR16("")

@@ -30,6 +30,8 @@ Public Module TestApp
             Throw New InvalidOperationException("Run the tests through stubs/test.sh: SellatorBase runs /sbin/ip")
         End If
         Dim b As New SellatorBase(app, SellatorBase.ePlattformType.LinuxEmbedded, False)
+        ' stopped as the program stops it when it ends, so no start leaves its discovery thread running
+        b.UdpDiscovery.stopRunning()
         clsPlattformDependent.Hardware = New DRV_TR16("", 0)
         b.Hardware = clsPlattformDependent.Hardware
         Return b

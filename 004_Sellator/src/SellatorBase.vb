@@ -590,6 +590,13 @@ Public Class SellatorBase
         End If
     End Sub
 
+    ''' <summary>
+    ''' Builds the zone connectors for the device's zone count again, after a device init changed it.
+    ''' </summary>
+    Public Sub InitZoneConnectors()
+        m_ZoneConnectors = New ZoneConnectors(m_SystemSettings.DeviceZoneCount)
+    End Sub
+
     Private Function CheckForSameSubnet(ipAdd As String) As Boolean
         Try
 

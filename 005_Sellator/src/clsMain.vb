@@ -340,6 +340,10 @@ Partial Public Class clsMain
         '6.6.2020 Neue init funktion die Sn und config Daten geliefert bekommt
         If Args.Count = 2 Then
             Base.SystemSettings.InitDevice(CInt(Args(1)), CStr(Args(0)))
+            ' The connectors and the hardware follow the new zone count; the mould import below
+            ' loads and saves moulds, which needs the hardware.
+            Base.InitZoneConnectors()
+            frmMain.StartHardware()
 
             Dim f_init As New FileInfo(Path.Combine(di.FullName, "InitDone.txt"))
             Dim sw As StreamWriter
@@ -410,6 +414,8 @@ Partial Public Class clsMain
         frmMainRef = New frmMain()
         ' ShowDialog blocks until the main form closes, and then Main returns.
         frmMainRef.ShowDialog()
+        ' The discovery thread is a foreground thread: the process ends once it has stopped.
+        Base.UdpDiscovery.stopRunning()
 
     End Sub
 

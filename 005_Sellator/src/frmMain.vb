@@ -74,9 +74,7 @@ Public Class frmMain
     End Function
 
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
-        If Not clsPlattformDependent.InitHardware(Base.SystemSettings.DeviceZoneCount) Then
-            clsMain.ShowMessagebox(Base.Language.GetText("msgHardwareInitFailed", "The heating modules could not be started."), Base.Language.GetText("msgWarning", "Warning"))
-        End If
+        StartHardware()
         StartInterfaces()
 
         AddHandler Base.OPCUAAction, AddressOf OnOPCUAAction
@@ -85,6 +83,17 @@ Public Class frmMain
         OnActivToolChanged(Base.Tools.ActiveTool)
         btnService.Visible = Base.AdvancedSettings.ExtraDebugButtons
         m_BeatTimer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Makes the heating hardware once: at a device init before the moulds are imported, else when
+    ''' the main window loads.
+    ''' </summary>
+    Friend Shared Sub StartHardware()
+        If clsPlattformDependent.Hardware IsNot Nothing Then Return
+        If Not clsPlattformDependent.InitHardware(Base.SystemSettings.DeviceZoneCount) Then
+            clsMain.ShowMessagebox(Base.Language.GetText("msgHardwareInitFailed", "The heating modules could not be started."), Base.Language.GetText("msgWarning", "Warning"))
+        End If
     End Sub
 
     ''' <summary>
