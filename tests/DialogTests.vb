@@ -72,6 +72,22 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub StartTimerShowsTheTextsOfTheLanguage()
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System", "LanguageTexts.txt"), Path.Combine(Dir, "System", "LanguageTexts.txt"), True)
+        clsMain.Base.SystemSettings.LanguageNo = 2
+        clsMain.Base.SpecialSetLanguage(New Language)
+        Dim Frm As New frmStartTimer
+        Dim Shown As String = ""
+        OnShown(Frm, Sub()
+                         Shown = Find(Frm, "labAlarmContactInverse").Text
+                         Click(Frm, "btnExit")
+                     End Sub)
+        Frm.ShowStartTimerDialog()
+        Check()
+        Assert.Equal("Start with reduction", Shown)
+    End Sub
+
+    <Fact>
     Public Sub StartTimerDirectStartStartsNormal()
         Dim Frm As New frmStartTimer
         OnShown(Frm, Sub() Click(Frm, "btnDirectStart"))
@@ -118,14 +134,18 @@ Public Class DialogTests
         End Using
         Mould.DefinePicture(Picture, 1)
         Dim Frm As New frmPictureDialog
-        Dim FirstChecked As Boolean
+        Dim FirstChecked, Fits As Boolean
         OnShown(Frm, Sub()
+                         ' the maximized dialog takes the screen, Exit/Enter and the whole picture (its page fields) in view
+                         Fits = Frm.Bounds = Screen.PrimaryScreen.Bounds AndAlso {Find(Frm, "btnEnter"), Find(Frm, "PictureView")}.All(
+                             Function(c) Frm.Bounds.Contains(c.RectangleToScreen(c.ClientRectangle)))
                          Click(Frm, "BtnZone_1")
                          FirstChecked = CType(Find(Frm, "BtnZone_1"), SellatorButton).Checked
                          Click(Frm, "BtnZone_2", "BtnZone_1", "btnEnter")
                      End Sub)
         Frm.ShowPictureDialog(Mould)
         Check()
+        Assert.True(Fits)
         Assert.True(FirstChecked)
         ' The first zone went to 50 % and was taken off again; the second one is set beside it.
         Assert.False(Mould.GetZoneByNo(1).GetPictureLocation(1).islocated)
@@ -159,6 +179,28 @@ Public Class DialogTests
         Assert.Equal("Qq,", Keys.Value)
         Keys.Touch(4, 11, 10)  ' ENTER
         Assert.Equal(New SellatorTextKeyboard.eExtendedKey() {SellatorTextKeyboard.eExtendedKey.skEnter}, Pressed.ToArray)
+    End Sub
+
+    Private Class TouchKeyboardSmall
+        Inherits SellatorTextKeyboardSmall
+        ''' <summary>A touch 4 pixels inside the left edge of the key in Row/Column of the unscaled 43-pixel
+        ''' grid, scaled as the picture is.</summary>
+        Public Sub Touch(Row As Integer, Column As Integer, RowOffset As Integer)
+            Dim x As Integer = CInt((RowOffset + Column * 43 + 4) * clsMain.GlobalScale.Width)
+            Dim y As Integer = CInt((3 + Row * 43 + 20) * clsMain.GlobalScale.Height)
+            OnMouseUp(New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub SmallKeyboardGivesTheKeyTouchedNearItsLeftEdge()
+        Dim Keys As New TouchKeyboardSmall
+        Keys.Value = ""
+        Keys.Touch(1, 3, 13)   ' R
+        Keys.Touch(0, 5, 35)   ' 6
+        Keys.Touch(3, 2, 55)   ' C
+        Keys.Touch(3, 4, 55)   ' B
+        Assert.Equal("R6CB", Keys.Value)
     End Sub
 
     <Fact>
@@ -196,6 +238,24 @@ Public Class DialogTests
         Assert.True(StillOpen)
         Assert.Equal("Wrong password", Status)
         Assert.False(clsMain.Base.IsUserLoggedOn)
+    End Sub
+
+    <Fact>
+    Public Sub LoginByUSBKeyHoldsUntilTheAutoLogoffTime()
+        Dim Stick As String = Path.Combine(Dir, "stick")
+        clsMain.USBDirName = Stick & "/"
+        File.WriteAllText(Path.Combine(Directory.CreateDirectory(Path.Combine(Stick, "Key")).FullName, "Master.Key"), "<MASTER_KEY_SECRET>")
+        Try
+            Dim Frm As New frmLogin
+            OnShown(Frm, Sub() Click(Frm, "btnUSBKey"))
+            Frm.ShowLoginDialog()
+            Check()
+            Assert.True(clsMain.Base.IsUserLoggedOn)
+            Assert.False(clsMain.Base.isDOAutoLOGOFF())
+        Finally
+            Directory.Delete(Stick, True)
+            clsMain.Base.Logoff()
+        End Try
     End Sub
 
     <Fact>

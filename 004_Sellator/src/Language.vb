@@ -236,14 +236,15 @@ Public Class Language
         If CType(Ctrl.Tag, String) <> "" Then
             Key = CType(Ctrl.Tag, String)
             ' Is compares exact types, so subclasses of Button, Label, CheckBox or RadioButton
-            ' are not translated unless their type name is one of the three listed.
+            ' are not translated unless they are one of the program's own controls listed.
             If Ctrl.GetType Is GetType(System.Windows.Forms.Button) Or
                Ctrl.GetType Is GetType(System.Windows.Forms.Label) Or
                Ctrl.GetType Is GetType(System.Windows.Forms.CheckBox) Or
-               Ctrl.GetType.Name.ToUpper = "FIEGEBUTTON" Or
-               Ctrl.GetType.Name.ToUpper = "FIEGEHEADER" Or
+               Ctrl.GetType.Name.ToUpper = "SELLATORBUTTON" Or
+               Ctrl.GetType.Name.ToUpper = "SELLATORHEADER" Or
+               Ctrl.GetType.Name.ToUpper = "SELLATORCHECKBOX" Or
                Ctrl.GetType Is GetType(System.Windows.Forms.RadioButton) Or
-               Ctrl.GetType.Name.ToUpper = "FIEGELABEL" Then
+               Ctrl.GetType.Name.ToUpper = "SELLATORLABEL" Then
                 ' The designer text is the default, so an unknown key keeps it and adds it to
                 ' the current language.
                 Ctrl.Text = GetText(Key, Ctrl.Text)

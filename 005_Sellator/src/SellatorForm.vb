@@ -2,7 +2,8 @@
 ''' Base of all dialogs of the touch screen: no frame, the dark blue background, centred. Forms
 ''' are laid out on the 800x480 design area clsMain.GlobalSize; one that fits into it is scaled
 ''' by clsMain.GlobalScale when it loads (the on-screen keyboards scale their pictures the same
-''' way). Larger forms, such as the maximized ones, are left as they are.
+''' way). A maximized form takes the screen's bounds, so its anchors bring every control into
+''' view (no window manager applies the maximized state); other larger forms are left as they are.
 ''' </summary>
 Public Class SellatorForm
     Inherits Form
@@ -24,7 +25,10 @@ Public Class SellatorForm
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         If Not m_isScaled Then
             m_isScaled = True
-            If Me.Width <= clsMain.GlobalSize.Width And Me.Height <= clsMain.GlobalSize.Height Then
+            If Me.WindowState = FormWindowState.Maximized Then
+                Me.WindowState = FormWindowState.Normal
+                Me.Bounds = Screen.PrimaryScreen.Bounds
+            ElseIf Me.Width <= clsMain.GlobalSize.Width And Me.Height <= clsMain.GlobalSize.Height Then
                 Me.Scale(clsMain.GlobalScale)
             End If
         End If

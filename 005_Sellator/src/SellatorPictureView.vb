@@ -29,6 +29,8 @@ Public Class SellatorPictureView
         Me.SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw, True)
         Me.BackColor = Color.White
         Me.Font = New Font("Arial", 9.0!, FontStyle.Bold)
+        ' It fills the frame it is put in, so it follows that frame to the screen's size.
+        Me.Dock = DockStyle.Fill
     End Sub
 
     Public Property EditMode As eEditMode

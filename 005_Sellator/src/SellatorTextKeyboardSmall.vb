@@ -9,7 +9,7 @@ Public Class SellatorTextKeyboardSmall
     Private m_PicPart1 As Image = My.Resources.KeyBoardToolSearch
     Private m_YPosOffset As Integer = 3
     ''' <summary>
-    ''' Per-row left offsets, scaled to the screen in New.
+    ''' Per-row left offsets in unscaled picture pixels, as the touch point is converted to.
     ''' </summary>
     Private m_XPosOffset() As Integer = New Integer() {35, 13, 35, 55, 13}
 
@@ -143,9 +143,5 @@ Public Class SellatorTextKeyboardSmall
 
     Public Sub New()
         DefinePossibleCharacters()
-
-        For Counter As Integer = LBound(m_XPosOffset) To UBound(m_XPosOffset)
-            m_XPosOffset(Counter) = CInt(m_XPosOffset(Counter) * clsMain.GlobalScale.Width)
-        Next
     End Sub
 End Class
