@@ -119,6 +119,25 @@ Public Class BeatTests
         End Using
     End Function
 
+    ' The main window's beat (frmMain, not shown) on a mould without heating zones: the diagnosis finishes at once and
+    ' its report goes to the stick as mould.FDF.
+    <Fact>
+    Public Sub FinishedDiagnosisLeavesItsReportOnTheStick()
+        WithMould(1, 25, Sub(t, zn, dz, hw)
+                             zn.isActiv = False
+                             t.Save()
+                             ' the mould as the program holds one: loaded from its file
+                             clsMain.Base.Tools.ActiveTool = clsMain.Base.Tools.GetLocalToolByFilename("BeatTest")
+                             clsMain.USBDirName = Directory.CreateDirectory(Path.Combine(InterfaceTestHost.AppDir, "stick-" & Guid.NewGuid.ToString("N"))).FullName & "/"
+                             clsMain.Base.SystemState.OperationMode = SellatorBase.eOperationMode.DiagnoseStarted
+                             Using frm As New frmMain
+                                 GetType(frmMain).GetMethod("m_BeatTimer_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {frm, EventArgs.Empty})
+                             End Using
+                             Assert.Equal(SellatorBase.eSystemDiagMode.DiagnoseFinished, clsMain.Base.SystemState.SystemDiagMode)
+                             Assert.Contains("<Tool Name=""BeatTest""", File.ReadAllText(Path.Combine(clsMain.USBDirName, "BeatTest.FDF")))
+                         End Sub)
+    End Sub
+
     <Fact>
     Public Sub ZoneDialogSwitchesAZoneToManualAtItsRateLevel()
         WithMould(4, 25, Sub(t, zn, dz, hw)

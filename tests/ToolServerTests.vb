@@ -1,7 +1,9 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Forms
 
 ' ToolClient (through Tools and ToolFileItem, as the program uses it) against the tool server
 ' stand-in (stubs/ToolServer) on 127.0.0.1:2600. Runs in the private namespace InterfaceTestHost needs.
@@ -60,6 +62,37 @@ Public Class ToolServerTests
         Dim item As ToolFileItem = InterfaceTestHost.Base().Tools.GetToolFileItems(SellatorBase.eToolLocation.tlLocal).First(Function(i) i.Filename = "ServerA.FTF")
         Assert.True(item.CopyTo(SellatorBase.eToolLocation.tlServer, False))
         Assert.Equal(File.ReadAllBytes(Path.Combine(clsMain.ToolsPath.FullName, "ServerA.FTF")), File.ReadAllBytes(Path.Combine(m_Folder, "ServerA.FTF")))
+    End Sub
+
+    ' The main window's Moulds panel (frmMain, not shown) as an operator uses it: Server lists the server's moulds,
+    ' Load downloads one and makes it the active mould, Copy of a local mould after the server list uploads it.
+    <Fact>
+    Public Sub MouldsPanelListsLoadsAndUploadsServerMoulds()
+        Dim b As SellatorBase = InterfaceTestHost.Base()
+        Dim previous As Tool = b.Tools.ActiveTool
+        Dim local As String = Path.Combine(clsMain.ToolsPath.FullName, "ServerB.FTF")
+        File.Delete(local)
+        Dim frm As New frmMain
+        Dim list = CType(GetType(frmMain).GetField("m_lstMoulds", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(frm), ListBox)
+        Dim Press = Sub(Handler As String) GetType(frmMain).GetMethod(Handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, {frm, EventArgs.Empty})
+        Try
+            Press("btnServer_Click")
+            Assert.Equal({"ServerA", "ServerB"}, list.Items.Cast(Of ToolFileItem).Select(Function(i) i.Toolname))
+            list.SelectedIndex = 1
+            Press("btnLoad_Click")
+            Assert.Equal("ServerB", b.Tools.ActiveTool.Name)
+            Assert.Equal(4, b.Tools.ActiveTool.Zones.Count)
+
+            b.Tools.ActiveTool = previous
+            File.WriteAllText(local, InterfaceTestHost.MouldXml("ServerB", "", 210, 220))
+            Press("btnLocal_Click")
+            list.SelectedItem = list.Items.Cast(Of ToolFileItem).First(Function(i) i.Toolname = "ServerB")
+            Press("btnCopy_Click")
+            Assert.Equal(File.ReadAllBytes(local), File.ReadAllBytes(Path.Combine(m_Folder, "ServerB.FTF")))
+        Finally
+            b.Tools.ActiveTool = previous
+            frm.Dispose()
+        End Try
     End Sub
 
     <Fact>

@@ -14,9 +14,11 @@ Public Class frmMain
     Private m_pnlMoulds As New Panel
     Private m_lstMoulds As New ListBox
     Private m_MouldLocation As SellatorBase.eToolLocation = SellatorBase.eToolLocation.tlLocal
+    ' Where Copy puts a local mould: the stick or the server, whichever list was shown last.
+    Private m_CopyTarget As SellatorBase.eToolLocation = SellatorBase.eToolLocation.tlUSB
 
     Private btnZones, btnDiag, btnBoost, btnReduction, btnConfirm, btnLogon, btnService As SellatorButton
-    Private btnLocal, btnUSB As SellatorButton
+    Private btnLocal, btnUSB, btnServer As SellatorButton
 
     ''' <summary>
     ''' True while a process start is written to the logbook and its end is not.
@@ -52,12 +54,13 @@ Public Class frmMain
         m_pnlMoulds.Controls.Add(m_lstMoulds)
         btnLocal = AddButton(m_pnlMoulds, "btnMouldsLocal", "Local", 0, 0, AddressOf btnLocal_Click, 310)
         btnUSB = AddButton(m_pnlMoulds, "btnMouldsUSB", "USB", 1, 0, AddressOf btnUSB_Click, 310)
-        AddButton(m_pnlMoulds, "btnMouldLoad", "Load", 0, 1, AddressOf btnLoad_Click, 310)
-        AddButton(m_pnlMoulds, "btnMouldNew", "New", 1, 1, AddressOf btnNew_Click, 310)
-        AddButton(m_pnlMoulds, "btnMouldSave", "Save", 0, 2, AddressOf btnSave_Click, 310)
-        AddButton(m_pnlMoulds, "btnMouldSaveAs", "Save as", 1, 2, AddressOf btnSaveAs_Click, 310)
-        AddButton(m_pnlMoulds, "btnMouldCopy", "Copy", 0, 3, AddressOf btnCopy_Click, 310)
-        AddButton(m_pnlMoulds, "btnMouldDelete", "Delete", 1, 3, AddressOf btnDelete_Click, 310)
+        btnServer = AddButton(m_pnlMoulds, "btnMouldsServer", "Server", 0, 1, AddressOf btnServer_Click, 310)
+        AddButton(m_pnlMoulds, "btnMouldLoad", "Load", 1, 1, AddressOf btnLoad_Click, 310)
+        AddButton(m_pnlMoulds, "btnMouldNew", "New", 0, 2, AddressOf btnNew_Click, 310)
+        AddButton(m_pnlMoulds, "btnMouldSave", "Save", 1, 2, AddressOf btnSave_Click, 310)
+        AddButton(m_pnlMoulds, "btnMouldSaveAs", "Save as", 0, 3, AddressOf btnSaveAs_Click, 310)
+        AddButton(m_pnlMoulds, "btnMouldCopy", "Copy", 1, 3, AddressOf btnCopy_Click, 310)
+        AddButton(m_pnlMoulds, "btnMouldDelete", "Delete", 0, 4, AddressOf btnDelete_Click, 310)
         AddButton(m_pnlMoulds, "btnMouldClose", "Close", 1, 5, AddressOf btnMouldClose_Click, 310)
         Controls.Add(m_pnlMoulds)
         m_pnlMoulds.BringToFront()
@@ -167,7 +170,9 @@ Public Class frmMain
             m_BeatTimer.Stop()
             Throw New Exception("Disconnect")
         End If
+        Dim Finished As Boolean = Base.SystemState.SystemDiagMode = SellatorBase.eSystemDiagMode.DiagnoseFinished
         Beat(Base.Hardware)
+        If Not Finished AndAlso Base.SystemState.SystemDiagMode = SellatorBase.eSystemDiagMode.DiagnoseFinished Then ExportDiagnosticReport()
         If Base.isDOAutoLOGOFF Then Base.Logoff()
         m_Box.SystemBeat()
         UpdateView()
@@ -345,6 +350,18 @@ Public Class frmMain
                     End If
             End Select
         End With
+    End Sub
+
+    ''' <summary>
+    ''' The report of a finished diagnosis goes to the stick or the server as mould.FDF; one that
+    ''' exists already is replaced only when the operator agrees.
+    ''' </summary>
+    Private Sub ExportDiagnosticReport()
+        Dim tool As Tool = Base.Tools.ActiveTool
+        If Not clsMain.isUSBStickAvailable() AndAlso Not Base.Tools.isToolServerAvailable Then Return
+        If Not tool.ExportDiagnosticReport(True) AndAlso clsMain.ShowMessagebox(Base.Language.GetText("msgOverwriteReport", "The diagnosis report exists already. Overwrite it?") & " " & tool.Name,
+                                                                                 Base.Language.GetText("btnDiagnosis", "Diagnosis"), MessageBoxButtons.YesNo) <> DialogResult.Yes Then Return
+        tool.ExportDiagnosticReport(False)
     End Sub
 
     ''' <summary>
@@ -577,12 +594,19 @@ Public Class frmMain
         FillMouldList(SellatorBase.eToolLocation.tlUSB)
     End Sub
 
+    Private Sub btnServer_Click(ByVal sender As Object, ByVal e As EventArgs)
+        FillMouldList(SellatorBase.eToolLocation.tlServer)
+    End Sub
+
     Private Sub FillMouldList(ByVal Location As SellatorBase.eToolLocation)
         m_lstMoulds.Items.Clear()
         If Location = SellatorBase.eToolLocation.tlUSB AndAlso Not USBStickPresent() Then Location = SellatorBase.eToolLocation.tlLocal
+        If Location = SellatorBase.eToolLocation.tlServer AndAlso Not ToolServerAnswers() Then Location = SellatorBase.eToolLocation.tlLocal
         m_MouldLocation = Location
+        If Location <> SellatorBase.eToolLocation.tlLocal Then m_CopyTarget = Location
         btnLocal.Checked = Location = SellatorBase.eToolLocation.tlLocal
         btnUSB.Checked = Location = SellatorBase.eToolLocation.tlUSB
+        btnServer.Checked = Location = SellatorBase.eToolLocation.tlServer
         For Each item As ToolFileItem In Base.Tools.GetToolFileItems(Location)
             m_lstMoulds.Items.Add(item)
         Next
@@ -594,11 +618,17 @@ Public Class frmMain
         Return False
     End Function
 
+    Private Function ToolServerAnswers() As Boolean
+        If Base.ToolClient.GetListFromServer() IsNot Nothing Then Return True
+        clsMain.ShowMessagebox(Base.Language.GetText("msgNoToolServer", "The tool server does not answer."), Base.Language.GetText("msgWarning", "Warning"))
+        Return False
+    End Function
+
     Private Sub btnLoad_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim item As ToolFileItem = TryCast(m_lstMoulds.SelectedItem, ToolFileItem)
         If item Is Nothing Then Return
-        ' A mould on the stick is copied to the device first.
-        If item.Location = SellatorBase.eToolLocation.tlUSB AndAlso Not CopyMould(item, SellatorBase.eToolLocation.tlLocal) Then Return
+        ' A mould on the stick or the server is copied to the device first.
+        If item.Location <> SellatorBase.eToolLocation.tlLocal AndAlso Not CopyMould(item, SellatorBase.eToolLocation.tlLocal) Then Return
         Base.Tools.ActiveTool = Base.Tools.GetLocalToolByFilename(item.Filename)
         m_pnlMoulds.Visible = False
     End Sub
@@ -646,7 +676,11 @@ Public Class frmMain
     Private Sub btnCopy_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim item As ToolFileItem = TryCast(m_lstMoulds.SelectedItem, ToolFileItem)
         If item Is Nothing Then Return
-        If item.Location = SellatorBase.eToolLocation.tlLocal Then
+        If item.Location = SellatorBase.eToolLocation.tlLocal AndAlso m_CopyTarget = SellatorBase.eToolLocation.tlServer Then
+            If Not CopyMould(item, SellatorBase.eToolLocation.tlServer) Then
+                clsMain.ShowMessagebox(Base.Language.GetText("msgMouldNotUploaded", "The server did not take the mould.") & " " & item.LastServerErrorText, Base.Language.GetText("msgWarning", "Warning"))
+            End If
+        ElseIf item.Location = SellatorBase.eToolLocation.tlLocal Then
             If USBStickPresent() Then CopyMould(item, SellatorBase.eToolLocation.tlUSB)
         Else
             CopyMould(item, SellatorBase.eToolLocation.tlLocal)
@@ -655,8 +689,8 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Copies a mould file between the device and the stick; an existing one is replaced only when
-    ''' the operator agrees.
+    ''' Copies a mould file between the device and the stick or the server; an existing one is
+    ''' replaced only when the operator agrees.
     ''' </summary>
     Private Function CopyMould(ByVal item As ToolFileItem, ByVal Target As SellatorBase.eToolLocation) As Boolean
         If Not item.CopyTo(Target, True) Then
