@@ -181,25 +181,17 @@ Public Class DialogTests
         Assert.Equal(New SellatorTextKeyboard.eExtendedKey() {SellatorTextKeyboard.eExtendedKey.skEnter}, Pressed.ToArray)
     End Sub
 
-    Private Class TouchKeyboardSmall
-        Inherits SellatorTextKeyboardSmall
-        ''' <summary>A touch 4 pixels inside the left edge of the key in Row/Column of the unscaled 43-pixel
-        ''' grid, scaled as the picture is.</summary>
-        Public Sub Touch(Row As Integer, Column As Integer, RowOffset As Integer)
-            Dim x As Integer = CInt((RowOffset + Column * 43 + 4) * clsMain.GlobalScale.Width)
-            Dim y As Integer = CInt((3 + Row * 43 + 20) * clsMain.GlobalScale.Height)
-            OnMouseUp(New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
-        End Sub
-    End Class
-
     <Fact>
     Public Sub SmallKeyboardGivesTheKeyTouchedNearItsLeftEdge()
-        Dim Keys As New TouchKeyboardSmall
+        Dim Keys As New SellatorTextKeyboardSmall
         Keys.Value = ""
-        Keys.Touch(1, 3, 13)   ' R
-        Keys.Touch(0, 5, 35)   ' 6
-        Keys.Touch(3, 2, 55)   ' C
-        Keys.Touch(3, 4, 55)   ' B
+        ' R, 6, C and B touched 4 pixels inside their left edge: row, column and row offset in the unscaled
+        ' 43-pixel grid, scaled as the picture is
+        For Each Key As Integer() In {({1, 3, 13}), ({0, 5, 35}), ({3, 2, 55}), ({3, 4, 55})}
+            Dim x As Integer = CInt((Key(2) + Key(1) * 43 + 4) * clsMain.GlobalScale.Width)
+            Dim y As Integer = CInt((3 + Key(0) * 43 + 20) * clsMain.GlobalScale.Height)
+            GetType(SellatorTextKeyboardSmall).GetMethod("OnMouseUp", NonPublic).Invoke(Keys, {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
+        Next
         Assert.Equal("R6CB", Keys.Value)
     End Sub
 
