@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net.NetworkInformation
 Imports System.Threading
+Imports System.Threading.Tasks
 
 ''' <summary>
 ''' DRV_TR16 against the simulated heating module (stubs/HeatingModule behind stubs/bin/candump and
@@ -58,6 +59,51 @@ Public Class DriverTests
         Finally
             File.Delete(breakFile)
         End Try
+    End Sub
+
+    ' The CAN driver's tools: a candump that prints an empty line before a frame, and no cansend on PATH, so each
+    ' send fails with an error message of the shell.
+    <Fact>
+    Public Sub CanDriver_ReadsPastAnEmptyDumpLine_KeepsSendingWhileSendsFail()
+        RequireStandIns()
+        Dim bin As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "can-" & Guid.NewGuid.ToString("N")))
+        Dim candump As String = Path.Combine(bin.FullName, "candump")
+        File.WriteAllText(candump, "#!/bin/sh" & vbLf & "echo" & vbLf & "echo '  can0  187   [8]  40 0A 10 00 00 00 00 00'" & vbLf)
+        Process.Start("chmod", "+x " & candump).WaitForExit()
+        Dim oldPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin.FullName & ":/usr/sbin:/usr/bin:/sbin:/bin")
+        Try
+            Dim can As New LinuxCanDriver("can0", 1000000)
+            Assert.True(can.Init())
+            Dim ev As CanEvent = Nothing
+            Assert.True(WaitFor(Function() can.ReadEventData(ev), 5), "frame after the empty line")
+            Assert.Equal(&H187, CInt(ev.id))
+
+            Dim sends As Task = Task.Run(Sub()
+                                             For i As Integer = 1 To 6000
+                                                 can.WriteTransmitData(&H607UI, New Byte(7) {})
+                                             Next
+                                         End Sub)
+            Assert.True(sends.Wait(10000), "sends return")
+        Finally
+            Environment.SetEnvironmentVariable("PATH", oldPath)
+            bin.Delete(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GpioReadOfAMissingChipFails_TheNextReadWorks()
+        RequireStandIns()
+        Dim io As New LinuxIOWrapper
+        Dim high As Boolean = True
+        Dim read As Task(Of Boolean) = Task.Run(Function() io.GetIOValue(7, 1, high))
+        Assert.True(read.Wait(5000), "read returns")
+        Assert.False(read.Result)
+        Assert.False(high)
+
+        io.SetIOValue(1, 14, True)
+        Assert.True(io.GetIOValue(1, 14, high))
+        Assert.True(high)
     End Sub
 
 End Class

@@ -18,7 +18,7 @@ Public Class LinuxCanDriver
                 .UseShellExecute = False,
                 .RedirectStandardOutput = True,
                 .RedirectStandardInput = True,
-                .RedirectStandardError = True,
+                .RedirectStandardError = False,
                 .CreateNoWindow = True
             }
         }
@@ -31,7 +31,10 @@ Public Class LinuxCanDriver
     Private Sub ReadProcess_OutputDataReceived(sender As Object, e As DataReceivedEventArgs) Handles ReadProcess.OutputDataReceived
 
         If e.Data IsNot Nothing Then
-            If e.Data = "" Then Console.WriteLine("nothing")
+            If e.Data.Trim() = "" Then
+                Console.WriteLine("nothing")
+                Return
+            End If
             ' Each candump line is split on spaces: field 1 is the hex identifier, field 2 the
             ' length in brackets, and the data bytes follow from field 3.
             Dim id = UInt32.Parse(e.Data.Split(New Char() {CChar(" ")}, StringSplitOptions.RemoveEmptyEntries)(1), NumberStyles.HexNumber)

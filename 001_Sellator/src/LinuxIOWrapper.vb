@@ -12,7 +12,7 @@ Public Class LinuxIOWrapper
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
             .RedirectStandardInput = True,
-            .RedirectStandardError = True,
+            .RedirectStandardError = False,
             .CreateNoWindow = True
         }
     }
@@ -31,10 +31,14 @@ Public Class LinuxIOWrapper
     End Sub
 
     Public Function GetIOValue(ByVal Chip As Integer, ByVal line As Integer, ByRef isHigh As Boolean) As Boolean
-        MyStreamWriter.WriteLine("/usr/bin/gpioget " & Chip & " " & line)
+        ' A failed read prints its error to the program's error output and an empty line here.
+        MyStreamWriter.WriteLine("/usr/bin/gpioget " & Chip & " " & line & " || echo")
         MyStreamWriter.Flush()
-        ' This blocks until the shell writes a line. Error output is not read.
         Dim output = MyStreamReader.ReadLine
+        If output = "" Then
+            isHigh = False
+            Return False
+        End If
         Try
             ' Any reply other than "1" reads as low.
             isHigh = IIf(output = "1", True, False)
