@@ -123,6 +123,18 @@ Public Class PairingTests
     End Sub
 
     <Fact>
+    Public Sub Master_SlaveLostInTheMiddleOfAMessageDisconnects()
+        StartMaster()
+        Dim ns As NetworkStream = AcceptMaster()
+        Assert.True(WaitFor(Function() clsMain.SlavePhases IsNot Nothing, 5), "phases received")
+
+        ' the first 3 of a frame message's 13 bytes, then the connection ends
+        ns.Write(New Byte() {13, 1, &H87, 1}, 0, 4)
+        m_Slave.Close()
+        Assert.True(WaitFor(Function() m_Disconnected, 3), "Disconnected raised")
+    End Sub
+
+    <Fact>
     Public Sub DriverInit_TakesTheSlavesPhases_LostSlaveSetsPairingDisconnect()
         Dim drv As New DRV_TR16("127.0.0.2", 16)
         Dim slave As Task(Of NetworkStream) = Task.Run(Function() AcceptMaster())

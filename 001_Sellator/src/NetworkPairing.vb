@@ -275,7 +275,9 @@ Public Class NetworkPairing
         Dim DataLength As Byte = ns.ReadByte
         Dim data(DataLength - 1) As Byte
         Do While DataRead < DataLength
-            DataRead += ns.Read(data, DataRead, DataLength - DataRead)
+            Dim Count As Integer = ns.Read(data, DataRead, DataLength - DataRead)
+            If Count = 0 Then Throw New IO.EndOfStreamException("Connection closed")
+            DataRead += Count
         Loop
         RaiseEvent NewDataIn(DataRead)
         Dim dummy As New NetworkData(data)
@@ -285,7 +287,9 @@ Public Class NetworkPairing
                     m_LinuxCanDriver.WriteTransmitData(.id, .data)
                 End With
             Case FunctionType.ReadEventData
-                m_EventQueue.Enqueue(dummy.ev)
+                SyncLock m_EventQueue
+                    m_EventQueue.Enqueue(dummy.ev)
+                End SyncLock
             Case FunctionType.SendDO
                 m_LinuxIO.SetIOValue(dummy.doData.Chip, dummy.doData.Offset, dummy.doData.State)
             Case FunctionType.Phases
@@ -386,7 +390,9 @@ Public Class NetworkPairing
         Dim LocalDIs As Integer = CInt(LocalZoneCount / 4)
         If m_LinuxCanDriver.ReadEventData(CanEvent) Then Return True
         While m_EventQueue.Count > 0
-            CanEvent = m_EventQueue.Dequeue
+            SyncLock m_EventQueue
+                CanEvent = m_EventQueue.Dequeue
+            End SyncLock
             CanEvent.dataSource = Sellator.CanEvent.Source.Remote 'ID korrigieren.
             Dim local_cobID As Integer
             local_cobID = CanEvent.id Mod &H80
