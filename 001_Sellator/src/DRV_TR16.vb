@@ -47,9 +47,10 @@ Public Class DRV_TR16
     Const FIRMWARE_BYTE_COUNT As Integer = 350208
 
     ''' <summary>
-    ''' The array has FIRMWARE_BYTE_COUNT + 1 elements because VB declares the upper bound.
+    ''' The array reaches to the end of the last 4096-byte block FirmwareDownload sends: the
+    ''' FIRMWARE_BYTE_COUNT bytes end halfway through block 85 (offset 348160).
     ''' </summary>
-    Private m_FirmwareBytes(FIRMWARE_BYTE_COUNT) As Byte
+    Private m_FirmwareBytes(FIRMWARE_BYTE_COUNT + 2047) As Byte
 
 
     ''' <summary>
@@ -2086,7 +2087,7 @@ Public Class DRV_TR16
                 ' This is the row-start frame, sent as identifier &H40. Every controller is then
                 ' marked as owing an acknowledgement.
                 m_FirmLoadTxDflag = &H11
-                For i As Integer = 0 To Controller.Count - 1
+                For i As Integer = 0 To m_FirmloadRxdMask.Length - 1
                     m_FirmloadRxdFlag(i) = &H1
                 Next
                 m_ReceivedTimeout = 0
@@ -2097,7 +2098,7 @@ Public Class DRV_TR16
                 Dim iTmp As Integer =
                     0
 
-                For i As Integer = 0 To Controller.Count - 1
+                For i As Integer = 0 To m_FirmloadRxdMask.Length - 1
                     Dim iMask As Integer = &H1
                     If (m_FirmloadRxdMask(i) = iMask) Then
                         iTmp += m_FirmloadRxdFlag(i)
@@ -2111,7 +2112,7 @@ Public Class DRV_TR16
                     m_ReceivedTimeout += 1
                     If (m_ReceivedTimeout > 100) Then
                         'error flash
-                        For i As Integer = 0 To Controller.Count - 1
+                        For i As Integer = 0 To m_FirmloadRxdMask.Length - 1
                             If m_FirmloadRxdFlag(i) * (m_FirmloadRxdMask(i) And 1) = 1 Then
                                 RaiseFirmwareUpdateInfoEvent("Receive Err: Ctrl " & i + 1 & " Address " & WriteAddress & " " & vbCrLf)
                             End If
@@ -2180,7 +2181,7 @@ Public Class DRV_TR16
                             ' This advances to the next block before the acknowledgement wait in
                             ' step 3.
                             m_BlockFirmLoad += 4096
-                            For i As Integer = 0 To Controller.Count - 1
+                            For i As Integer = 0 To m_FirmloadRxdMask.Length - 1
                                 m_FirmloadRxdFlag(i) = 1
                             Next
                             m_CounterRows = 0
@@ -2197,7 +2198,7 @@ Public Class DRV_TR16
                 'Prüfung ob alles fertig und benötigt steht in RXD_flag
                 Dim iTmp As Integer =
                     0
-                For i As Integer = 0 To Controller.Count - 1
+                For i As Integer = 0 To m_FirmloadRxdMask.Length - 1
                     Dim iMask As Integer = &H1
                     If (m_FirmloadRxdMask(i) = iMask) Then
                         iTmp += m_FirmloadRxdFlag(i)
@@ -2208,7 +2209,7 @@ Public Class DRV_TR16
                     m_ReceivedTimeout += 1
                     If (m_ReceivedTimeout > 100) Then
                         RaiseFirmwareUpdateInfoEvent("ERR: No answer from ProgFlash")
-                        For i As Integer = 0 To Controller.Count - 1
+                        For i As Integer = 0 To m_FirmloadRxdMask.Length - 1
                             If m_FirmloadRxdFlag(i) * (m_FirmloadRxdMask(i) And 1) = 1 Then
                                 RaiseFirmwareUpdateInfoEvent("Receive Err: Ctrl " & i + 1 & " Address " & WriteAddress)
                             End If
@@ -2264,9 +2265,9 @@ Public Class DRV_TR16
         m_SchreibAdresseMax = 0
 
         ' Unwritten areas read FF FF FF 00 in every 4-byte group, so gaps between records are sent
-        ' with that pattern. The fill covers offsets 0 to FIRMWARE_BYTE_COUNT - 1, which is 87552
-        ' groups.
-        For Adresse = 0 To FIRMWARE_BYTE_COUNT \ 4 - 1
+        ' with that pattern. The fill covers the whole array, offsets 0 to FIRMWARE_BYTE_COUNT + 2047,
+        ' which is 88064 groups.
+        For Adresse = 0 To m_FirmwareBytes.Length \ 4 - 1
             For i As Integer = 0 To 3 - 1
                 m_FirmwareBytes(4 * Adresse + i) = &HFF
             Next
