@@ -123,6 +123,18 @@ Public Class ProtocolTests
     End Sub
 
     <Fact>
+    Public Sub UpperLimitOfMinusTwoIsReadBackAsWritten()
+        ' -2 goes over the line as -20 tenths, 255 236, both ways
+        Dim request As Byte() = Frame(1, 6, 0, 3, 255, 236)
+        Try
+            Assert.Equal(request, Exchange(request))
+            Assert.Equal(Frame(1, 3, 2, 255, 236), Exchange(Frame(1, 3, 0, 3, 0, 1)))
+        Finally
+            Exchange(Frame(1, 6, 0, 3, 0, 200))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub IllegalRegisterGetsTheExceptionFrame()
         Assert.Equal(Frame(1, &H83, 2), Exchange(Frame(1, 3, 0, 7, 0, 1)))
     End Sub

@@ -122,6 +122,7 @@ Public Class ProtocolFanucOldNurRS485
                 Return True
 
             Else 'RS485
+                If m_IO IsNot Nothing AndAlso m_IO.IsOpen Then m_IO.Close()
                 m_IO = New SerialPort(Port.ToString)
                 With m_IO
                     .BaudRate = CInt(SettingString.Split(",")(0))
@@ -160,23 +161,25 @@ Public Class ProtocolFanucOldNurRS485
             End If
             Dim bytesRead As Integer = m_IO.BaseStream.EndRead(ar)
 
-            If (bytesRead > 0) Then
-                If m_Buffer Is Nothing Then
-                    ReDim m_Buffer(bytesRead - 1)
-                    Array.Copy(m_CallbackBuffer, m_Buffer, bytesRead)
-                Else
-                    With m_Buffer
-                        Dim ForByRefFix As Byte()
-                        Dim LastLen As Integer = m_Buffer.Length
-                        ForByRefFix = m_Buffer
-                        ReDim Preserve ForByRefFix(.Length - 1 + bytesRead)
-                        m_Buffer = ForByRefFix
-                        Array.Copy(m_CallbackBuffer, 0, m_Buffer, m_Buffer.Length - bytesRead, bytesRead)
-                    End With
+            SyncLock m_BufferLock
+                If (bytesRead > 0) Then
+                    If m_Buffer Is Nothing Then
+                        ReDim m_Buffer(bytesRead - 1)
+                        Array.Copy(m_CallbackBuffer, m_Buffer, bytesRead)
+                    Else
+                        With m_Buffer
+                            Dim ForByRefFix As Byte()
+                            Dim LastLen As Integer = m_Buffer.Length
+                            ForByRefFix = m_Buffer
+                            ReDim Preserve ForByRefFix(.Length - 1 + bytesRead)
+                            m_Buffer = ForByRefFix
+                            Array.Copy(m_CallbackBuffer, 0, m_Buffer, m_Buffer.Length - bytesRead, bytesRead)
+                        End With
+                    End If
                 End If
-            End If
 
-            MainProcess()
+                MainProcess()
+            End SyncLock
             m_IO.BaseStream.BeginRead(m_CallbackBuffer, 0, 500, New AsyncCallback(AddressOf Callback), New Object())
         Catch ex As Exception
         End Try
@@ -228,6 +231,8 @@ Public Class ProtocolFanucOldNurRS485
     End Property
 
     Private m_Buffer() As Byte
+    'the serial read callback and the DataReceived event both fill m_Buffer and answer from it
+    Private m_BufferLock As New Object
     Private m_CallbackBuffer(0 To (1000 - 1)) As Byte
 
     Private Sub MainProcess()
@@ -431,7 +436,7 @@ Public Class ProtocolFanucOldNurRS485
                                     Case Else
                                         If Request.ZoneRequests(i).Value = -2 Then
                                             RequestValueBytes(3 + i * 2) = 255
-                                            RequestValueBytes(3 + i * 2 + 1) = 246
+                                            RequestValueBytes(3 + i * 2 + 1) = 236
                                         Else
                                             RequestValueBytes(3 + i * 2) = Int((Request.ZoneRequests(i).Value * 10) / 256)
                                             RequestValueBytes(3 + i * 2 + 1) = ((Request.ZoneRequests(i).Value * 10) Mod 256)
@@ -470,6 +475,8 @@ Public Class ProtocolFanucOldNurRS485
                     End If
                     m_IO.Write(RequestValueBytes, 0, RequestValueBytes.Length)
                     If m_InterfaceTyp = Protocols.eInterfaceTyp.itRS485 Then
+                        'Write only hands the bytes to the driver: keep the direction until they have left at up to 11 bits each
+                        Thread.Sleep(CInt(Math.Ceiling(RequestValueBytes.Length * 11 * 1000 / m_IO.BaudRate)))
                         m_IO.RtsEnable = False
                     End If
                 Else
@@ -529,24 +536,26 @@ Public Class ProtocolFanucOldNurRS485
 
     Private Sub m_IO_DataReceived(sender As Object, e As IO.Ports.SerialDataReceivedEventArgs) Handles m_IO.DataReceived
         'lock incoming buffer
-        With m_IO
-            Dim BytesToRead As Integer = .BytesToRead
-            If BytesToRead > 0 Then
-                If m_Buffer Is Nothing Then
-                    ReDim m_Buffer(0 To BytesToRead - 1)
-                    .Read(m_Buffer, 0, BytesToRead)
-                Else
-                    Dim ForByRefFix As Byte()
-                    Dim LastLen As Integer = m_Buffer.Length
-                    ForByRefFix = m_Buffer
-                    ReDim Preserve ForByRefFix(0 To m_Buffer.Length - 1 + BytesToRead)
-                    m_Buffer = ForByRefFix
-                    .Read(m_Buffer, LastLen, BytesToRead)
+        SyncLock m_BufferLock
+            With m_IO
+                Dim BytesToRead As Integer = .BytesToRead
+                If BytesToRead > 0 Then
+                    If m_Buffer Is Nothing Then
+                        ReDim m_Buffer(0 To BytesToRead - 1)
+                        .Read(m_Buffer, 0, BytesToRead)
+                    Else
+                        Dim ForByRefFix As Byte()
+                        Dim LastLen As Integer = m_Buffer.Length
+                        ForByRefFix = m_Buffer
+                        ReDim Preserve ForByRefFix(0 To m_Buffer.Length - 1 + BytesToRead)
+                        m_Buffer = ForByRefFix
+                        .Read(m_Buffer, LastLen, BytesToRead)
+                    End If
                 End If
-            End If
-        End With
+            End With
 
-        MainProcess()
+            MainProcess()
+        End SyncLock
     End Sub
 
     Public Event LogMoxaConnection As IProtocol.LogMoxaConnectionEventHandler Implements IProtocol.LogMoxaConnection
