@@ -221,4 +221,35 @@ Public Class ProtocolTests
             opc.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub OPCUAInitRightAfterCloseKeepsItsNewServer()
+        Dim opc As IProtocol = MachineInterface.Protocols.GetEthernetProtocolByIndex(5)
+        Assert.True(opc.Init(0, 4, "", opc.DefaultSettingString, 1))
+        Assert.True(WaitFor(Function() OPCUAAnswers(), 10))
+        Try
+            ' the close thread is held at its first console line, so the Init runs before it
+            SyncLock Console.Out
+                opc.Close()
+                Assert.True(opc.Init(0, 4, "", opc.DefaultSettingString, 1))
+                Thread.Sleep(500)
+            End SyncLock
+            Thread.Sleep(300)
+            Assert.True(WaitFor(Function() OPCUAAnswers(), 5))
+        Finally
+            opc.Close()
+        End Try
+    End Sub
+
+    Private Shared Function OPCUAAnswers() As Boolean
+        Try
+            Using client As New TcpClient("127.0.0.1", OPCUAPort), reader As New StreamReader(client.GetStream), writer As New StreamWriter(client.GetStream)
+                writer.AutoFlush = True
+                writer.WriteLine("Identify")
+                Return reader.ReadLine() = "OK"
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
 End Class

@@ -122,6 +122,9 @@ Public Class ProtocolOPCUALocal
 	End Sub
 
 	Public Sub Close() Implements IProtocol.Close
+		' Set before the close thread starts, so that an Init right after this call waits until
+		' the stop is done.
+		isClosing = True
 		m_CloseThread = New Thread(AddressOf CloseInternal)
 		m_CloseThread.Start()
 
@@ -129,9 +132,6 @@ Public Class ProtocolOPCUALocal
 
 	Public Sub CloseInternal()
 		Console.WriteLine("CloseInternal")
-		' Set before stopping, so that an InitInternal running at the same time waits until this
-		' stop is done.
-		isClosing = True
 		Try
 			m_SellatorOPCServer.isRunning = False
 			m_SellatorOPCServer.Stop()
