@@ -253,3 +253,41 @@ Public Class ProtocolTests
         End Try
     End Function
 End Class
+
+Public Class LinuxTTYWrapperTests
+    Private Declare Function posix_openpt Lib "libc" (flags As Integer) As Integer
+    Private Declare Function grantpt Lib "libc" (fd As Integer) As Integer
+    Private Declare Function unlockpt Lib "libc" (fd As Integer) As Integer
+    Private Declare Function ptsname Lib "libc" (fd As Integer) As IntPtr
+    Private Declare Function write Lib "libc" (fd As Integer, data As Byte(), count As IntPtr) As IntPtr
+    Private Declare Function close Lib "libc" (fd As Integer) As Integer
+
+    <Fact>
+    Public Sub OpenSetsTheSpeedBytesAreQueuedAsSentAndCloseEndsTheReader()
+        ' a pseudo-terminal stands in for the serial line: the SerialPort sets the line, then fails
+        ' on the modem lines a pseudo-terminal lacks
+        Dim master As Integer = posix_openpt(&H102)
+        Assert.True(master >= 0 AndAlso grantpt(master) = 0 AndAlso unlockpt(master) = 0)
+        Try
+            Dim name As String = Runtime.InteropServices.Marshal.PtrToStringAnsi(ptsname(master))
+            Dim tty As New LinuxTTYWrapper(name)
+            tty.BaudRate = 19200
+            tty.Open()
+            Dim stty As Process = Process.Start(New ProcessStartInfo("stty", "-F " & name & " speed") With {.RedirectStandardOutput = True, .UseShellExecute = False})
+            Assert.Equal("19200", stty.StandardOutput.ReadToEnd.Trim)
+            ' a reply carrying CR, LF and bytes above 127
+            Dim telegram As Byte() = {1, 3, 2, 13, 10, 255, 236}
+            write(master, telegram, New IntPtr(telegram.Length))
+            Assert.True(WaitFor(Function() tty.m_ReadQueue.Count >= telegram.Length, 3))
+            Assert.Equal(telegram, tty.m_ReadQueue.ToArray)
+            Assert.True(tty.DataAvailable)
+            tty.Close()
+            ' nothing reads the line any more
+            write(master, telegram, New IntPtr(telegram.Length))
+            Thread.Sleep(300)
+            Assert.Equal(telegram.Length, tty.m_ReadQueue.Count)
+        Finally
+            close(master)
+        End Try
+    End Sub
+End Class

@@ -22,8 +22,9 @@ Public Class LinuxTTYWrapper
 		m_PortName = portName
 		m_SerialPort = New Ports.SerialPort(portName)
 
-		' Values are stty flags, added after "sane" when Open runs, so a change made after Open
-		' only applies at the next Open.
+		' Values are stty flags, added after "sane" when Open runs, so a change made to them after
+		' Open only applies at the next Open. Baud rate, data bits and stop bits are set on the
+		' SerialPort too, which sets them on the line again when it opens after stty.
 		m_Params("dtr") = "-hupcl"
 
 		' Stops the driver from turning a received CR into LF.
@@ -40,8 +41,8 @@ Public Class LinuxTTYWrapper
 
 	Public ReadOnly Property DataAvailable As Boolean
 		Get
-			Dim avaiable As Boolean
-
+			Dim avaiable As Boolean = m_ReadQueue.Count > 0
+			Return avaiable
 		End Get
 	End Property
 
@@ -78,9 +79,8 @@ Public Class LinuxTTYWrapper
 		ProInf.UseShellExecute = False
 		ReadProcess = Process.Start(ProInf)
 
-		' Output arrives line by line with the line ends stripped, so the handler adds its own
-		' framing.
-		ReadProcess.BeginOutputReadLine()
+		' The output is read as the bytes the device sent.
+		ReadProcess.StandardOutput.BaseStream.BeginRead(buffer, 0, buffer.Length, AddressOf ReadProcess_OutputDataReceived, ReadProcess.StandardOutput.BaseStream)
 
 		Try
 
@@ -95,12 +95,18 @@ Public Class LinuxTTYWrapper
 
 	Public Sub Close()
 		m_KeepRunning = False
+		Try
+			ReadProcess.Kill()
+
+		Catch ex As Exception
+			Console.WriteLine(ex.Message)
+
+		End Try
+
+		m_SerialPort.Close()
 	End Sub
 
 	Public Sub Write(ByVal data() As Byte)
-		m_SerialPort.Write(data, 0, data.Length)
-		Console.WriteLine("gna")
-
 		Try
 			m_SerialPort.Write(data, 0, data.Length)
 			Console.WriteLine("gna²")
@@ -118,23 +124,21 @@ jmp:
 
 	Private WithEvents ReadProcess As Process
 
-	Private Sub ReadProcess_OutputDataReceived(sender As Object, e As DataReceivedEventArgs) Handles ReadProcess.OutputDataReceived
-		' Nothing marks the end of the cat output.
-		If e.Data Is Nothing Then Return
-		Dim content() As Byte = System.Text.Encoding.ASCII.GetBytes(e.Data)
-		Console.WriteLine(e.Data)
+	Private Sub ReadProcess_OutputDataReceived(ar As IAsyncResult)
+		Dim output As IO.Stream = ar.AsyncState
+		Dim count As Integer = output.EndRead(ar)
+		' A read of no bytes marks the end of the cat output.
+		If count = 0 Then Return
+		Console.WriteLine(System.Text.Encoding.ASCII.GetString(buffer, 0, count))
 
-		' Each line is queued as 10, its bytes, then 13. For example, "AB" becomes 10,65,66,13.
-		' Characters outside ASCII are queued as 63.
-		m_ReadQueue.Enqueue(10)
-
-		For Each item In content
-			m_ReadQueue.Enqueue(item)
+		' The bytes are queued as they came, CR, LF and bytes above 127 included.
+		For i = 0 To count - 1
+			m_ReadQueue.Enqueue(buffer(i))
 
 		Next
 
-		m_ReadQueue.Enqueue(13)
 		RaiseEvent NewData()
+		output.BeginRead(buffer, 0, buffer.Length, AddressOf ReadProcess_OutputDataReceived, output)
 	End Sub
 
 	Public Property RtsEnable As Boolean
@@ -153,6 +157,7 @@ jmp:
 		End Get
 		Set
 			m_Params("baud") = Value.ToString
+			m_SerialPort.BaudRate = Value
 		End Set
 	End Property
 
@@ -164,6 +169,7 @@ jmp:
 		End Get
 		Set
 			m_Params("cs") = "cs" & Value
+			m_SerialPort.DataBits = Value
 		End Set
 	End Property
 
@@ -190,6 +196,7 @@ jmp:
 		End Get
 		Set
 			m_Params("stopbits") = IIf(Value = Ports.StopBits.One, "-cstopb", "cstopb")
+			m_SerialPort.StopBits = Value
 		End Set
 	End Property
 
