@@ -40,7 +40,7 @@ Public Class DMSChannel
         With xmlWriter
             .WriteStartElement("DMSChannel")
             .WriteAttributeString("No", No.ToString())
-            .WriteAttributeString("Sensitivity ", m_Settings.Sensitivity)
+            .WriteAttributeString("Sensitivity", m_Settings.Sensitivity)
             .WriteAttributeString("RefZone", m_Settings.RefZoneNo)
             ' Values are written in the current culture's number format, so reading them back
             ' needs the same culture.
