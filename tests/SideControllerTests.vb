@@ -86,6 +86,18 @@ Public Class SideControllerTests
     End Sub
 
     <Fact>
+    Public Sub NVSShutDownStopsReadingTheBoard()
+        WithNVSBoard(1, "", Sub(Mould, Nvs, Board)
+                                Assert.True(WaitFor(Function() Nvs.isConnected, 10))
+                                Nvs.ShutDown()
+                                System.Threading.Thread.Sleep(100)
+                                ' the board's replies to the watchdog's pings are read no more
+                                Dim Last As Date = Nvs.NVSCurrentStatus.lastCommunication
+                                Assert.False(WaitFor(Function() Nvs.NVSCurrentStatus.lastCommunication <> Last, 2))
+                            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub NVSBoardStoppedIsDisconnected()
         WithNVSBoard(1, "", Sub(Mould, Nvs, Board)
                                 Assert.True(WaitFor(Function() Nvs.isConnected, 10))

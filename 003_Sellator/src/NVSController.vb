@@ -315,8 +315,8 @@ Public Class NVSController
                 Dim nwStream As NetworkStream = m_TCPClient.GetStream
 
                 ' LastDataFrame keeps the loop alive until the first packet arrives, even
-                ' while m_Connected is still False.
-                While m_Connected Or LastDataFrame
+                ' while m_Connected is still False. ShutDown ends it.
+                While (m_Connected Or LastDataFrame) And Not m_IsShutdown
 
                     While m_ToSend.Count > 0
                         Dim b2() As Byte = m_ToSend.Dequeue
