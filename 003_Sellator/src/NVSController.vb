@@ -505,9 +505,9 @@ Public Class NVSController
                 m_HastLimiContacts = (b(2) <> 0)
 
                 ' The board version is b(4) * 100 + b(5). For example, 3 and 12 give 312,
-                ' compared with Version.txt. Only the two Wago types are updated, never the
-                ' Arduino.
-                If (b(4) * 100 + b(5) <> m_UpdateVersion) And (m_WagoControllerVersion = eWagoControllerType.Wago_750_880 Or m_WagoControllerVersion = eWagoControllerType.Wago_750_890) Then
+                ' compared with Version.txt; without a version from it (0) nothing is updated.
+                ' Only the two Wago types are updated, never the Arduino.
+                If m_UpdateVersion <> 0 And (b(4) * 100 + b(5) <> m_UpdateVersion) And (m_WagoControllerVersion = eWagoControllerType.Wago_750_880 Or m_WagoControllerVersion = eWagoControllerType.Wago_750_890) Then
                     UpdateWagoProgram()
                 End If
         End Select
@@ -807,7 +807,9 @@ Public Class NVSController
 
     Private Function UpdateWagoProgram() As Boolean
 
-        If Not File.Exists(Path.Combine(m_UpdateFilePath, "DEFAULT.CHK")) Or Not File.Exists(Path.Combine(m_UpdateFilePath, "DEFAULT.PRG")) Then
+        ' The files of the board's type, as FTP_Connected uploads them.
+        Dim Prefix As String = If(m_WagoControllerVersion = eWagoControllerType.Wago_750_890, "750_890_", "")
+        If Not File.Exists(Path.Combine(m_UpdateFilePath, Prefix & "DEFAULT.CHK")) Or Not File.Exists(Path.Combine(m_UpdateFilePath, Prefix & "DEFAULT.PRG")) Then
             Return False
         End If
 
@@ -873,6 +875,7 @@ Public Class NVSController
 
         Catch ex As Exception
             m_IsFPTRunning = False
+            CentralLog.Log(CentralLog.eSeverity.Fatal, CentralLog.eCategory.Hardware, "NVS program update: " & ex.ToString)
             Exit Sub
         End Try
 
