@@ -77,12 +77,13 @@ Public Class NVSController
         ' m_UpdateVersion stays 0 if Version.txt is missing or not an integer, or if any of
         ' the four program files is missing. Errors are swallowed.
         Try
-            Dim hFile As StreamReader = File.OpenText(Path.Combine(m_UpdateFilePath, "Version.txt"))
+            Using hFile As StreamReader = File.OpenText(Path.Combine(m_UpdateFilePath, "Version.txt"))
 
-            If File.Exists(Path.Combine(m_UpdateFilePath, "DEFAULT.PRG")) And File.Exists(Path.Combine(m_UpdateFilePath, "DEFAULT.CHK")) And
-                File.Exists(Path.Combine(m_UpdateFilePath, "750_890_DEFAULT.PRG")) And File.Exists(Path.Combine(m_UpdateFilePath, "750_890_DEFAULT.CHK")) Then
-                m_UpdateVersion = Convert.ToInt32(hFile.ReadToEnd)
-            End If
+                If File.Exists(Path.Combine(m_UpdateFilePath, "DEFAULT.PRG")) And File.Exists(Path.Combine(m_UpdateFilePath, "DEFAULT.CHK")) And
+                    File.Exists(Path.Combine(m_UpdateFilePath, "750_890_DEFAULT.PRG")) And File.Exists(Path.Combine(m_UpdateFilePath, "750_890_DEFAULT.CHK")) Then
+                    m_UpdateVersion = Convert.ToInt32(hFile.ReadToEnd)
+                End If
+            End Using
         Catch ex As Exception
 
         End Try
