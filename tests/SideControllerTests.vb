@@ -106,11 +106,11 @@ Public Class SideControllerTests
                             End Sub)
     End Sub
 
-    ' Runs Body with a DMSCtrl for Data connected to the box stand-in; afterwards the controller and
-    ' the box stop.
-    Private Shared Sub WithDMSBox(Data As DMSData, Body As Action(Of DMSCtrl, Process))
+    ' Runs Body with a DMSCtrl for Data connected to the box stand-in (Decimals: sent after every
+    ' pressure); afterwards the controller and the box stop.
+    Private Shared Sub WithDMSBox(Data As DMSData, Body As Action(Of DMSCtrl, Process), Optional Decimals As String = "")
         Dim Port As Integer = FreePort()
-        Dim Box As Process = StartStandIn("DmsBox", Port)
+        Dim Box As Process = StartStandIn("DmsBox", Port, Decimals)
         Dim Dms As New DMSCtrl
         Try
             Dms.m_DmsData = Data
@@ -147,6 +147,22 @@ Public Class SideControllerTests
                              Assert.False(Data.RecentBadCurve(2))
                              Assert.True(WaitFor(Function() Data.AlarmConditionGoodBad, 20))
                          End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DMSFractionalPressuresReadUnderACommaCulture()
+        Dim Data As New DMSData
+        Data.ChannelCount = 1
+        Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            ' channel 1 peaks at "210.5"
+            WithDMSBox(Data, Sub(Dms, Box)
+                                 Assert.True(WaitFor(Function() Data.Channels(0).CurrentValuesCopy.Concat(Data.Channels(0).HistoryValuesCopy(0)).Contains(210.5D), 10))
+                             End Sub, "5")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>

@@ -353,8 +353,9 @@ Public Class DMSCtrl
                             m_DataCount += 1
                             For x = 0 To 15
                                 ' A data line needs the tag plus sixteen values. A shorter
-                                ' line throws and goes to the handler below.
-                                Dim newValue As Decimal = CDec(myValues(1 + x))
+                                ' line throws and goes to the handler below. The box writes a
+                                ' dot as decimal point, whatever the culture here.
+                                Dim newValue As Decimal = Decimal.Parse(myValues(1 + x), Globalization.CultureInfo.InvariantCulture)
                                 m_DmsData.AllChannels(x).AppendToCurrentValue(newValue)
                             Next
 

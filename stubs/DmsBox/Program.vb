@@ -1,5 +1,5 @@
 ' Stand-in for the DMS pressure box, written from DMSCtrl's own lines. TCP server, default
-' 127.0.0.1:7360. Usage: mono DmsBox.exe [address] [port]
+' 127.0.0.1:7360. Usage: mono DmsBox.exe [address] [port] [decimals: sent after a dot with every pressure]
 ' Answers $IHMVER, echoes $IHMRUN (and starts a new pressure cycle on it), answers $IHMIP with ok,
 ' and streams "$IHMDAT" lines with 16 integer pressures at 50 lines a second. A cycle rises for
 ' 10 samples to a peak of 200 + 10 * channel, holds 20, falls over 15 and stays 0 until the next
@@ -11,9 +11,12 @@ Imports System.Net.Sockets
 Imports System.Threading
 
 Module Program
+    Private m_Decimals As String = ""
+
     Sub Main(args As String())
         Dim Address As String = If(args.Length > 0, args(0), "127.0.0.1")
         Dim Port As Integer = If(args.Length > 1, CInt(args(1)), 7360)
+        If args.Length > 2 Then m_Decimals = "." & args(2)
         Dim Listener As New TcpListener(IPAddress.Parse(Address), Port)
         Listener.Start()
         Console.WriteLine("DMS box stand-in on " & Address & ":" & Port)
@@ -84,7 +87,7 @@ Module Program
                 Dim Input As Boolean
                 SyncLock S
                     For Ch As Integer = 1 To 16
-                        Line &= "," & Pressure(Ch, S.Pos, S.Cycle Mod 3 = 0)
+                        Line &= "," & Pressure(Ch, S.Pos, S.Cycle Mod 3 = 0) & m_Decimals
                     Next
                     Input = S.Pos < 45
                     S.Pos += 1
