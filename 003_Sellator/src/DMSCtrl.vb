@@ -65,7 +65,8 @@ Public Class DMSCtrl
 
     Private m_LastPingRecieved As DateTime
     Private m_LastPingSent As Integer
-    Private m_ToSend As New Queue(Of String)
+    ' Filled from the UI thread and drained by the client thread, so it is synchronized.
+    Private m_ToSend As Queue = Queue.Synchronized(New Queue)
 
     Private m_HardwareVersion As String
     Private m_SoftwareVersion As String
