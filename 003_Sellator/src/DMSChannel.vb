@@ -91,10 +91,10 @@ Public Class DMSChannel
             If m_HistoryValues.Count > 2 Then
                 m_HistoryValues.RemoveAt(m_HistoryValues.Count - 1)
             End If
+            m_BadCurve = False
+            m_MaximumPressure = 0
+            m_NewCycle = True
         End SyncLock
-        m_BadCurve = False
-        m_MaximumPressure = 0
-        m_NewCycle = True
     End Sub
     ReadOnly Property No As Integer
         Get
@@ -238,6 +238,8 @@ Public Class DMSChannel
     Public Sub ClearReference()
         SyncLock m_MyLock
             m_ReferenceValues = New List(Of Decimal)
+            CalculateBounds()
+            m_isReferenceSet = False
         End SyncLock
         m_ChangesMade = True
     End Sub
