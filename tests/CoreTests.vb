@@ -100,6 +100,28 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub Moulds_CountChangesReportSuccess_BrokenFileKeptAsideForItsBackup()
+        Dim b = StartNew()
+        b.Tools.CreateNewTool("M1", False)
+        Dim t = b.Tools.GetLocalToolByFilename("M1")
+        Assert.True(t.SetNewZoneCount(6))
+        Assert.False(t.SetNewZoneCount(6))
+        Assert.False(t.SetNewZoneCount(9))
+        Assert.True(t.SetNewNVSChannelCount(2))
+        Assert.False(t.SetNewNVSChannelCount(2))
+        t.Save()
+        Assert.Equal(6, b.Tools.GetLocalToolByFilename("M1").Zones.Count)
+
+        ' a value that is no number: the file is kept as M1.FTF-err and the backup of the last save is loaded
+        Dim ftf = Path.Combine(clsMain.ToolsPath.FullName, "M1.FTF")
+        File.WriteAllText(ftf, "<fitronTP><Tool Name=""M1"" StartupTime=""soon"" /></fitronTP>")
+        t = b.Tools.GetLocalToolByFilename("M1")
+        Assert.Equal("M1", t.Name)
+        Assert.Equal(8, t.Zones.Count)
+        Assert.Contains("soon", File.ReadAllText(ftf & "-err"))
+    End Sub
+
+    <Fact>
     Public Sub Moulds_CopyToAndFromUSBStick()
         Dim b = StartNew()
         b.Tools.CreateNewTool("M1", False)

@@ -389,6 +389,7 @@ Public Class Tool
         End If
         m_ChangesMade = True
         m_NVSChangesMade = True
+        Return True
     End Function
 
     ''' <summary>
@@ -789,9 +790,8 @@ Public Class Tool
             m_ChangesMade = False
         Catch ex As Exception
             ' The reader is closed before the error is rethrown, and the tool file name is added
-            ' to the message.
+            ' to the message. The file stays, so the caller can keep it aside.
             If xmlreader IsNot Nothing Then xmlreader.Close()
-            If m_File.Exists Then m_File.Delete()
             Throw New Exception("Error loading tool '" & ToolFile.Name & "'.", ex)
         End Try
     End Sub
@@ -1556,6 +1556,7 @@ Public Class Tool
             Next
         End If
         m_ChangesMade = True
+        Return True
     End Function
 
     Public Function GetGroupByNo(ByVal No As Integer) As Group
