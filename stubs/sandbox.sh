@@ -1,7 +1,8 @@
 #!/bin/sh
 # Safe runner (shared/HOSTS.md 8): runs a command in a private mount and network namespace (loopback only) in which
 # the device's system commands are stand-ins: /sbin/reboot, /sbin/hwclock, /sbin/ifconfig, /sbin/route, /sbin/ip,
-# /bin/date, /bin/sync, /bin/mount, /sbin/dhcpcd and /usr/bin/ntpdate only record their call; /usr/bin/gpioset and
+# /bin/date, /bin/sync, /bin/mount, /sbin/dhcpcd and /usr/bin/ntpdate only record their call (and print
+# $STUB_STATE/<command>.out if there is one); /usr/bin/gpioset and
 # /usr/bin/gpioget are the stubs/bin ones. /RW is a private tmpfs, stubs/bin comes first on PATH.
 # Usage: stubs/sandbox.sh <command...>   Inside: STUB_STATE = state dir (tmpfs), calls logged to $STUB_STATE/calls.log.
 set -e
@@ -19,8 +20,10 @@ mount -t tmpfs tmpfs "$st"
 mkdir -p "$st/bin/up" "$st/bin/wk" "$st/sbin/up" "$st/sbin/wk"
 cat > "$st/recorder" <<END
 #!/bin/sh
-# Stand-in for a system command of the device (stubs/sandbox.sh): records the call and does nothing.
+# Stand-in for a system command of the device (stubs/sandbox.sh): records the call and does nothing but print
+# $st/<command>.out if a test left one there (e.g. ip.out: the route list of "ip route").
 echo "\$0 \$*" >> "$st/calls.log"
+if [ -f "$st/\${0##*/}.out" ]; then cat "$st/\${0##*/}.out"; fi
 END
 chmod +x "$st/recorder"
 : > "$st/calls.log"

@@ -310,6 +310,32 @@ Public Class CoreTests
         Assert.DoesNotContain("Anguss", lines)
     End Sub
 
+    ' ---------- network ----------
+
+    ' /sbin/ip and /sbin/route only record their call in the sandbox; $STUB_STATE/ip.out is what ip prints.
+    <Fact>
+    Public Sub Network_DHCPGatewayFromTheRouteListAndANewGatewayReplacesTheDefaultRoutes()
+        If Environment.GetEnvironmentVariable("SANDBOX_ACTIVE") <> "1" Then
+            Throw New InvalidOperationException("Run the tests through stubs/test.sh: NetTools runs /sbin/ip and /sbin/route")
+        End If
+        Dim state = Environment.GetEnvironmentVariable("STUB_STATE")
+        Directory.CreateDirectory("/RW/Config")
+        File.Create("/RW/Config/DHCP").Close()
+        File.WriteAllText(Path.Combine(state, "ip.out"), "default via 10.1.2.254 dev eth0 proto dhcp" & vbLf & "10.1.2.0/24 dev eth0 scope link" & vbLf)
+        Try
+            Dim net As New NetTools
+            Assert.Equal("10.1.2.254", net.ReadDefaultGateway())
+            net.SetNewDefaultGateway("10.1.2.1")
+            Dim calls = File.ReadAllLines(Path.Combine(state, "calls.log"))
+            Dim flush = Array.IndexOf(calls, "/sbin/ip route flush 0/0")
+            Assert.InRange(flush, 0, Array.IndexOf(calls, "/sbin/route add default gw 10.1.2.1 eth0") - 1)
+        Finally
+            File.Delete(Path.Combine(state, "ip.out"))
+            File.Delete("/RW/Config/DHCP")
+            File.Delete("/RW/Config/Gateway")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PhasesDef_LoadedIntoZoneConnectorsAtStart()
         Dim app = NewAppFolder()

@@ -87,7 +87,7 @@ Public Class NetTools
             'ON
             Proz = Process.Start("/sbin/dhcpcd", "-n eth0")
             Proz.WaitForExit()
-            File.Create("/RW/Config/DHCP")
+            File.Create("/RW/Config/DHCP").Close()
         Else
             Dim Proz As System.Diagnostics.Process
             Dim ParsedIP As IPAddress = Nothing
@@ -154,7 +154,7 @@ Public Class NetTools
                 Try
                     ' If no gateway can be cut out of the output, the exception is swallowed and
                     ' the saved or zero value stands.
-                    Dim GatewayTemp As String = StandardOutput.Split(New String() {"default via "}, StringSplitOptions.RemoveEmptyEntries)(1).Split(New String() {" dev eth0"}, StringSplitOptions.RemoveEmptyEntries)(0)
+                    Dim GatewayTemp As String = StandardOutput.Split(New String() {"default via "}, StringSplitOptions.None)(1).Split(New String() {" dev eth0"}, StringSplitOptions.RemoveEmptyEntries)(0)
 
                     If GatewayTemp <> "" Then result = GatewayTemp
 
@@ -186,7 +186,7 @@ Public Class NetTools
             File.WriteAllText("/RW/Config/Gateway", newDefaultGateway)
 
             'Standardroute löschen
-            Dim DeleteStandardRouteProcess As Process = Process.Start("/sbin/route", "flush 0/0")
+            Dim DeleteStandardRouteProcess As Process = Process.Start("/sbin/ip", "route flush 0/0")
             ' The old default route is removed first; adding while one exists could leave two
             ' default routes.
             DeleteStandardRouteProcess.WaitForExit()
