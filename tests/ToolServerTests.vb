@@ -64,6 +64,37 @@ Public Class ToolServerTests
         Assert.Equal(File.ReadAllBytes(Path.Combine(clsMain.ToolsPath.FullName, "ServerA.FTF")), File.ReadAllBytes(Path.Combine(m_Folder, "ServerA.FTF")))
     End Sub
 
+    <Fact>
+    Public Sub CopiesFromTheServerToTheStickAndFromTheStickToTheServer()
+        Dim b As SellatorBase = InterfaceTestHost.Base()
+        clsMain.USBDirName = Directory.CreateDirectory(Path.Combine(InterfaceTestHost.AppDir, "stick-" & Guid.NewGuid.ToString("N"))).FullName & "/"
+        Dim item As ToolFileItem = b.Tools.GetToolFileItems(SellatorBase.eToolLocation.tlServer).First(Function(i) i.Filename = "ServerB.FTF")
+        Assert.True(item.CopyTo(SellatorBase.eToolLocation.tlUSB, False))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(m_Folder, "ServerB.FTF")), File.ReadAllBytes(Path.Combine(clsMain.USBDirName, "ServerB.FTF")))
+
+        File.WriteAllText(Path.Combine(clsMain.USBDirName, "ServerA.FTF"), InterfaceTestHost.MouldXml("ServerA", "R1", 250, 260))
+        item = b.Tools.GetToolFileItems(SellatorBase.eToolLocation.tlUSB).First(Function(i) i.Filename = "ServerA.FTF")
+        Assert.True(item.CopyTo(SellatorBase.eToolLocation.tlServer, False))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(clsMain.USBDirName, "ServerA.FTF")), File.ReadAllBytes(Path.Combine(m_Folder, "ServerA.FTF")))
+    End Sub
+
+    ' A mould sent as one frame made by GetFileBytes after its announcement.
+    <Fact>
+    Public Sub FileFrameFromGetFileBytesIsStoredByTheServer()
+        Dim local As String = Path.Combine(InterfaceTestHost.AppDir, "frame-" & Guid.NewGuid.ToString("N") & ".FTF")
+        File.WriteAllText(local, InterfaceTestHost.MouldXml("ServerC", "", 170, 180))
+        Using c As New TcpClient("127.0.0.1", 2600)
+            c.ReceiveTimeout = 5000
+            Dim s As NetworkStream = c.GetStream()
+            Dim announcement As Byte() = ToolClient.GetCommandBytes(ToolClient.NetworkCommand.FileAnnouncement, "ServerC.FTF")
+            s.Write(announcement, 0, announcement.Length)
+            Dim frame As Byte() = ToolClient.GetFileBytes(ToolClient.NetworkCommand.FileSend, local)
+            s.Write(frame, 0, frame.Length)
+            Assert.Equal(New Byte() {24, 0, 0, 0, 1, 0, 0, 0, 0}, New BinaryReader(s).ReadBytes(9))
+        End Using
+        Assert.Equal(File.ReadAllBytes(local), File.ReadAllBytes(Path.Combine(m_Folder, "ServerC.FTF")))
+    End Sub
+
     ' The main window's Moulds panel (frmMain, not shown) as an operator uses it: Server lists the server's moulds,
     ' Load downloads one and makes it the active mould, Copy of a local mould after the server list uploads it.
     <Fact>

@@ -66,14 +66,14 @@ Public Class ToolClient
         Dim f As FileInfo = New FileInfo(file)
         Dim reader = f.OpenRead()
 
-        Dim data = New Byte(CInt(reader.Length)) {}
+        Dim data = New Byte(CInt(reader.Length) - 1) {}
         reader.Read(data, 0, CInt(reader.Length))
 
-        Dim data2 = New Byte(data.Length - 1) {}
+        Dim data2 = New Byte(data.Length + 7) {}
         data.CopyTo(data2, 8)
 
         BitConverter.GetBytes(CInt(cmd)).CopyTo(data2, 0)
-        BitConverter.GetBytes(data2.Length).CopyTo(data2, 4)
+        BitConverter.GetBytes(data.Length).CopyTo(data2, 4)
 
         Return data2
     End Function
@@ -250,7 +250,12 @@ Public Class ToolClient
     End Sub
     Private Function GetResponse(ByRef stream As NetworkStream, ByRef payload As Byte()) As NetworkCommand
         Dim data = New Byte(7) {}
-        stream.Read(data, 0, 8)
+        Dim got As Integer = 0
+        Do While got < 8
+            Dim n As Integer = stream.Read(data, got, 8 - got)
+            If n <= 0 Then Throw New IOException("Tool server closed the connection")
+            got = got + n
+        Loop
         Dim command As NetworkCommand = CType(BitConverter.ToInt32(data, 0), NetworkCommand)
         Dim ln = BitConverter.ToInt32(data, 4)
         Dim ptr As Integer = 0

@@ -156,9 +156,9 @@ Public Class ToolFileItem
                     clsMain.Base.ToolClient.GetToolFromServer(Me.Filename, newFilename)
                 End If
             Else
-                If Location = SellatorBase.eToolLocation.tlServer And newLocation = SellatorBase.eToolLocation.tlLocal Then
+                If Location = SellatorBase.eToolLocation.tlServer Then
                     Return clsMain.Base.ToolClient.GetToolFromServer(Me.Filename, newFilename)
-                ElseIf Location = SellatorBase.eToolLocation.tlLocal And newLocation = SellatorBase.eToolLocation.tlServer Then
+                ElseIf newLocation = SellatorBase.eToolLocation.tlServer Then
                     Select Case clsMain.Base.ToolClient.SendToolToServer(Me.Filename, OldFilename)
                         Case ToolClient.eSendToServerResult.Success
                             m_LastServerErrorText = ""
