@@ -126,6 +126,26 @@ Public Class ToolServerTests
         End Try
     End Sub
 
+    ' Discovery started again on a port of its own: a master's search from 127.0.0.2 makes the searching slave
+    ' answer by broadcast, which fails on loopback alone; the tool server's packet after it is still taken.
+    <Fact>
+    Public Sub DiscoveryRestartedGoesOnAfterAFailedAnswerAndFindsTheToolServer()
+        Dim d As New UDPDiscovery(2610)
+        d.MyFeatures = DiscoveryData.Features.SlaveSearching
+        d.StartServer()
+        d.Restart()
+        Try
+            Using peer As New UdpClient(New IPEndPoint(IPAddress.Parse("127.0.0.2"), 0))
+                For Each packet As String In {"M;Vario;1;8;16;;", "T;ToolServer;1;0;8;;"}
+                    peer.Send(Text.Encoding.ASCII.GetBytes(packet), packet.Length, "127.0.0.1", 2610)
+                Next
+                Assert.True(WaitFor(Function() d.Discoverd.Any(Function(x) x.Identifier = "T"), 5))
+            End Using
+        Finally
+            d.stopRunning()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ServerDownGivesNoListAndKeepsTheLocalMould()
         Dim item As ToolFileItem = InterfaceTestHost.Base().Tools.GetToolFileItems(SellatorBase.eToolLocation.tlServer).First(Function(i) i.Filename = "ServerA.FTF")

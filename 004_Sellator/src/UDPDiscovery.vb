@@ -58,6 +58,7 @@ Public Class UDPDiscovery
   End Sub
   Public Sub New(ByVal mUpdPort As Integer)
     m_UPDPort = mUpdPort
+    m_BroadcastEndpoint = New System.Net.IPEndPoint(System.Net.IPAddress.Broadcast, mUpdPort)
     m_MyDiscoveryData = New DiscoveryData
     m_MyDiscoveryData.ZoneCount = clsMain.Base.SystemSettings.DeviceZoneCount
     If clsMain.PlattformType = SellatorBase.ePlattformType.WindowsCE Then
@@ -66,7 +67,6 @@ Public Class UDPDiscovery
       m_MyDiscoveryData.Name = "JetMaster TP"
     Else
       m_MyDiscoveryData.Name = "Vario"
-      m_BroadcastEndpoint = New System.Net.IPEndPoint(System.Net.IPAddress.Broadcast, mUpdPort)
     End If
     m_MyDiscoveryData.SelectedFeatures = DiscoveryData.Features.AutoSN
     m_MyDiscoveryData.SerialNumber = clsMain.Base.SystemSettings.SerialNumber
@@ -102,6 +102,9 @@ Public Class UDPDiscovery
       End If
       If Not m_UDPReciever Is Nothing Then
         m_UDPReciever.Close()
+      End If
+      If Not m_UDPLinuxReciever Is Nothing Then
+        m_UDPLinuxReciever.Close()
       End If
     Catch ex As Exception
     End Try
@@ -150,6 +153,7 @@ Public Class UDPDiscovery
     Try
       m_UDPSender.Close()
       m_UDPReciever.Close()
+      m_UDPLinuxReciever.Close()
     Catch ex As Exception
       System.Threading.Thread.Sleep(2000)
     End Try
@@ -166,28 +170,32 @@ Public Class UDPDiscovery
   End Sub
 
   Private Sub HandleData(ByRef recievedBytes As Byte(), ByVal RemoteEndpoint As Net.IPEndPoint)
-    Dim s As String = System.Text.ASCIIEncoding.ASCII.GetString(recievedBytes, 0, recievedBytes.Length)
-    Dim scs As New DiscoveryData(s, RemoteEndpoint.Address.ToString)
+    Try
+      Dim s As String = System.Text.ASCIIEncoding.ASCII.GetString(recievedBytes, 0, recievedBytes.Length)
+      Dim scs As New DiscoveryData(s, RemoteEndpoint.Address.ToString)
 
-    CentralLog.Log(CentralLog.eSeverity.Low, CentralLog.eCategory.Maintenance, scs.IpAddress & " " & scs.ToString)
+      CentralLog.Log(CentralLog.eSeverity.Low, CentralLog.eCategory.Maintenance, scs.IpAddress & " " & scs.ToString)
 
-    If m_IsServer = False Then
-    If Object.Equals(RemoteEndpoint.Address, System.Net.IPAddress.Parse(clsMain.Base.NetworkTools.IPNumber)) Then Return
-    End If
+      If m_IsServer = False Then
+      If Object.Equals(RemoteEndpoint.Address, System.Net.IPAddress.Parse(clsMain.Base.NetworkTools.IPNumber)) Then Return
+      End If
 
-    SyncLock m_Lock
-      For i As Integer = 0 To m_Discoverd.Count - 1
-        If m_Discoverd(i).IpAddress = RemoteEndpoint.Address.ToString() Then
-          m_Discoverd.Remove(m_Discoverd(i))
-          Exit For
-        End If
-      Next
-      m_Discoverd.Add(scs)
-    End SyncLock
+      SyncLock m_Lock
+        For i As Integer = 0 To m_Discoverd.Count - 1
+          If m_Discoverd(i).IpAddress = RemoteEndpoint.Address.ToString() Then
+            m_Discoverd.Remove(m_Discoverd(i))
+            Exit For
+          End If
+        Next
+        m_Discoverd.Add(scs)
+      End SyncLock
 
-    If (m_MyDiscoveryData.SelectedFeatures And 32) AndAlso (scs.SelectedFeatures And 16) Then
-      m_UDPSender.Send(m_MyDiscoveryData.ToSendBytes, m_MyDiscoveryData.ToSendBytes.Length, CType(m_BroadcastEndpoint, Net.IPEndPoint))
-    End If
+      If (m_MyDiscoveryData.SelectedFeatures And 32) AndAlso (scs.SelectedFeatures And 16) Then
+        m_UDPSender.Send(m_MyDiscoveryData.ToSendBytes, m_MyDiscoveryData.ToSendBytes.Length, CType(m_BroadcastEndpoint, Net.IPEndPoint))
+      End If
+    Catch ex As Exception
+      CentralLog.Log(CentralLog.eSeverity.Medium, CentralLog.eCategory.Maintenance, "Discovery packet failed: " & ex.Message)
+    End Try
 
   End Sub
 
