@@ -87,7 +87,7 @@ Public Class ToolServer
         Return data
     End Function
 
-    ' header and payload in one write: the client reads the header with a single Read
+    ' header and payload in one write
     Private Sub Send(s As NetworkStream, Command As Integer, payload As Byte())
         Dim frame(7 + payload.Length) As Byte
         BitConverter.GetBytes(Command).CopyTo(frame, 0)
