@@ -196,6 +196,18 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub ZoneBoxFillsItsWholeSizeAfterAResize()
+        Dim Box As New SellatorBox
+        For Each Wanted As Size In {New Size(40, 20), New Size(80, 40)}
+            Box.Size = Wanted
+            Using Target As New Bitmap(Wanted.Width, Wanted.Height), G As Graphics = Graphics.FromImage(Target)
+                Box.MyPaint(New PaintEventArgs(G, Box.ClientRectangle))
+                Assert.Equal(Color.DarkGray.ToArgb, Target.GetPixel(Wanted.Width - 1, Wanted.Height - 1).ToArgb)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ZoneDialogTakesTheSetPointOverOnEnterAndDropsItOnExit()
         Dim Zone As Zone = New Tool("ZoneTest").GetZoneByNo(1)
         Zone.InterfaceTempSetPoint(200)

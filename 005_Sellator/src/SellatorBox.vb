@@ -135,7 +135,7 @@ Public Class SellatorBox
                 m_Columns = Math.Sqrt(m_BoxType) + 1
 
         End Select
-        m_FontTemplate = New Font("Arial", 16, FontStyle.Bold)
+        If m_FontTemplate Is Nothing Then m_FontTemplate = New Font("Arial", 16, FontStyle.Bold)
         ' The level bar is shown only up to 96 tiles, since larger grids leave too little tile
         ' width.
         m_ShowRateLevelBar = (m_BoxType <= eBoxType.bt96)
@@ -179,8 +179,9 @@ Public Class SellatorBox
         ' resizing and SetTool only need to invalidate.
         InitValues()
 
-        ' The buffer is created once, at the size the control has on its first paint.
-        If m_Buffer Is Nothing Then
+        ' The buffer is made at the control's size on the first paint and again after a resize.
+        If m_Buffer Is Nothing OrElse m_Buffer.Size <> Size Then
+            If m_Buffer IsNot Nothing Then m_Buffer.Dispose()
             m_Buffer = New Bitmap(Width, Height)
         End If
         Dim G As Graphics = Graphics.FromImage(m_Buffer)
@@ -197,6 +198,7 @@ Public Class SellatorBox
             Next
         End If
         e.Graphics.DrawImage(m_Buffer, 0, 0)
+        G.Dispose()
 
     End Sub
 
@@ -207,13 +209,15 @@ Public Class SellatorBox
     Private Function MinimizeFontSize(ByVal Gx As Graphics, ByVal SourceFont As Font, ByVal MaxSize As Size, ByVal Text As String) As Font
 
         ' Returns the largest size from 14 down to 4 that fits. If even 4 does not fit, the
-        ' 16-point template comes back, larger than every size tried.
+        ' 16-point template comes back, larger than every size tried. A new font returned is the
+        ' caller's to dispose.
         For FontSize As Integer = 14 To 4 Step -1
             Dim NewFont As New Font(SourceFont.Name, FontSize, SourceFont.Style)
             Dim szf As SizeF = Gx.MeasureString(Text, NewFont)
             If szf.Width <= MaxSize.Width And szf.Height <= MaxSize.Height Then
                 Return NewFont
             End If
+            NewFont.Dispose()
         Next
         Return SourceFont
     End Function
@@ -304,6 +308,7 @@ Public Class SellatorBox
 
         ' The font is fitted to three characters, so every value line in this band has the same
         ' size whatever the actual text.
+        If CurrentFont IsNot m_FontTemplate Then CurrentFont.Dispose()
         CurrentFont = MinimizeFontSize(Graphics, m_FontTemplate, New Size(m_ColWidth, m_TopPartHeight - CONSTBorderWidth * 2), "AAA")
         SizeF = [Graphics].MeasureString("AAA", CurrentFont)
         If (CurrentZone.isActiv) Then
@@ -368,11 +373,17 @@ Public Class SellatorBox
                 [Graphics].FillRectangle(RateLevelBrush, R)
             End If
         Else
+            If CurrentFont IsNot m_FontTemplate Then CurrentFont.Dispose()
             CurrentFont = MinimizeFontSize(Graphics, m_FontTemplate, New Size(m_ColWidth, m_TopPartHeight - CONSTBorderWidth * 2), "OFF")
             X = TempX * m_ColWidth + m_ColWidth / 2
             Y = TempY * m_RowHeight + m_TopPartHeight + m_TopPartHeight - CurrentFont.Size
             [Graphics].DrawString("OFF", CurrentFont, ValueTextBrush, X, Y, StringFormat)
         End If
+        ' The fitted font and the drawing tools of this zone are released; the template stays.
+        If CurrentFont IsNot m_FontTemplate Then CurrentFont.Dispose()
+        For Each Item As IDisposable In New IDisposable() {M_Pen, StringFormat, BackGroundBrush, TopPartBrush, TopPartBrush2, TopPartBrush2w, TopPartBrushT, ValueBrush, ValueTextBrush, LevelBarBrush, RateLevelBrush, PrimBrush}
+            Item.Dispose()
+        Next
     End Sub
 
     Private Sub PaintZone(ByVal CurrentZone As Zone, ByVal [Graphics] As Graphics)
