@@ -182,6 +182,18 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub FrenchKeyboardTypesTheLowerCaseMOfAFileName()
+        File.WriteAllText(Path.Combine(Dir, "System", "LanguageTexts.txt"), "Key" & vbTab & "Key" & vbTab & "English" & vbTab & "French" & vbLf & vbTab & vbTab & "EN" & vbTab & "FR" & vbLf)
+        clsMain.Base.SystemSettings.LanguageNo = 2
+        clsMain.Base.SpecialSetLanguage(New Language)
+        Dim Keys As New TouchKeyboard With {.IsOnlyFileSystemCharacters = True}
+        Keys.Value = ""
+        Keys.Touch(2, 9, 40)   ' M, upper case for the first letter
+        Keys.Touch(2, 9, 40)   ' m
+        Assert.Equal("Mm", Keys.Value)
+    End Sub
+
+    <Fact>
     Public Sub SmallKeyboardGivesTheKeyTouchedNearItsLeftEdge()
         Dim Keys As New SellatorTextKeyboardSmall
         Keys.Value = ""

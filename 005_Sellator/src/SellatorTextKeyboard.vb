@@ -222,7 +222,7 @@ Public Class SellatorTextKeyboard
                 m_KeysNoShift(0) = m_KeysShift(0)
                 If m_IsOnlyFileSystemCharacters Then
                     m_KeysNoShift(1) = "a,z,e,r,t,y,u,i,o,p,"
-                    m_KeysNoShift(2) = "q,s,d,f,g,h,j,k,l,+,"
+                    m_KeysNoShift(2) = "q,s,d,f,g,h,j,k,l,m,"
                 Else
                     m_KeysNoShift(1) = "a,z,e,r,t,y,u,i,o,p,:"
                     m_KeysNoShift(2) = "q,s,d,f,g,h,j,k,l,m,?"
