@@ -138,6 +138,23 @@ Public Class BeatTests
                          End Sub)
     End Sub
 
+    ' The service screen's output button on an output that is high switches it low, shown as a low output.
+    <Fact>
+    Public Sub ServiceScreenSwitchesAHighOutputLow()
+        Dim hw As DRV_TR16 = CType(Hardware(), DRV_TR16)
+        Dim Frm As New frmVarioDebug
+        Frm.Show()
+        Try
+            Dim Grid As DataGridView = CType(Frm.Controls.Find("DataGridViewOutput", True)(0), DataGridView)
+            hw.DebugPinInfo(0).ActualOutput = Device.IODebugInfo.OutputState.HIGH_Setted
+            GetType(frmVarioDebug).GetMethod("DataGridViewOutput_CellContentClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Frm, {Grid, New DataGridViewCellEventArgs(1, 0)})
+            Assert.Equal(Device.IODebugInfo.OutputState.LOW_Setted, hw.DebugPinInfo(0).ActualOutput)
+            Assert.Equal(Color.Gainsboro, Grid.Rows(0).Cells(2).Style.BackColor)
+        Finally
+            CType(Frm.Controls.Find("SellatorButton1", True)(0), Button).PerformClick()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ZoneDialogSwitchesAZoneToManualAtItsRateLevel()
         WithMould(4, 25, Sub(t, zn, dz, hw)

@@ -240,8 +240,8 @@ Public Class frmVarioDebug
 
             If v.ActualOutput = Device.IODebugInfo.OutputState.HIGH_Setted Then
                 hw.LinuxIo.SetIOValue(v.Bank - 1, v.Bank_Offset, False)
-                v.ActualOutput = Device.IODebugInfo.OutputState.FAILURE
-                DataGridViewOutput.Rows(e.RowIndex).Cells(2).Style.BackColor = Color.Red
+                v.ActualOutput = Device.IODebugInfo.OutputState.LOW_Setted
+                DataGridViewOutput.Rows(e.RowIndex).Cells(2).Style.BackColor = Color.Gainsboro
             Else
                 hw.LinuxIo.SetIOValue(v.Bank - 1, v.Bank_Offset, True)
                 DataGridViewOutput.Rows(e.RowIndex).Cells(2).Style.BackColor = Color.Green
@@ -265,10 +265,15 @@ Public Class frmVarioDebug
     Private Sub SellatorButton4_Click(sender As Object, e As EventArgs) Handles SellatorButton4.Click
         If clsMain.ShowMessagebox("Update Touch Config?", "Update Touch Config?", MessageBoxButtons.YesNo) = DialogResult.Yes Then
 
-            Process.Start(New ProcessStartInfo("/home/mxt-app/mxt-app", "--load /home/Sellator_Konfig_26_04_2021.raw") With {
+            Dim p = Process.Start(New ProcessStartInfo("/home/mxt-app/mxt-app", "--load /home/Sellator_Konfig_26_04_2021.raw") With {
                           .RedirectStandardOutput = True,
                           .RedirectStandardError = True,
                           .UseShellExecute = False})
+
+            ' The output is read before WaitForExit, so a full pipe cannot block the tool.
+            Console.WriteLine(p.StandardOutput.ReadToEnd)
+            Console.WriteLine(p.StandardError.ReadToEnd)
+            p.WaitForExit()
 
             clsMain.ShowMessagebox("Update Done", "Update Done", MessageBoxButtons.OK)
         End If
