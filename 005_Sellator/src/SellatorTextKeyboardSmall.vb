@@ -114,16 +114,18 @@ Public Class SellatorTextKeyboardSmall
     End Sub
     Private Sub DefinePossibleCharacters()
         ReDim m_Keys(4)
+        Dim Picture As Image = My.Resources.KeyBoardToolSearchHighRes
 
         Select Case clsMain.Base.Language.ShortCut
             Case "FR"
                 m_PicPart1 = My.Resources.KeyBoardToolSearch_FR
+                Picture = m_PicPart1
             Case Else
                 m_PicPart1 = My.Resources.KeyBoardToolSearch
         End Select
-        ' Only the width and height of the language picture are used. The drawn content is always
-        ' the high-resolution search picture stretched to that size.
-        m_PicPart1 = New Bitmap(My.Resources.KeyBoardToolSearchHighRes, New Size(CInt(m_PicPart1.Width * clsMain.GlobalScale.Width), CInt(m_PicPart1.Height * clsMain.GlobalScale.Height)))
+        ' The picture drawn is scaled from the size of the language picture: the high-resolution
+        ' search picture for the standard layout, the French picture itself for AZERTY.
+        m_PicPart1 = New Bitmap(Picture, New Size(CInt(m_PicPart1.Width * clsMain.GlobalScale.Width), CInt(m_PicPart1.Height * clsMain.GlobalScale.Height)))
 
         Select Case clsMain.Base.Language.ShortCut
             Case "FR"
