@@ -1,7 +1,7 @@
 Public Class frmSystemDateTime
     ''' <summary>
     ''' The field order and UShort sizes must match the native SYSTEMTIME layout passed ByRef to
-    ''' GetLocalTime, so do not reorder or retype them.
+    ''' GetLocalTime, SetLocalTime and SetSystemTime, so do not reorder or retype them.
     ''' </summary>
     Private Structure SYSTEMTIME
         Dim Year As UShort
@@ -86,14 +86,25 @@ Public Class frmSystemDateTime
     ''' <param name="newTime">Neue Systemzeit</param>
     ''' <param name="isUTCTime">Zeitangabe als UTC_Zeit</param>
     Public Shared Sub SetSystemDateTime(newTime As DateTime, isUTCTime As Boolean)
+        ' Win32 and CE PocketPC set the clock through the native calls, Linux through its programs.
+        If clsMain.PlattformType <> SellatorBase.ePlattformType.LinuxEmbedded Then
+            Dim st As New SYSTEMTIME With {.Year = newTime.Year, .Month = newTime.Month, .Day = newTime.Day, .Hour = newTime.Hour, .Minute = newTime.Minute, .Second = newTime.Second}
+            If (isUTCTime) Then
+                SetSystemTime(st)
+            Else
+                SetLocalTime(st)
+            End If
+            clsMain.frmMainRef.ResetTimer()
+            Return
+        End If
         Dim sTime As String
         ' This string is passed to /bin/date --set, so it must stay in a format that date accepts.
         sTime = newTime.ToString("yyyy.MM.dd-HH:mm:ss")
         ' Datum und Uhrzeit setzen
         If (isUTCTime) Then
-            Process.Start("/bin/date", "-u --set " & sTime)
+            Process.Start("/bin/date", "-u --set " & sTime).WaitForExit()
         Else
-            Process.Start("/bin/date", "--set " & sTime)
+            Process.Start("/bin/date", "--set " & sTime).WaitForExit()
         End If
 
         ' Datei System wieder auf Read/Write setzen
