@@ -179,14 +179,13 @@ Partial Public Class clsMain
                         ' Entries are appended to SystemError.txt on the stick, each one framed by
                         ' dash lines.
                         Dim f As New FileInfo(Path.Combine(Base.USBStickDirName, "SystemError.txt"))
-                        Dim sw As StreamWriter
-                        sw = f.AppendText
-                        sw.WriteLine("-------------------------------------------------------------------------------")
-                        sw.WriteLine("System Error: " & tmpTime.ToString)
-                        sw.WriteLine("Exeption:")
-                        sw.WriteLine(e.ExceptionObject.ToString())
-                        sw.WriteLine("-------------------------------------------------------------------------------")
-                        sw.Close()
+                        Using sw As StreamWriter = f.AppendText
+                            sw.WriteLine("-------------------------------------------------------------------------------")
+                            sw.WriteLine("System Error: " & tmpTime.ToString)
+                            sw.WriteLine("Exeption:")
+                            sw.WriteLine(e.ExceptionObject.ToString())
+                            sw.WriteLine("-------------------------------------------------------------------------------")
+                        End Using
 
                     Else
                         ShowMessagebox("No USB stick found! Please note this error message!" & vbCrLf & _

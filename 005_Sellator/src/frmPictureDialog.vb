@@ -57,7 +57,7 @@ Public Class frmPictureDialog
             AddHandler Button.Click, AddressOf HandleActions
             ' This is tested after adding, so at least one button always exists. The loop stops
             ' when the next button would not fit above the form bottom less Space.
-            If Top + BtnPictureDefine.Height + Space > Me.Height - Space Then
+            If Top + BtnPictureDefine.Height > Me.Height - Space Then
                 Exit For
             End If
         Next

@@ -22,10 +22,10 @@ Public Class frmStartTimer
                 m_StartTime = New Date(.StartTimerDateTime.Year, .StartTimerDateTime.Month, .StartTimerDateTime.Day, .StartTimerDateTime.Hour, .StartTimerDateTime.Minute, 0)
                 Dim dt As DateTime = Now
                 m_MinStartTime = dt
-                ' With a saved start time the minimum is the next quarter hour but keeps the
-                ' current seconds, e.g. 10:07:30 gives 10:15:30.
+                ' With a saved start time the minimum is also the next quarter hour from the full
+                ' hour, e.g. 10:07:30 gives 10:15:00.
                 Dim xDiff As Integer = m_MinStartTime.Minute Mod 15
-                m_MinStartTime = dt.AddMinutes(-xDiff + 15)
+                m_MinStartTime = New Date(dt.Year, dt.Month, dt.Day, dt.Hour, 0, 0).AddMinutes(dt.Minute - xDiff + 15)
             Else
                 Dim dt As DateTime = Now
                 Dim xDiff As Integer = dt.Minute Mod 15
