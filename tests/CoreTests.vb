@@ -295,6 +295,13 @@ Public Class CoreTests
         Assert.Equal("User", b.UserLevelText)
         Assert.Equal("Neu", lang.GetText("KeyNotInFile", "Neu"))
         Assert.Equal("Neu", lang.GetText("KeyNotInFile", "Anders"))
+
+        ' a language's flag is its gif in System/Flags
+        Dim item = lang.GetLanguages()(0)
+        Using gif As New Drawing.Bitmap(4, 3)
+            gif.Save(item.FlagFileName, Drawing.Imaging.ImageFormat.Gif)
+        End Using
+        Assert.Equal(4, item.Image.Width)
     End Sub
 
     <Fact>

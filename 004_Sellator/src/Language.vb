@@ -396,7 +396,7 @@ Public Class LanguageItem
     Public ReadOnly Property Image() As Bitmap
         Get
             If hasImage Then
-                Return System.Drawing.Image.FromFile(FlagFileName.Replace("gif", "jpg"))
+                Return System.Drawing.Image.FromFile(FlagFileName)
             Else
                 Return Nothing
             End If
@@ -446,6 +446,7 @@ Public Class DiagInformations
                     End If
                 End While
                 MyBase.Add(New DiagInfomation(eStatus, Titel, Reason, Solution))
+                Sreader.Close()
                 Sreader = Nothing
             Else
                 ' A placeholder entry keeps every listed status answerable when its file is
