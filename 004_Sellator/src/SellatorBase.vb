@@ -818,11 +818,13 @@ Public Class SellatorBase
             If data.IndexOf("<MASTER_KEY_SECRET>") = 0 Then
                 m_ActualUserLevel = eUserLevel.ulMasterKey
                 m_IsUserLoggedOn = True
+                CalculateAutoLogOffTime()
                 Return True
             End If
             If data.IndexOf("<ADMIN_KEY_SECRET>") = 0 Then
                 m_ActualUserLevel = eUserLevel.ulAdmin
                 m_IsUserLoggedOn = True
+                CalculateAutoLogOffTime()
                 Return True
             End If
 

@@ -128,8 +128,6 @@ Public Class frmLogin
 
     Private Sub btnUSBKey_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUSBKey.Click
         If clsMain.Base.LogonByUSBKey() Then
-            ' The same auto-logoff time as a password logon.
-            clsMain.Base.ResetAutoLogOffProcess()
             Me.Close()
         Else
             labStatus.Text = GetText("msgNoUSBKey", "No valid key found on the USB stick")
