@@ -96,6 +96,24 @@ Public Class BeatTests
                          End Sub)
     End Sub
 
+    ' An external reduction on a mould without a reduction timer starts its switch-off clock at once: a reduction
+    ' time given later counts the switch-off delay from there.
+    <Fact>
+    Public Sub ExternalReductionWithoutTimerStartsTheSwitchOffClock()
+        WithMould(1, 25, Sub(t, zn, dz, hw)
+                             Dim st As SystemState = clsMain.Base.SystemState
+                             t.ReductionTime = 0
+                             t.SwitchOffDelay = 5
+                             st.EnableReduction(True)
+                             st.GUISystemBeat()
+                             Assert.Equal(SellatorBase.eReductionState.asEnabledExternal, st.ReductionState)
+                             t.ReductionTime = 30
+                             st.GUISystemBeat()
+                             Assert.Contains(st.RemainingSwichoffTimeText, {"05:00", "04:59"})
+                             Assert.False(st.isAutoSwitchOffActivated)
+                         End Sub)
+    End Sub
+
     ' True when the zone box of the mould draws the language text kept in Field: changing the text
     ' changes the picture.
     Private Shared Function BoxShowsText(t As Tool, Field As String) As Boolean

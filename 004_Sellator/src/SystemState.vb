@@ -26,6 +26,7 @@ Public Class SystemState
     Private m_OperationMode As eOperationMode = eOperationMode.RegulationZonesOff
     Private m_ActualSynchronisationStepTemp As Double
     Private m_RemainingTime As TimeSpan
+    Private m_RemainingReductionTime As TimeSpan
     Private m_DiagZoneIdx As Integer
     Private m_DiagHeatupZones As List(Of Zone)
     Private m_DiagZonesSortedByCurrent As List(Of Zone)
@@ -300,8 +301,7 @@ Public Class SystemState
 
     Public Sub DisableBoost()
         m_BoostState = eBoostState.asDisabled
-        ' Nothing assigns TimeSpan.Zero. m_RemainingTime is shared by the boost and reduction
-        ' timers.
+        ' Nothing assigns TimeSpan.Zero.
         m_RemainingTime = Nothing
         RaiseEvent OperationModeChanged()
     End Sub
@@ -334,7 +334,7 @@ Public Class SystemState
         ' monitoring until the next NewInterfaceConnection.
         If m_ReductionState = eReductionState.asEnabledIntern And isInterfaceMonitoringError Then ResetInterfaceConnection()
         m_ReductionState = eReductionState.asDisabled
-        m_RemainingTime = Nothing
+        m_RemainingReductionTime = Nothing
         m_LastSGMReadyTime = Now
         RaiseEvent OperationModeChanged()
     End Sub
@@ -360,7 +360,7 @@ Public Class SystemState
     Public ReadOnly Property RemainingReductionTimeText() As String
         Get
             If m_ReductionState = eReductionState.asTimerStarted Then
-                Return m_RemainingTime.ToString().Substring(3)
+                Return m_RemainingReductionTime.ToString().Substring(3)
             Else
                 Return ""
             End If
@@ -370,12 +370,14 @@ Public Class SystemState
     Public ReadOnly Property RemainingBoostTimeText() As String
         Get
             If clsMain.Base.Tools.ActiveTool.BoostTimerEnabled Then
+                ' The hours are shown only from one hour on.
                 If m_BoostState = eBoostState.asEnabledExtern Or m_BoostState = eBoostState.asEnabledIntern Then
-                    Return m_RemainingTime.ToString().Substring(3)
+                    Return If(m_RemainingTime.Hours > 0, m_RemainingTime.ToString(), m_RemainingTime.ToString().Substring(3))
                 Else
                     ' Before the boost is running, this shows the full configured BoostTime.
-                    ' Example: 15 min gives "15:00".
-                    Return (New TimeSpan(0, clsMain.Base.Tools.ActiveTool.BoostTime, 0)).ToString().Substring(3)
+                    ' Example: 15 min gives "15:00", 90 min "01:30:00".
+                    Dim Configured As New TimeSpan(0, clsMain.Base.Tools.ActiveTool.BoostTime, 0)
+                    Return If(Configured.Hours > 0, Configured.ToString(), Configured.ToString().Substring(3))
                 End If
             Else
                 Return ""
@@ -450,21 +452,23 @@ Public Class SystemState
                 If clsMain.Base.Tools.ActiveTool.ReductionTimerEnabled Then
 
                     Dim diff As Integer = DateDiff(DateInterval.Second, m_ReductionActivationTime, Now)
-                    ' This overwrites the shared m_RemainingTime after the boost block in the same
-                    ' beat. Example: ReductionTime 30 min expires after 1800 s, which moves the
-                    ' state to asEnabledExternal and starts the switch-off clock.
-                    m_RemainingTime = New TimeSpan(0, clsMain.Base.Tools.ActiveTool.ReductionTime, 0)
-                    m_RemainingTime = m_RemainingTime.Subtract(New TimeSpan(0, 0, diff))
-                    If (m_RemainingTime.TotalSeconds <= 0.0) Then
+                    ' Example: ReductionTime 30 min expires after 1800 s, which moves the state to
+                    ' asEnabledExternal and starts the switch-off clock.
+                    m_RemainingReductionTime = New TimeSpan(0, clsMain.Base.Tools.ActiveTool.ReductionTime, 0)
+                    m_RemainingReductionTime = m_RemainingReductionTime.Subtract(New TimeSpan(0, 0, diff))
+                    If (m_RemainingReductionTime.TotalSeconds <= 0.0) Then
                         m_ReductionState = eReductionState.asEnabledExternal
                         m_SwitchOffRemainingTime = New TimeSpan(0, clsMain.Base.Tools.ActiveTool.SwitchOffDelay, 0)
                         m_SwitchOffActivationTime = Now
                         m_AutoSwitchOffActivated = False
                         RaiseEvent OperationModeChanged()
-                        m_RemainingTime = Nothing
+                        m_RemainingReductionTime = Nothing
                     End If
                 Else
+                    ' Without a reduction timer the switch-off clock starts at once.
                     m_ReductionState = eReductionState.asEnabledExternal
+                    m_SwitchOffActivationTime = Now
+                    m_AutoSwitchOffActivated = False
                 End If
 
             Case eReductionState.asEnabledExternal
@@ -475,7 +479,7 @@ Public Class SystemState
                     m_SwitchOffRemainingTime = New TimeSpan(0, clsMain.Base.Tools.ActiveTool.SwitchOffDelay, 0)
                     m_SwitchOffRemainingTime = m_SwitchOffRemainingTime.Subtract(New TimeSpan(0, 0, diff))
                     If (m_SwitchOffRemainingTime.TotalSeconds <= 0.0) Then
-                        ' Once set, this stays True until the reduction timer expires again;
+                        ' Once set, this stays True until the reduction turns external again;
                         ' DisableReduction does not clear it.
                         m_AutoSwitchOffActivated = True
                     End If
