@@ -693,8 +693,10 @@ Public Class SystemSettings
     Sub New(language As Integer)
         MyBase.New()
         m_DeviceZoneCount = 999
-        m_Filename = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase), "System")
+        m_Filename = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location), "System")
         LanguageNo = language
+        m_DMS_MultipleIPList = New String(DMS_Max_IPs) {}
+        m_DMS_MultipleSubList = New String(DMS_Max_IPs) {}
 
     End Sub
 
