@@ -2120,7 +2120,7 @@ Public Class Zone
                     Return 0
                 End If
 
-                If TempActual < Me.TempSetPoint - Me.Parent.TempLowerLevel Then
+                If TempActual < Me.TempSetPoint - Me.TempLowerLevel Then
                     Return 0
                 End If
 
@@ -3196,12 +3196,12 @@ Public Class Zone
         ReDim TempSetPointArray(3600 - 1)
         ReDim TempActualPointArray(3600 - 1)
         ReDim RateLevelArray(3600 - 1)
-        Array.Copy(m_TempSetPointValues, m_WritePointer, TempSetPointArray, 0, (3600 - 1) - m_WritePointer)
-        Array.Copy(m_TempSetPointValues, 0, TempSetPointArray, (3600 - 1) - m_WritePointer, m_WritePointer)
-        Array.Copy(m_TempValues, m_WritePointer, TempActualPointArray, 0, (3600 - 1) - m_WritePointer)
-        Array.Copy(m_TempValues, 0, TempActualPointArray, (3600 - 1) - m_WritePointer, m_WritePointer)
-        Array.Copy(m_RateLevelValues, m_WritePointer, RateLevelArray, 0, (3600 - 1) - m_WritePointer)
-        Array.Copy(m_RateLevelValues, 0, RateLevelArray, (3600 - 1) - m_WritePointer, m_WritePointer)
+        Array.Copy(m_TempSetPointValues, m_WritePointer, TempSetPointArray, 0, 3600 - m_WritePointer)
+        Array.Copy(m_TempSetPointValues, 0, TempSetPointArray, 3600 - m_WritePointer, m_WritePointer)
+        Array.Copy(m_TempValues, m_WritePointer, TempActualPointArray, 0, 3600 - m_WritePointer)
+        Array.Copy(m_TempValues, 0, TempActualPointArray, 3600 - m_WritePointer, m_WritePointer)
+        Array.Copy(m_RateLevelValues, m_WritePointer, RateLevelArray, 0, 3600 - m_WritePointer)
+        Array.Copy(m_RateLevelValues, 0, RateLevelArray, 3600 - m_WritePointer, m_WritePointer)
     End Sub
 
     Friend Sub CreateLongTermStorage()
