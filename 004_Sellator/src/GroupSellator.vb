@@ -183,9 +183,9 @@ Public Class Group
     End Property
     Public ReadOnly Property No() As Integer
         Get
-            ' 1-based position in "ABCDEFGHIJ": "A" gives 1 and "J" gives 10. A key not found
-            ' there gives 0.
-            Return ("ABCDEFGHIJ").IndexOf(m_Key) + 1
+            ' 1-based position in "ABCDEFGHIJK": "A" gives 1 and "K" gives 11, so the logbook
+            ' shows the key as Chr(No + 64). A key not found there gives 0.
+            Return ("ABCDEFGHIJK").IndexOf(m_Key) + 1
         End Get
     End Property
     Public ReadOnly Property Key() As String

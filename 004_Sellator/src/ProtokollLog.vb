@@ -42,9 +42,9 @@ Public Class ProtokollLog
             Try
                 m_LogFileStream.Close()
                 m_LogFileStream.Dispose()
-                m_LogFileStream = Nothing
             Catch
             End Try
+            m_LogFileStream = Nothing
         End Try
     End Sub
 

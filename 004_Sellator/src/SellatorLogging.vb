@@ -342,8 +342,11 @@ Public Class LogBook
             For i As Integer = 0 To 256
                 ' Cleared so the first error of the new process is logged as a new "Comes" entry.
                 m_ZoneTempError(i) = False
+                m_ZoneLeakError(i) = False
                 m_ZoneCurrentError(i) = False
             Next
+            m_BoostError = False
+            m_ReductionError = False
 
             'Start Logbook Entry loggen
             AddLogBookEntry(eLogBookEntryType.ProcessStart, eLogEntryDirection.Comes, 0, 0, 0, 0, 0)

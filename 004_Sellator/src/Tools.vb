@@ -348,7 +348,7 @@ Public Class Tools
     Public Function ImportJETmasterV1ToolFile(ByVal V1ToolFile As FileInfo) As Boolean
         Dim Tool As Tool = Nothing
         Dim CurrentZone As Zone = Nothing
-        Dim XMLReader As New XmlTextReader(V1ToolFile.FullName)
+        Using XMLReader As New XmlTextReader(V1ToolFile.FullName)
         Do While (XMLReader.Read())
             Select Case XMLReader.NodeType
                 Case XmlNodeType.Element
@@ -583,6 +583,7 @@ Public Class Tools
         Loop
 
         XMLReader.Close()
+        End Using
         ' Save only if at least one zone element was parsed. Otherwise the newly created tool
         ' stays as the factory template wrote it.
         If CurrentZone IsNot Nothing Then

@@ -48,10 +48,11 @@ Public Class ZoneConnectors
     ''' Returns True only if the file existed and was read to the end.
     ''' </summary>
     Private Function LoadPhaseDefinitionFile() As Boolean
+        Dim StreamReader As IO.StreamReader = Nothing
         Try
             Dim path As String = IO.Path.Combine(clsMain.SystemPath.FullName, PhaseDefinitionFilename)
             If IO.File.Exists(path) Then
-                Dim StreamReader As IO.StreamReader = New IO.FileInfo(path).OpenText
+                StreamReader = New IO.FileInfo(path).OpenText
                 Dim line As String
 
                 While Not StreamReader.EndOfStream
@@ -98,6 +99,7 @@ Public Class ZoneConnectors
 
         Catch ex As Exception
             ' On a parse or read error, zones already set keep their new phase.
+            If StreamReader IsNot Nothing Then StreamReader.Close()
             Return False
         End Try
 
