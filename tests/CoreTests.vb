@@ -32,6 +32,11 @@ Public Class CoreTests
         b = Start(app)
         Assert.Equal(eLoadIniStatus.Backup_Restored, b.SystemSettings.LoadIniStatus)
         Assert.Equal(400, b.SystemSettings.MainsVoltage)
+
+        ' a broken ini without any backup ends the start with its message
+        Dim bare = NewAppFolder()
+        File.WriteAllText(Path.Combine(bare.FullName, "System", "FitronTP.ini"), "<fitronTP><SystemSettings MainsVoltage=")
+        Assert.Equal("No fitron.ini found.", Assert.Throws(Of Exception)(Function() Start(bare)).Message)
     End Sub
 
     <Fact>
