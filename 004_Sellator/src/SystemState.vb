@@ -372,12 +372,12 @@ Public Class SystemState
             If clsMain.Base.Tools.ActiveTool.BoostTimerEnabled Then
                 ' The hours are shown only from one hour on.
                 If m_BoostState = eBoostState.asEnabledExtern Or m_BoostState = eBoostState.asEnabledIntern Then
-                    Return If(m_RemainingTime.Hours > 0, m_RemainingTime.ToString(), m_RemainingTime.ToString().Substring(3))
+                    Return If(m_RemainingTime.TotalHours >= 1, m_RemainingTime.ToString(), m_RemainingTime.ToString().Substring(3))
                 Else
                     ' Before the boost is running, this shows the full configured BoostTime.
                     ' Example: 15 min gives "15:00", 90 min "01:30:00".
                     Dim Configured As New TimeSpan(0, clsMain.Base.Tools.ActiveTool.BoostTime, 0)
-                    Return If(Configured.Hours > 0, Configured.ToString(), Configured.ToString().Substring(3))
+                    Return If(Configured.TotalHours >= 1, Configured.ToString(), Configured.ToString().Substring(3))
                 End If
             Else
                 Return ""
