@@ -327,9 +327,7 @@ Public Class CoreTests
     ' /sbin/ip and /sbin/route only record their call in the sandbox; $STUB_STATE/ip.out is what ip prints.
     <Fact>
     Public Sub Network_DHCPGatewayFromTheRouteListAndANewGatewayReplacesTheDefaultRoutes()
-        If Environment.GetEnvironmentVariable("SANDBOX_ACTIVE") <> "1" Then
-            Throw New InvalidOperationException("Run the tests through stubs/test.sh: NetTools runs /sbin/ip and /sbin/route")
-        End If
+        RequireSandbox("NetTools runs /sbin/ip and /sbin/route")
         Dim state = Environment.GetEnvironmentVariable("STUB_STATE")
         Directory.CreateDirectory("/RW/Config")
         File.Create("/RW/Config/DHCP").Close()

@@ -26,9 +26,7 @@ Public Module TestApp
     ''' initialised: no CAN bus is touched).
     ''' </summary>
     Public Function Start(ByVal app As DirectoryInfo) As SellatorBase
-        If Environment.GetEnvironmentVariable("SANDBOX_ACTIVE") <> "1" Then
-            Throw New InvalidOperationException("Run the tests through stubs/test.sh: SellatorBase runs /sbin/ip")
-        End If
+        RequireSandbox("SellatorBase runs /sbin/ip")
         Dim b As New SellatorBase(app, SellatorBase.ePlattformType.LinuxEmbedded, False)
         ' stopped as the program stops it when it ends, so no start leaves its discovery thread running
         b.UdpDiscovery.stopRunning()
@@ -36,6 +34,15 @@ Public Module TestApp
         b.Hardware = clsPlattformDependent.Hardware
         Return b
     End Function
+
+    ''' <summary>
+    ''' Refuses a test whose code runs the device's system commands (What) outside the sandbox.
+    ''' </summary>
+    Public Sub RequireSandbox(ByVal What As String)
+        If Environment.GetEnvironmentVariable("SANDBOX_ACTIVE") <> "1" Then
+            Throw New InvalidOperationException("Run the tests through stubs/test.sh: " & What)
+        End If
+    End Sub
 
     Public Function StartNew() As SellatorBase
         Return Start(NewAppFolder())
