@@ -142,7 +142,8 @@ Public Class ProtocolFanucOldNurRS485
                     If clsMain.isLinux = False Then .ReceivedBytesThreshold = 1
 
                     .Open()
-                    .BaseStream.BeginRead(m_CallbackBuffer, 0, 500, New AsyncCallback(AddressOf Callback), New Object())
+                    'one reader a platform: the read callback on Linux, the DataReceived event elsewhere
+                    If clsMain.isLinux Then .BaseStream.BeginRead(m_CallbackBuffer, 0, 500, New AsyncCallback(AddressOf Callback), New Object())
 
                 End With
                 RaiseEvent LogEntry("Init port COM" & Port.ToString & " successfull")
@@ -231,7 +232,7 @@ Public Class ProtocolFanucOldNurRS485
     End Property
 
     Private m_Buffer() As Byte
-    'the serial read callback and the DataReceived event both fill m_Buffer and answer from it
+    'the serial read callback (Linux) or the DataReceived event fills m_Buffer and answers from it
     Private m_BufferLock As New Object
     Private m_CallbackBuffer(0 To (1000 - 1)) As Byte
 
