@@ -124,6 +124,14 @@ Public Class CoreTests
         Assert.Equal("M1", t.Name)
         Assert.Equal(8, t.Zones.Count)
         Assert.Contains("soon", File.ReadAllText(ftf & "-err"))
+
+        ' a broken default mould and no last mould in the ini: the start rebuilds it from the factory template
+        Dim app = NewAppFolder()
+        File.WriteAllText(Path.Combine(app.CreateSubdirectory("Tools").FullName, "VARIO.FTF"), "<fitronTP><Tool Name=""VARIO"" MaxTemp=""abc""")
+        With Start(app).Tools.ActiveTool
+            Assert.Equal("VARIO", .Name)
+            Assert.Equal(8, .Zones.Count)
+        End With
     End Sub
 
     <Fact>

@@ -304,6 +304,8 @@ Public Class Tools
                 Tool.Save()
                 Tool = Nothing
             Catch ex As Exception
+                ' An unreadable file is rebuilt from the factory template.
+                System.IO.File.Copy(System.IO.Path.Combine(clsMain.SystemPath.FullName, Me.SystemDefaultToolFileName), filename, True)
                 Dim Tool As New Tool(New FileInfo(filename))
                 Tool.SetNewName(Me.DeviceDefaultToolFileName.Substring(0, Me.DeviceDefaultToolFileName.IndexOf(".")))
                 If clsMain.Base.isBZTInstallation Then
