@@ -106,6 +106,127 @@ Public Class SideControllerTests
                             End Sub)
     End Sub
 
+    ' A Wago board (Connect answered as type 750-880, program version 100) that answers pings and
+    ' records the commands it gets, with its FTP server on 127.0.0.1:21 (the sandbox's own network)
+    ' holding the PLC files in Files; the first upload is refused.
+    Private Class WagoBoard
+        Public Files As New Dictionary(Of String, String) From {{"DEFAULT.CHK", "old"}, {"DEFAULT.PRG", "old"}}
+        Public Commands As New List(Of Byte)
+        Public Port As Integer = FreePort()
+        Private m_FailUploads As Integer = 1
+
+        Public Sub New()
+            Serve(Port, AddressOf Board)
+            Serve(21, AddressOf Ftp)
+        End Sub
+
+        Private Shared Sub Serve(Port As Integer, Client As Action(Of TcpClient))
+            Dim l As New TcpListener(IPAddress.Loopback, Port)
+            l.Start()
+            Dim t As New Threading.Thread(Sub()
+                                              Do
+                                                  Dim c As TcpClient = l.AcceptTcpClient()
+                                                  Threading.ThreadPool.QueueUserWorkItem(Sub(state)
+                                                                                             Try
+                                                                                                 Client(c)
+                                                                                             Catch ex As IOException ' the other side went away
+                                                                                             End Try
+                                                                                         End Sub)
+                                              Loop
+                                          End Sub)
+            t.IsBackground = True
+            t.Start()
+        End Sub
+
+        Private Sub Board(c As TcpClient)
+            Dim r As New BinaryReader(c.GetStream())
+            Do
+                Dim b As Byte() = r.ReadBytes(80)
+                If b.Length < 80 Then Exit Do
+                ' the configuration packet is 4018 bytes
+                If b(0) = 2 Then r.ReadBytes(4018 - 80)
+                SyncLock Commands
+                    Commands.Add(b(0))
+                End SyncLock
+                Dim Reply(79) As Byte
+                Reply(0) = b(0)
+                If b(0) = 1 Then Reply(1) = 64 : Reply(4) = 1
+                c.GetStream().Write(Reply, 0, 80)
+            Loop
+        End Sub
+
+        Private Sub Ftp(c As TcpClient)
+            Using s As NetworkStream = c.GetStream(), r As New StreamReader(s), w As New StreamWriter(s) With {.AutoFlush = True, .NewLine = vbCrLf}
+                Dim Data As TcpListener = Nothing
+                w.WriteLine("220 board")
+                Do
+                    Dim Line As String = r.ReadLine()
+                    If Line Is Nothing Then Exit Do
+                    Dim Name As String = Line.Substring(Math.Min(5, Line.Length)).Split("/"c).Last()
+                    Select Case Line.Split(" "c)(0).ToUpper()
+                        Case "USER" : w.WriteLine("331 password")
+                        Case "PASS" : w.WriteLine("230 logged in")
+                        Case "CWD" : w.WriteLine("250 changed")
+                        Case "PWD" : w.WriteLine("257 ""/""")
+                        Case "PASV"
+                            Data = New TcpListener(IPAddress.Loopback, 0)
+                            Data.Start()
+                            Dim p As Integer = CType(Data.LocalEndpoint, IPEndPoint).Port
+                            w.WriteLine("227 Passive (127,0,0,1," & (p \ 256) & "," & (p Mod 256) & ")")
+                        Case "DELE"
+                            Files.Remove(Name)
+                            w.WriteLine("250 deleted")
+                        Case "STOR"
+                            If m_FailUploads > 0 Then
+                                m_FailUploads -= 1
+                                w.WriteLine("553 refused")
+                            Else
+                                w.WriteLine("150 sending")
+                                Using d As TcpClient = Data.AcceptTcpClient(), dr As New StreamReader(d.GetStream())
+                                    Files(Name) = dr.ReadToEnd()
+                                End Using
+                                w.WriteLine("226 stored")
+                            End If
+                            Data.Stop()
+                        Case "NLST", "LIST"
+                            w.WriteLine("150 listing")
+                            Using d As TcpClient = Data.AcceptTcpClient(), dw As New StreamWriter(d.GetStream())
+                                dw.Write(String.Join(vbCrLf, Files.Keys))
+                            End Using
+                            Data.Stop()
+                            w.WriteLine("226 listed")
+                        Case "QUIT"
+                            w.WriteLine("221 bye")
+                            Exit Do
+                        Case Else : w.WriteLine("200 ok")
+                    End Select
+                Loop
+            End Using
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub NVSProgramUpdateFailedIsTriedAgainUntilTheBoardHasItsProgram()
+        Dim UpdatePath As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "nvs-" & Guid.NewGuid.ToString("N"), "System", "NVS"))
+        File.WriteAllText(Path.Combine(UpdatePath.FullName, "Version.txt"), "200")
+        For Each f In {"DEFAULT.CHK", "DEFAULT.PRG", "750_890_DEFAULT.CHK", "750_890_DEFAULT.PRG"}
+            File.WriteAllText(Path.Combine(UpdatePath.FullName, f), "new " & f)
+        Next
+        InterfaceTestHost.Base() ' the configuration sent on connecting is the active mould's
+        Dim Board As New WagoBoard()
+        Dim Nvs As New NVSController("127.0.0.1", Board.Port, 8, UpdatePath.Parent.Parent.FullName, False)
+        Try
+            Nvs.StartServer()
+            ' the first upload fails after the old files are gone; the board is asked again and updated
+            Assert.True(WaitFor(Function() Board.Files.Count = 2 AndAlso Board.Commands.Contains(13), 30))
+            Assert.Equal("new DEFAULT.PRG", Board.Files("DEFAULT.PRG"))
+            Assert.Equal("new DEFAULT.CHK", Board.Files("DEFAULT.CHK"))
+        Finally
+            Nvs.StopServer()
+            Nvs.ShutDown()
+        End Try
+    End Sub
+
     ' Runs Body with a DMSCtrl for Data connected to the box stand-in (Decimals: sent after every
     ' pressure); afterwards the controller and the box stop.
     Private Shared Sub WithDMSBox(Data As DMSData, Body As Action(Of DMSCtrl, Process), Optional Decimals As String = "")

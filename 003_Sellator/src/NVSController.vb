@@ -877,6 +877,8 @@ Public Class NVSController
         Catch ex As Exception
             m_IsFPTRunning = False
             CentralLog.Log(CentralLog.eSeverity.Fatal, CentralLog.eCategory.Hardware, "NVS program update: " & ex.ToString)
+            ' Connect is asked again, and the board's version answer starts a new update.
+            m_CurrentChannelCount = 0
             Exit Sub
         End Try
 
