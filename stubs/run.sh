@@ -11,11 +11,11 @@ cd "$(dirname "$0")/.."
 app=$(mkdir -p "${1:-/tmp/sellator-app}" && cd "${1:-/tmp/sellator-app}" && pwd)
 if [ "${SANDBOX_ACTIVE:-}" != 1 ]; then
     dotnet build tests/Sellator.Tests.vbproj >/dev/null
-    cp -r 005_Sellator/src/bin/Debug/net48/. "$app/"
+    cp -r Sellator/bin/Debug/net48/. "$app/"
     mkdir -p "$app/ServerMoulds"
     if [ ! -f "$app/System/FitronTP.ini" ]; then
         # the factory settings, with every side controller and the tool server on this machine
-        iconv -f UTF-16 -t UTF-8 005_Sellator/src/System/MasterClear/FitronTP.ini |
+        iconv -f UTF-16 -t UTF-8 Sellator/System/MasterClear/FitronTP.ini |
             sed -e 's/172\.25\.254\.[0-9]*/127.0.0.1/g' -e 's/ToolServerIP="0\.0\.0\.0"/ToolServerIP="127.0.0.1"/' |
             iconv -f UTF-8 -t UTF-16 > "$app/System/FitronTP.ini"
     fi
