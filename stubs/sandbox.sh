@@ -1,5 +1,5 @@
 #!/bin/sh
-# Safe runner (shared/HOSTS.md 8): runs a command in a private mount and network namespace (loopback only) in which
+# Safe runner: runs a command in a private mount and network namespace (loopback only) in which
 # the device's system commands are stand-ins: /sbin/reboot, /sbin/hwclock, /sbin/ifconfig, /sbin/route, /sbin/ip,
 # /bin/date, /bin/sync, /bin/mount, /sbin/dhcpcd and /usr/bin/ntpdate only record their call (and print
 # $STUB_STATE/<command>.out if there is one); /usr/bin/gpioset and

@@ -6,7 +6,7 @@ Imports System.Threading.Tasks
 ''' <summary>
 ''' DRV_TR16 against the simulated heating module (stubs/HeatingModule behind stubs/bin/candump and
 ''' cansend). Runs only inside a private mount and network namespace with stubs/bin first on PATH and
-''' /RW present (shared/HOSTS.md 8); anywhere else it fails before the driver starts anything.
+''' /RW present; anywhere else it fails before the driver starts anything.
 ''' </summary>
 Public Class DriverTests
 

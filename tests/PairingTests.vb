@@ -4,7 +4,7 @@ Imports System.Threading.Tasks
 
 ''' <summary>
 ''' NetworkPairing's master side, and DRV_TR16.Init with a slave, against the slave side of the pairing spoken here
-''' on 127.0.0.2:2601 (shared/HOSTS.md 2): a master of 24 zones, 16 of them on the slave. Runs inside the sandbox
+''' on 127.0.0.2:2601: a master of 24 zones, 16 of them on the slave. Runs inside the sandbox
 ''' (stubs/test.sh): the pairing's CAN driver starts a shell in /RW, DRV_TR16.Init the candump stand-in.
 ''' </summary>
 Public Class PairingTests

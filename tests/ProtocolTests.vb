@@ -6,7 +6,7 @@ Imports System.Threading
 
 ' A full SellatorBase in a temporary program folder, shared by the machine-interface and tool-server
 ' tests. Its constructor starts UDP discovery, which runs /sbin/ip: these tests refuse to run
-' outside a private network namespace (shared/HOSTS.md section 8, `unshare -m -n` with lo up).
+' outside a private network namespace (`unshare -m -n` with lo up).
 Friend Module InterfaceTestHost
     Public Const FanucPort As Integer = 4001
     Public Const OPCUAPort As Integer = 48401
@@ -17,7 +17,7 @@ Friend Module InterfaceTestHost
         ' other tests may build their own SellatorBase, which replaces the shared clsMain.Base
         If m_Base IsNot Nothing Then clsMain.Base = m_Base : Return m_Base
         If NetworkInterface.GetAllNetworkInterfaces.Any(Function(n) n.NetworkInterfaceType <> NetworkInterfaceType.Loopback) Then
-            Throw New InvalidOperationException("Run inside `unshare -m -n` (shared/HOSTS.md section 8): SellatorBase runs /sbin/ip")
+            Throw New InvalidOperationException("Run inside `unshare -m -n`: SellatorBase runs /sbin/ip")
         End If
         Directory.CreateDirectory(Path.Combine(AppDir, "System"))
         Directory.CreateDirectory(Path.Combine(AppDir, "Tools"))

@@ -1,5 +1,5 @@
 ' Stand-in for the heating module on the CAN bus (the power controllers DRV_TR16 drives, nodes 7-10 and 13-16).
-' Written from the frames DRV_TR16 itself sends and reads (shared/HOSTS.md 1.3-1.5): it answers the version reads,
+' Written from the frames DRV_TR16 itself sends and reads: it answers the version reads,
 ' acknowledges and remembers every SDO write, answers SDO reads, and sends per node the cyclic status word,
 ' temperature, rate level and current of its four zones. Temperatures are computed: a zone in mode 2 heats toward
 ' its setpoint with a first-order lag, a zone that is off cools toward room temperature.

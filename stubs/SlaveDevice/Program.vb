@@ -1,4 +1,4 @@
-' Stand-in for a second controller paired as slave (the other device's NetworkPairing slave side, shared/HOSTS.md 2):
+' Stand-in for a second controller paired as slave (the other device's NetworkPairing slave side):
 ' it announces itself by UDP discovery as a slave searching for a master, accepts the master's connection on port
 ' 2601, answers the zone-count handshake, sends its phases, and relays CAN frames between the master and its own
 ' simulated heating module (ModuleSim.vb of stubs/HeatingModule).

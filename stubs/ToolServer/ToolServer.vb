@@ -1,4 +1,4 @@
-' Stand-in for the tool server, written from ToolClient's own lines (shared/HOSTS.md section 3).
+' Stand-in for the tool server, written from ToolClient's own lines.
 ' TCP server, default 127.0.0.1:2600, serving the mould files (*.FTF, *.FCF) of one folder.
 ' Usage: mono ToolServer.exe <folder> [address] [port]
 ' Frames: Int32 LE command, Int32 LE payload length, payload; one request per connection.
