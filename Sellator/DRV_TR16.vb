@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Text
 Imports System.Timers
-Imports reTENT
 
 Public Class DRV_TR16
     Inherits Device
