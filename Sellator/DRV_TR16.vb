@@ -1500,13 +1500,13 @@ Public Class DRV_TR16
 
 
                                     UpdateZoneRuntimeValueStatusWort2(actZone, CInt(singelvaluDouble))
-                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeHeatingElementError, IIf(CheckZoneError(actZone, eTRMZoneErrorFlag.zeTRIAC), True, False))
-                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeSensorError, IIf(CheckZoneError(actZone, eTRMZoneErrorFlag.zeSensorBreak), True, False))
-                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeDeviceError, IIf(CheckZoneError(actZone, eTRMZoneErrorFlag.zeWatchDogFailed), True, False))
-                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeTooHighLeakCurrent, IIf(CheckZoneError(actZone, eTRMZoneErrorFlag.zeSensorSwitch), True, False))
-                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeCableBreak, IIf(CheckZoneError(actZone, eTRMZoneErrorFlag.zeCableBreak), True, False))
-                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zePhaseError, IIf(CheckZoneError(actZone, eTRMZoneErrorFlag.zePhaseError), True, False))
-                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeKTYError, IIf(CheckZoneError(actZone, eTRMZoneErrorFlag.zeKTY), True, False))
+                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeHeatingElementError, CheckZoneError(actZone, eTRMZoneErrorFlag.zeTRIAC))
+                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeSensorError, CheckZoneError(actZone, eTRMZoneErrorFlag.zeSensorBreak))
+                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeDeviceError, CheckZoneError(actZone, eTRMZoneErrorFlag.zeWatchDogFailed))
+                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeTooHighLeakCurrent, CheckZoneError(actZone, eTRMZoneErrorFlag.zeSensorSwitch))
+                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeCableBreak, CheckZoneError(actZone, eTRMZoneErrorFlag.zeCableBreak))
+                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zePhaseError, CheckZoneError(actZone, eTRMZoneErrorFlag.zePhaseError))
+                                    UpdateSetZoneError(actZone, DeviceZone.eZoneError.zeKTYError, CheckZoneError(actZone, eTRMZoneErrorFlag.zeKTY))
 
                                 Next
                             Case 7

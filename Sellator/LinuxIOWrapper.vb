@@ -41,7 +41,7 @@ Public Class LinuxIOWrapper
         End If
         Try
             ' Any reply other than "1" reads as low.
-            isHigh = IIf(output = "1", True, False)
+            isHigh = (output = "1")
         Catch ex As Exception
             isHigh = False
             Return False
