@@ -342,7 +342,7 @@ Public Class DRV_TR16
                 ' A configured override replaces the measured value but still gets the phase
                 ' offset. The result then only reports whether all physical controllers answered.
                 If m_OverwriteLeakCurrent <> -1 Then
-                    SetLeakCurrentBorder(CInt(m_OverwriteLeakCurrent + GetLeakOffsetValue()))
+                    SetLeakCurrentBorder(m_OverwriteLeakCurrent + GetLeakOffsetValue())
                     Return allMeasured
                 End If
 
@@ -1463,16 +1463,16 @@ Public Class DRV_TR16
                                             ' CInt, which rounds halves to even: raw 125 gives
                                             ' 12.5 and then 12.
                                             singelvaluDouble =
-                                                CInt((ce.data(1) * 256 + ce.data(0))) / 10
+                                                (ce.data(1) * 256 + ce.data(0)) / 10
                                         Case 1
                                             singelvaluDouble =
-                                                CInt((ce.data(3) * 256 + ce.data(2))) / 10
+                                                (ce.data(3) * 256 + ce.data(2)) / 10
                                         Case 2
                                             singelvaluDouble =
-                                                CInt((ce.data(5) * 256 + ce.data(4))) / 10
+                                                (ce.data(5) * 256 + ce.data(4)) / 10
                                         Case 3
                                             singelvaluDouble =
-                                                CInt((ce.data(7) * 256 + ce.data(6))) / 10
+                                                (ce.data(7) * 256 + ce.data(6)) / 10
                                     End Select
 
                                     UpdateZoneRuntimeValueRateLevel(actZone, CInt(singelvaluDouble))
@@ -1486,16 +1486,16 @@ Public Class DRV_TR16
                                     Select Case i
                                         Case 0
                                             singelvaluDouble =
-                                                CInt((ce.data(1) * 256 + ce.data(0)))
+                                                ce.data(1) * 256 + ce.data(0)
                                         Case 1
                                             singelvaluDouble =
-                                                CInt((ce.data(3) * 256 + ce.data(2)))
+                                                ce.data(3) * 256 + ce.data(2)
                                         Case 2
                                             singelvaluDouble =
-                                                CInt((ce.data(5) * 256 + ce.data(4)))
+                                                ce.data(5) * 256 + ce.data(4)
                                         Case 3
                                             singelvaluDouble =
-                                                CInt((ce.data(7) * 256 + ce.data(6)))
+                                                ce.data(7) * 256 + ce.data(6)
                                     End Select
 
 
@@ -1565,16 +1565,16 @@ Public Class DRV_TR16
                                             ' Currents arrive in hundredths: raw 1234 becomes
                                             ' 12.34. isCurrentMeasured multiplies this by 1000.
                                             singelvaluDouble =
-                                                CInt((ce.data(1) * 256 + ce.data(0))) / 100
+                                                (ce.data(1) * 256 + ce.data(0)) / 100
                                         Case 1
                                             singelvaluDouble =
-                                                CInt((ce.data(3) * 256 + ce.data(2))) / 100
+                                                (ce.data(3) * 256 + ce.data(2)) / 100
                                         Case 2
                                             singelvaluDouble =
-                                                CInt((ce.data(5) * 256 + ce.data(4))) / 100
+                                                (ce.data(5) * 256 + ce.data(4)) / 100
                                         Case 3
                                             singelvaluDouble =
-                                                CInt((ce.data(7) * 256 + ce.data(6))) / 100
+                                                (ce.data(7) * 256 + ce.data(6)) / 100
                                     End Select
 
                                     UpdateZoneRuntimeValueCurrent(actZone, singelvaluDouble)
@@ -1739,7 +1739,7 @@ Public Class DRV_TR16
             DebugPDOs(4).Value = (((CShort(msg.data(1)) << 8) + msg.data(0)) / 10) & "V"
             DebugPDOs(5).Value = (((CShort(msg.data(3)) << 8) + msg.data(2)) / 10) & "V"
             DebugPDOs(6).Value = (((CShort(msg.data(5)) << 8) + msg.data(4)) / 10) & "V"
-            DebugPDOs(7).Value = CStr(CInt((CShort(msg.data(7)) << 8) + msg.data(6)))
+            DebugPDOs(7).Value = CStr((CShort(msg.data(7)) << 8) + msg.data(6))
         End If
     End Sub
 
@@ -2145,7 +2145,7 @@ Public Class DRV_TR16
                             ' at 3 × 128 + 5 × 8 = 424.
                             For k As Integer = 0 To 8 - 1
                                 'Bytecounter + 16 Telegram pro Adress Schritt
-                                m_FimLoadString(k) = CByte(m_FirmwareBytes(m_BlockFirmLoad + (m_CounterDataTelegram + 16 * m_CounterRows) * 8 + k))
+                                m_FimLoadString(k) = m_FirmwareBytes(m_BlockFirmLoad + (m_CounterDataTelegram + 16 * m_CounterRows) * 8 + k)
                             Next
                             ' This is a running XOR over the four little-endian 16-bit words of
                             ' the telegram. It is reset only after a block has been acknowledged
@@ -2405,10 +2405,10 @@ Public Class DRV_TR16
         End Using
         ' This takes seven characters from offset &H400: the first two bytes of each 4-byte group,
         ' and only the first byte of the fourth group.
-        m_FirmwareInfo = ChrW(CInt(m_FirmwareBytes(&H400))) & ChrW(CInt(m_FirmwareBytes(&H400 + 1)))
-        m_FirmwareInfo &= ChrW(CInt(m_FirmwareBytes(&H400 + 4))) & ChrW(CInt(m_FirmwareBytes(&H400 + 5)))
-        m_FirmwareInfo &= ChrW(CInt(m_FirmwareBytes(&H400 + 8))) & ChrW(CInt(m_FirmwareBytes(&H400 + 9)))
-        m_FirmwareInfo &= ChrW(CInt(m_FirmwareBytes(&H400 + 12)))
+        m_FirmwareInfo = ChrW(m_FirmwareBytes(&H400)) & ChrW(m_FirmwareBytes(&H400 + 1))
+        m_FirmwareInfo &= ChrW(m_FirmwareBytes(&H400 + 4)) & ChrW(m_FirmwareBytes(&H400 + 5))
+        m_FirmwareInfo &= ChrW(m_FirmwareBytes(&H400 + 8)) & ChrW(m_FirmwareBytes(&H400 + 9))
+        m_FirmwareInfo &= ChrW(m_FirmwareBytes(&H400 + 12))
         RaiseFirmwareUpdateInfoEvent("Firmware info: " & m_FirmwareInfo)
 
         Return True
