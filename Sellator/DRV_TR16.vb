@@ -1154,7 +1154,7 @@ Public Class DRV_TR16
 
                 ' States 1, 2, 3 and 5 are the running states of eDiagnosticControllerState. While
                 ' any physical controller is in one of them, no command is sent this beat.
-                If ActualValue = 1 OrElse ActualValue = 2 OrElse ActualValue = 3 OrElse ActualValue = 5 Then
+                If ActualValue = eDiagnosticControllerState.DiagnosticLeakDetectionRunning OrElse ActualValue = eDiagnosticControllerState.ReadyForDiagnostic OrElse ActualValue = eDiagnosticControllerState.DiagnosticRunning OrElse ActualValue = eDiagnosticControllerState.NormalLeakDetectionRunning Then
                     HaveToStateChange = True
                 End If
 
