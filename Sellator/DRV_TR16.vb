@@ -1758,7 +1758,7 @@ Public Class DRV_TR16
                     'letzten Checken
                     If GetActualOperationMode(Zone) <> DeviceZone.eOperationMode.Off Then
                         ' This is sent every beat until the controller reports Off.
-                        Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(0)
+                        Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(DeviceZone.eOperationMode.Off)
                     End If
 
                 Case DeviceZone.eOperationMode.Normal
@@ -1772,21 +1772,21 @@ Public Class DRV_TR16
                             ' again only after ErrorReset reports Read_HasValue.
                             If Not Zone.CheckZoneError(DeviceZone.eZoneError.zeHeatingElementError) Then
                                 'wenn imposition vom error gegangen
-                                If Zone.Values.GetDriverValue("ZoneMode").Value(True) <> 0 Then
+                                If Zone.Values.GetDriverValue("ZoneMode").Value(True) <> DeviceZone.eOperationMode.Off Then
                                     'senden Impossition
-                                    Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(0)
+                                    Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(DeviceZone.eOperationMode.Off)
                                     Zone.Values.GetDriverValue("ErrorReset").SendWriteRequest(1)
                                 Else
                                     If Zone.Values.GetDriverValue("ErrorReset").ValueRequestState = CANBusValue.eValueRequestState.Read_HasValue Then
                                         'dann erst wieder zurück in Aktiv
                                         Zone.Values.GetPublicValue(CANBusValue.eValueType.VoltageSignal1).SendWriteRequest(Zone.Values.GetPublicValue(CANBusValue.eValueType.VoltageSignal1).Value(True))
-                                        Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(2)
+                                        Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(DeviceZone.eOperationMode.Normal)
                                         SetSubOperationMode(Zone, DeviceZone.eSubOperationMode.NormalOK)
                                     End If
                                 End If
                             Else 'wenn error vorhanden
                                 Zone.Values.GetPublicValue(CANBusValue.eValueType.VoltageSignal1).SendWriteRequest(Zone.Values.GetPublicValue(CANBusValue.eValueType.VoltageSignal1).Value(True))
-                                Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(2)
+                                Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(DeviceZone.eOperationMode.Normal)
                                 SetSubOperationMode(Zone, DeviceZone.eSubOperationMode.NormalOK)
                             End If
                     End Select
@@ -1797,7 +1797,7 @@ Public Class DRV_TR16
                         Case DeviceZone.eSubOperationMode.AdaptionStartCurrent
                             'TRM wird mit dem Heizregister betrieben
                             Zone.Values.GetPublicValue(CANBusValue.eValueType.VoltageSignal1).SendWriteRequest(Zone.Values.GetPublicValue(CANBusValue.eValueType.VoltageSignal1).Value(True))
-                            Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(1)
+                            Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(DeviceZone.eOperationMode.AdaptionAfterCommissioning)
                             SetSubOperationMode(Zone, DeviceZone.eSubOperationMode.AdaptionCurrent)
                     End Select
                 Case DeviceZone.eOperationMode.Diagnostic
@@ -1806,7 +1806,7 @@ Public Class DRV_TR16
                             ' Mode 3 is requested until the controller reports Diagnostic. The
                             ' result stays NotPossible until the diagnostic finishes.
                             If GetActualOperationMode(Zone) <> DeviceZone.eOperationMode.Diagnostic Then
-                                Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(3)
+                                Zone.Values.GetDriverValue("ZoneMode").SendWriteRequest(DeviceZone.eOperationMode.Diagnostic)
                                 UpdateRuntimeValueLastAdaptionResult(Zone, DeviceZone.eAdaptionResult.NotPossible)
                             Else
                                 SetSubOperationMode(Zone, DeviceZone.eSubOperationMode.WaitForDiagnosticFinished)
