@@ -179,7 +179,7 @@ Public Class NetworkPairing
     Public Sub SlaveWorker()
         Console.WriteLine("Start Slave")
         m_Listener = New TcpListener(IPAddress.Any, Port)
-        Dim dummy_Event_for_byref As New CanEvent
+        Dim localEvent As New CanEvent
 
         Try
             m_Listener.Start()
@@ -189,13 +189,13 @@ Public Class NetworkPairing
             Console.WriteLine("Slave Connected to Master")
             m_RemoteZoneCount = m_Client.GetStream.ReadByte
             m_Client.GetStream.WriteByte(CByte(m_ZoneCount))
-            Dim dummy As New NetworkData
-            dummy.func = FunctionType.Phases
+            Dim phasesData As New NetworkData
+            phasesData.func = FunctionType.Phases
 
-            dummy.Phases = clsMain.SlavePhases
-            Console.WriteLine("Sending Phases: " & dummy.ToString)
+            phasesData.Phases = clsMain.SlavePhases
+            Console.WriteLine("Sending Phases: " & phasesData.ToString)
 
-            SendData(dummy)
+            SendData(phasesData)
             m_LastCommunication = Date.Now
             m_Connected = True
             m_RemoteIP = CType(m_Client.Client.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString
@@ -208,12 +208,12 @@ Public Class NetworkPairing
                     m_LinuxCanDriver.WriteTransmitData(1543, {&H2B, &H8, &H15, &H0, &H2, 0, &H0, &H0})
                     m_LinuxCanDriver.WriteTransmitData(1549, {&H2B, &H8, &H15, &H0, &H2, 0, &H0, &H0})
                 End If
-                If m_LinuxCanDriver.ReadEventData(dummy_Event_for_byref) Then
-                    Dim local_id As Short = dummy_Event_for_byref.id And &H7F
+                If m_LinuxCanDriver.ReadEventData(localEvent) Then
+                    Dim local_id As Short = localEvent.id And &H7F
                     If local_id < 7 Or local_id = 11 Or local_id = 12 Or local_id = 17 Or local_id = 18 Then Continue While
                     Dim eventData As New NetworkData
                     eventData.func = FunctionType.ReadEventData
-                    eventData.ev = dummy_Event_for_byref
+                    eventData.ev = localEvent
                     SendData(eventData)
                     Continue While
                 End If
@@ -280,20 +280,20 @@ Public Class NetworkPairing
             DataRead += Count
         Loop
         RaiseEvent NewDataIn(DataRead)
-        Dim dummy As New NetworkData(data)
-        Select Case dummy.func
+        Dim receivedData As New NetworkData(data)
+        Select Case receivedData.func
             Case FunctionType.WriteTransmitData
-                With dummy.ev
+                With receivedData.ev
                     m_LinuxCanDriver.WriteTransmitData(.id, .data)
                 End With
             Case FunctionType.ReadEventData
                 SyncLock m_EventQueue
-                    m_EventQueue.Enqueue(dummy.ev)
+                    m_EventQueue.Enqueue(receivedData.ev)
                 End SyncLock
             Case FunctionType.SendDO
-                m_LinuxIO.SetIOValue(dummy.doData.Chip, dummy.doData.Offset, dummy.doData.State)
+                m_LinuxIO.SetIOValue(receivedData.doData.Chip, receivedData.doData.Offset, receivedData.doData.State)
             Case FunctionType.Phases
-                clsMain.SlavePhases = dummy.Phases
+                clsMain.SlavePhases = receivedData.Phases
         End Select
     End Sub
 
@@ -329,10 +329,10 @@ Public Class NetworkPairing
 
     Public Sub SetIOValue(Chip As Integer, Offset As Integer, State As Boolean)
         If m_IsMaster AndAlso m_Connected Then
-            Dim dummy As New NetworkData
-            dummy.doData = New DOData(Chip, Offset, State)
-            dummy.func = FunctionType.SendDO
-            SendData(dummy)
+            Dim outputData As New NetworkData
+            outputData.doData = New DOData(Chip, Offset, State)
+            outputData.func = FunctionType.SendDO
+            SendData(outputData)
 
         End If
         m_LinuxIO.SetIOValue(Chip, Offset, State)
@@ -351,10 +351,10 @@ Public Class NetworkPairing
         Dim remooffset As Integer
         If id = 0 Then
             If m_Connected Then
-                Dim dummy As New NetworkData
-                dummy.func = FunctionType.WriteTransmitData
-                dummy.ev = New CanEvent(id, msg)
-                SendData(dummy)
+                Dim transmitData As New NetworkData
+                transmitData.func = FunctionType.WriteTransmitData
+                transmitData.ev = New CanEvent(id, msg)
+                SendData(transmitData)
             End If
             Return m_LinuxCanDriver.WriteTransmitData(id, msg)
 
@@ -373,10 +373,10 @@ Public Class NetworkPairing
                     local_cobID += 2
                 End If
                 id += remooffset
-                Dim dummy As New NetworkData
-                dummy.func = FunctionType.WriteTransmitData
-                dummy.ev = New CanEvent(id, msg)
-                SendData(dummy)
+                Dim transmitData As New NetworkData
+                transmitData.func = FunctionType.WriteTransmitData
+                transmitData.ev = New CanEvent(id, msg)
+                SendData(transmitData)
                 Return 1
             Else
                 Return 0
