@@ -883,18 +883,18 @@ Public Class DRV_TR16
                     End If
                 Next
                 If Not FoundOnlyReadyValues Then
-                    Dim deviceZoneNosToRemove As New List(Of Integer)
+                    Dim controllerNosToRemove As New List(Of Integer)
                     For Each ctrl As DeviceController In MyBase.Controller
                         ' Controllers still silent once LastCANBusTranmitBefore exceeds 8 are
                         ' dropped. They are collected first and removed afterwards, because
                         ' removing inside a For Each over the same collection would break the
                         ' enumeration.
                         If ctrl.BootloaderVersionValue.LastCANBusTranmitBefore > 8 Then
-                            deviceZoneNosToRemove.Add(ctrl.No)
+                            controllerNosToRemove.Add(ctrl.No)
                         End If
                     Next
-                    If deviceZoneNosToRemove.Count > 0 Then
-                        For Each remove As Integer In deviceZoneNosToRemove
+                    If controllerNosToRemove.Count > 0 Then
+                        For Each remove As Integer In controllerNosToRemove
                             For i As Integer = 0 To MyBase.Controller.Count - 1
                                 If MyBase.Controller.Item(i).No = remove Then
                                     MyBase.Controller.RemoveAt(i)
@@ -1193,9 +1193,9 @@ Public Class DRV_TR16
                     If Array.IndexOf(m_DiagnosticPhysicalControlerState, eDiagnosticControllerState.NormalOperationMode) >= 0 Then
                         'Es gibt noch Physs im Normalen Betrieb
                         'also auf Normal Umstellen
-                        For iZone As Integer = 0 To Controller.Count - 1 Step 4
-                            With Controller.Item(iZone)
-                                Select Case m_DiagnosticPhysicalControlerState(iZone \ 4)
+                        For iCtrl As Integer = 0 To Controller.Count - 1 Step 4
+                            With Controller.Item(iCtrl)
+                                Select Case m_DiagnosticPhysicalControlerState(iCtrl \ 4)
                                     Case eDiagnosticControllerState.NormalOperationMode
                                         .DiagnosticStart.SendWriteRequest(1)
                                         m_LastDiagnosticAction = Now
@@ -1208,9 +1208,9 @@ Public Class DRV_TR16
 
                     ElseIf Array.TrueForAll(m_DiagnosticPhysicalControlerState, Function(x) x = eDiagnosticControllerState.DiagnosticDone) Then
                         'Es gibt keine Physs im Normalen Betrieb mehr aber es gibt welche die auf DiagnosticDone sind --> reaktivieren
-                        For iZone As Integer = 0 To Controller.Count - 1 Step 4
-                            With Controller.Item(iZone)
-                                Select Case m_DiagnosticPhysicalControlerState(iZone \ 4)
+                        For iCtrl As Integer = 0 To Controller.Count - 1 Step 4
+                            With Controller.Item(iCtrl)
+                                Select Case m_DiagnosticPhysicalControlerState(iCtrl \ 4)
                                     Case eDiagnosticControllerState.ReadyForDiagnostic, eDiagnosticControllerState.DiagnosticDone
                                         .DiagnosticStart.SendWriteRequest(1)
                                         m_LastDiagnosticAction = Now
@@ -1222,21 +1222,21 @@ Public Class DRV_TR16
                         m_CurrentPhysicalDiagnosticController = -1
                     ElseIf Array.TrueForAll(m_DiagnosticPhysicalControlerState, Function(x) x = eDiagnosticControllerState.StartDiagnosticLeakDetection Or x = eDiagnosticControllerState.DiagnosticDone) Then
                         'Führt die Diagnostik komplett aus und mach sie zurück auf start
-                        For iZone As Integer = 0 To Controller.Count - 1 Step 4
-                            With Controller.Item(iZone)
-                                Select Case m_DiagnosticPhysicalControlerState(iZone \ 4)
+                        For iCtrl As Integer = 0 To Controller.Count - 1 Step 4
+                            With Controller.Item(iCtrl)
+                                Select Case m_DiagnosticPhysicalControlerState(iCtrl \ 4)
                                     Case eDiagnosticControllerState.StartDiagnosticLeakDetection
                                         ' Physical controllers are started one per pass. The first
                                         ' one still at StartDiagnosticLeakDetection is sent
                                         ' DiagnosticStart and remembered by its list index; while
                                         ' it stays remembered, nothing else is sent.
-                                        If m_CurrentPhysicalDiagnosticController = iZone Then
+                                        If m_CurrentPhysicalDiagnosticController = iCtrl Then
                                             'es gibt schon einen aktiven aktion in diesem ctrl
                                             Exit Sub
                                         End If
                                         'switch to run
                                         .DiagnosticStart.SendWriteRequest(1)
-                                        m_CurrentPhysicalDiagnosticController = iZone
+                                        m_CurrentPhysicalDiagnosticController = iCtrl
                                         m_LastDiagnosticAction = Now
                                         Exit Sub
                                     Case Else
@@ -1259,9 +1259,9 @@ Public Class DRV_TR16
                         End If
                     Else
                         'Switches the Normal Operated TRM to Startzustand && reset-able TRM to Startzustand
-                        For iZone As Integer = 0 To Controller.Count - 1 Step 4
-                            With Controller.Item(iZone)
-                                Select Case m_DiagnosticPhysicalControlerState(iZone \ 4)
+                        For iCtrl As Integer = 0 To Controller.Count - 1 Step 4
+                            With Controller.Item(iCtrl)
+                                Select Case m_DiagnosticPhysicalControlerState(iCtrl \ 4)
                                     Case eDiagnosticControllerState.StartDiagnosticLeakDetection
                                         'nichts machen
                                     Case Else
@@ -1273,9 +1273,9 @@ Public Class DRV_TR16
                         Next
                     End If
                 Case eDiagnosticStateMachine.diagNormalOperation
-                    For iZone As Integer = 0 To Controller.Count - 1 Step 4
-                        With Controller.Item(iZone)
-                            Select Case m_DiagnosticPhysicalControlerState(iZone \ 4)
+                    For iCtrl As Integer = 0 To Controller.Count - 1 Step 4
+                        With Controller.Item(iCtrl)
+                            Select Case m_DiagnosticPhysicalControlerState(iCtrl \ 4)
                                 Case eDiagnosticControllerState.StartDiagnosticLeakDetection, eDiagnosticControllerState.DiagnosticDone
                                     ' Normal operation sends value 2 instead of 1 to controllers
                                     ' sitting at start or done.
@@ -1704,19 +1704,19 @@ Public Class DRV_TR16
     ''' device zones and no slave give 8, then 10, so 11 and above are ignored.
     ''' </summary>
     Private Function ShouldIgnoreController(ctrlNo As Integer, dataSource As CanEvent.Source) As Boolean
-        Dim offset
+        Dim zoneCount
         Dim ctrlCount
         If dataSource = CanEvent.Source.Lokal Then
-            offset = clsMain.DeviceZoneCount - clsMain.SlaveZoneCount
+            zoneCount = clsMain.DeviceZoneCount - clsMain.SlaveZoneCount
         Else
-            offset = clsMain.DeviceZoneCount + clsMain.SlaveZoneCount
+            zoneCount = clsMain.DeviceZoneCount + clsMain.SlaveZoneCount
         End If
 
         If ctrlNo = 5 Or ctrlNo = 6 Or ctrlNo = 11 Or ctrlNo = 12 Then
             Return True
         End If
 
-        ctrlCount = offset \ 4
+        ctrlCount = zoneCount \ 4
 
         If ctrlCount > 4 Then
             ctrlCount += 2
