@@ -2306,10 +2306,10 @@ Public Class DRV_TR16
 
         Dim data(64) As Byte '64 Byte find small memory but should be enought for Record  "00". Normaly Length is only 32bytes.
         Dim AdressHead As Integer = 0
-        Dim BLock_S_BIT16 As Integer = 0
+        Dim RecordChecksum As Integer = 0
         Dim ZeilenZaehler As Integer = 0
         Dim Chksum As Integer = 0
-        Dim iCheckField As Integer = 0
+        Dim AbsoluteAddress As Integer = 0
 
         Using sr As New StringReader(allesAufEinmal)
             ' Parsing stops at the first character that is not ':', including end of data, where
@@ -2329,7 +2329,7 @@ Public Class DRV_TR16
                         sr.Read(zeichenKette, 0, 4)
                         Startadresse = String2Zahl(4, zeichenKette)
                         sr.Read(zeichenKette, 0, 2)
-                        BLock_S_BIT16 = CByte(String2Zahl(2, zeichenKette))
+                        RecordChecksum = CByte(String2Zahl(2, zeichenKette))
                         ' All bytes of the record, including its checksum, must sum to 0 modulo
                         ' 256. For example, :020000040001F9 gives 02 + 00 + 00 + 04 + 00 + 01 + F9
                         ' = &H100.
@@ -2339,7 +2339,7 @@ Public Class DRV_TR16
                         Chksum += RecordTyp
                         Chksum += (Startadresse Mod &H100)
                         Chksum += ((Startadresse \ &H100) Mod &H100)
-                        Chksum += BLock_S_BIT16
+                        Chksum += RecordChecksum
                         Chksum = Chksum And &HFF
                         If (Chksum <> 0) Then
                             RaiseFirmwareUpdateInfoEvent("ERR: Wrong Checksum!")
@@ -2360,8 +2360,8 @@ Public Class DRV_TR16
                             Chksum += data(i)
                         Next
                         sr.Read(zeichenKette, 0, 2)
-                        BLock_S_BIT16 = String2Zahl(2, zeichenKette)
-                        Chksum = (Chksum + BLock_S_BIT16) And &HFF
+                        RecordChecksum = String2Zahl(2, zeichenKette)
+                        Chksum = (Chksum + RecordChecksum) And &HFF
                         ' A data record with a wrong checksum ends the load without an info
                         ' message, unlike type 4.
                         If (Chksum <> 0) Then
@@ -2371,21 +2371,21 @@ Public Class DRV_TR16
                         ' This is the absolute byte offset: base 1 and record address &H2000 give
                         ' 65536 + 8192 = 73728. Records reaching FIRMWARE_BYTE_COUNT or beyond are
                         ' left out without an error.
-                        iCheckField = Startadresse * 65536 + AdressHead
-                        If (iCheckField + BlockLen < FIRMWARE_BYTE_COUNT) Then
+                        AbsoluteAddress = Startadresse * 65536 + AdressHead
+                        If (AbsoluteAddress + BlockLen < FIRMWARE_BYTE_COUNT) Then
                             For i As Integer = 0 To BlockLen - 1
-                                m_FirmwareBytes(iCheckField + i) = data(i)
+                                m_FirmwareBytes(AbsoluteAddress + i) = data(i)
                             Next
                             ' This tracks the highest record start address, not its end.
                             ' FirmwareDownload sends blocks up to and including the one containing
                             ' it.
-                            If (m_SchreibAdresseMax < iCheckField) Then
-                                m_SchreibAdresseMax = iCheckField
+                            If (m_SchreibAdresseMax < AbsoluteAddress) Then
+                                m_SchreibAdresseMax = AbsoluteAddress
                             End If
                             ZeilenZaehler += 1
 
                             If rowCounter Mod 100 = 0 Then
-                                RaiseFirmwareUpdateProcessEvent("Process line Hex-file " & ZeilenZaehler & " Address " & iCheckField & " max Address " & m_SchreibAdresseMax & " ", 0)
+                                RaiseFirmwareUpdateProcessEvent("Process line Hex-file " & ZeilenZaehler & " Address " & AbsoluteAddress & " max Address " & m_SchreibAdresseMax & " ", 0)
                             End If
                             rowCounter += 1
                         End If
