@@ -76,8 +76,7 @@ Public Class LinuxCanDriver
             ' Eight data bytes are always read. A shorter frame throws here, and the catch keeps
             ' the bytes parsed so far.
             For i As Integer = 0 To 7
-                Dim val = Byte.Parse(p(i + 3), NumberStyles.HexNumber)
-                canEvent.data(i) = val
+                canEvent.data(i) = Byte.Parse(p(i + 3), NumberStyles.HexNumber)
             Next
         Catch ex As Exception
             Console.WriteLine("Convert Error :(  " & ex.Message & "   l: " & l)
