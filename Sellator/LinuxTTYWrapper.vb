@@ -41,8 +41,7 @@ Public Class LinuxTTYWrapper
 
 	Public ReadOnly Property DataAvailable As Boolean
 		Get
-			Dim avaiable As Boolean = m_ReadQueue.Count > 0
-			Return avaiable
+			Return m_ReadQueue.Count > 0
 		End Get
 	End Property
 
