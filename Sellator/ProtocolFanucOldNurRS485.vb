@@ -169,11 +169,11 @@ Public Class ProtocolFanucOldNurRS485
                         Array.Copy(m_CallbackBuffer, m_Buffer, bytesRead)
                     Else
                         With m_Buffer
-                            Dim ForByRefFix As Byte()
+                            Dim NewBuffer As Byte()
                             Dim LastLen As Integer = m_Buffer.Length
-                            ForByRefFix = m_Buffer
-                            ReDim Preserve ForByRefFix(.Length - 1 + bytesRead)
-                            m_Buffer = ForByRefFix
+                            NewBuffer = m_Buffer
+                            ReDim Preserve NewBuffer(.Length - 1 + bytesRead)
+                            m_Buffer = NewBuffer
                             Array.Copy(m_CallbackBuffer, 0, m_Buffer, m_Buffer.Length - bytesRead, bytesRead)
                         End With
                     End If
@@ -199,10 +199,10 @@ Public Class ProtocolFanucOldNurRS485
                 Else
                     Dim LastLen As Integer = m_Buffer.Length
                     With m_Buffer
-                        Dim ForByRefFix As Byte()
-                        ForByRefFix = m_Buffer
-                        ReDim Preserve ForByRefFix(0 To m_Buffer.Length - 1 + UDPDaten.Length)
-                        m_Buffer = ForByRefFix
+                        Dim NewBuffer As Byte()
+                        NewBuffer = m_Buffer
+                        ReDim Preserve NewBuffer(0 To m_Buffer.Length - 1 + UDPDaten.Length)
+                        m_Buffer = NewBuffer
                         Array.Copy(UDPDaten, 0, m_Buffer, LastLen, UDPDaten.Length)
                     End With
                 End If
@@ -334,9 +334,9 @@ Public Class ProtocolFanucOldNurRS485
                     Dim NeuePufferLänge As Integer
                     'Neues Array für Buffer
                     NeuePufferLänge = m_Buffer.Length - EndBytePosition - 2 + 1
-                    Dim Newm_Buffer(0 To NeuePufferLänge - 1) As Byte
-                    Array.Copy(m_Buffer, EndBytePosition + 1, Newm_Buffer, 0, m_Buffer.Length - EndBytePosition - 1)
-                    m_Buffer = Newm_Buffer
+                    Dim NewBuffer(0 To NeuePufferLänge - 1) As Byte
+                    Array.Copy(m_Buffer, EndBytePosition + 1, NewBuffer, 0, m_Buffer.Length - EndBytePosition - 1)
+                    m_Buffer = NewBuffer
                 End If
                 'verarbeite aktuelle Nachricht
                 DeviceNo = ActualMessageBytes(0)
@@ -545,11 +545,11 @@ Public Class ProtocolFanucOldNurRS485
                         ReDim m_Buffer(0 To BytesToRead - 1)
                         .Read(m_Buffer, 0, BytesToRead)
                     Else
-                        Dim ForByRefFix As Byte()
+                        Dim NewBuffer As Byte()
                         Dim LastLen As Integer = m_Buffer.Length
-                        ForByRefFix = m_Buffer
-                        ReDim Preserve ForByRefFix(0 To m_Buffer.Length - 1 + BytesToRead)
-                        m_Buffer = ForByRefFix
+                        NewBuffer = m_Buffer
+                        ReDim Preserve NewBuffer(0 To m_Buffer.Length - 1 + BytesToRead)
+                        m_Buffer = NewBuffer
                         .Read(m_Buffer, LastLen, BytesToRead)
                     End If
                 End If
