@@ -170,7 +170,6 @@ Public Class ProtocolFanucOldNurRS485
                     Else
                         With m_Buffer
                             Dim NewBuffer As Byte()
-                            Dim LastLen As Integer = m_Buffer.Length
                             NewBuffer = m_Buffer
                             ReDim Preserve NewBuffer(.Length - 1 + bytesRead)
                             m_Buffer = NewBuffer
