@@ -393,7 +393,8 @@ Public Class ProtocolFanucOldNurRS485
 
                         For i = LengthRead To LengthRead + FanucValue_long - 1
                             Select Case i
-                                Case 1 To 6, 26, 27, 94, 200 'Geschwindigkeit
+                                Case ZoneRequest.eParameterTyp.ptFanucActualValue To ZoneRequest.eParameterTyp.ptFanucAdaption, ZoneRequest.eParameterTyp.ptElotechSensor,
+                                    ZoneRequest.eParameterTyp.ptElotechClampsTemp, ZoneRequest.eParameterTyp.ptFanucTempUnit, ZoneRequest.eParameterTyp.ptElotechSoftwareVersion 'Geschwindigkeit
                                     Request.AddZoneRequest(DeviceNo, i, ZoneRequest.eRequestTyp.rtSendParameter, 0)
                                 Case Else
                                     Error_ = eFanucError.errIllegalParameter
