@@ -242,7 +242,6 @@ Public Class ProtocolFanucOldNurRS485
         Dim FanucValue As Double
         Dim FanucValue_long As Int32
         Dim AddressRead As Integer
-        Dim LengthRead As Integer
         Dim ActualMessageBytes() As Byte = Nothing
         Dim StartBytePosition As Integer = 0
         Dim EndBytePosition As Integer = 0
@@ -346,7 +345,6 @@ Public Class ProtocolFanucOldNurRS485
                 AddressRead = ActualMessageBytes(2) * 256 + ActualMessageBytes(3) 'read/write ModbusAddress
                 FanucValue = ActualMessageBytes(4) * 256 + ActualMessageBytes(5) 'read/write FanucValue
                 If FanucValue <> 0 Then FanucValue /= 10
-                LengthRead = AddressRead
                 FanucValue_long = ActualMessageBytes(4) * 256 + ActualMessageBytes(5) 'read/write FanucValue as integer
 
                 Request = Nothing
@@ -369,7 +367,7 @@ Public Class ProtocolFanucOldNurRS485
                     Case 16 'multiple write
                         Request = New DeviceRequest(Me)
                         Dim Count As Integer = 0
-                        For i = LengthRead To LengthRead + FanucValue_long - 1
+                        For i = AddressRead To AddressRead + FanucValue_long - 1
                             Count += 1
                             Dim actualMessageByteValuePos As Integer = 7 + (Count - 1) * 2
                             If ActualMessageBytes(actualMessageByteValuePos) = 255 And ActualMessageBytes(actualMessageByteValuePos + 1) = 236 Then
@@ -391,7 +389,7 @@ Public Class ProtocolFanucOldNurRS485
                     Case 3 'multiple read
                         Request = New DeviceRequest(Me)
 
-                        For i = LengthRead To LengthRead + FanucValue_long - 1
+                        For i = AddressRead To AddressRead + FanucValue_long - 1
                             Select Case i
                                 Case ZoneRequest.eParameterTyp.ptFanucActualValue To ZoneRequest.eParameterTyp.ptFanucAdaption, ZoneRequest.eParameterTyp.ptElotechSensor,
                                     ZoneRequest.eParameterTyp.ptElotechClampsTemp, ZoneRequest.eParameterTyp.ptFanucTempUnit, ZoneRequest.eParameterTyp.ptElotechSoftwareVersion 'Geschwindigkeit
