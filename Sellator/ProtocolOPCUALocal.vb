@@ -7,12 +7,12 @@ Imports System.Threading
 Public Class ProtocolOPCUALocal
 	Implements IProtocol
 	Dim m_Kernel As Object
-	Public Sub New(eProtocolTyp As Protocols.eProtocolTyp, eInterfaceTyp As Protocols.eInterfaceTyp, param As String, defaultSettings As String, kernel As Object)
+	Public Sub New(eProtocolTyp As Protocols.eProtocolTyp, eInterfaceTyp As Protocols.eInterfaceTyp, settingStrings As String, defaultSettings As String, kernel As Object)
 		_ProtocolTyp = eProtocolTyp
 		_InterfaceTyp = eInterfaceTyp
 		m_Kernel = kernel
 		_DefaultSettingString = defaultSettings
-		_PossibleSettingStrings = param.Split(";"c)
+		_PossibleSettingStrings = settingStrings.Split(";"c)
 		_Name = "OPCUA"
 	End Sub
 	Public Overrides Function ToString() As String
