@@ -260,9 +260,9 @@ Public Class DMSChannel
             Else
                 boundvalue = 0
             End If
-            Dim minvalueOneBased As Integer
-            minvalueOneBased = i - XOffset
-            For j As Integer = minvalueOneBased To i + XOffset
+            Dim minIndex As Integer
+            minIndex = i - XOffset
+            For j As Integer = minIndex To i + XOffset
                 If Not ((j < 0) Or (j > data.Count - 1)) Then
                     If isLower Then
                         boundvalue = Math.Min(boundvalue, data(j) - YOffset)
