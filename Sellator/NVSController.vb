@@ -648,7 +648,7 @@ Public Class NVSController
 
     Public Sub SendConnected()
         Dim b(79) As Byte
-        b(0) = 1
+        b(0) = eCommandIdentifier.Connect
         m_ToSend.Enqueue(b)
     End Sub
 
@@ -661,7 +661,7 @@ Public Class NVSController
         If (m_LastReady <> setReady) Or (setReady And m_NVSCurrentStatus.currentState = eNVSState.WaitForReady) Then
             m_LastReady = setReady
             Dim b(79) As Byte
-            b(0) = 3
+            b(0) = eCommandIdentifier.SetReady
             ' While a configuration is pending, the board is always told not ready, whatever
             ' was requested.
             If m_ConfigPending Then
