@@ -413,7 +413,7 @@ Public Class NVSController
 
                 ' The way is a big-endian 16-bit value scaled so that 32768 is 100 % and 10 V.
                 ' For example, bytes 0x40, 0x00 give 16384, which is 0.5 and 5 V.
-                m_NVSCurrentStatus.WayRaw = CInt(b(4) * 256 + b(5))
+                m_NVSCurrentStatus.WayRaw = b(4) * 256 + b(5)
                 m_NVSCurrentStatus.WayPercent = m_NVSCurrentStatus.WayRaw / 32768D
                 m_NVSCurrentStatus.WayVoltage = m_NVSCurrentStatus.WayPercent * 10
 
@@ -518,7 +518,7 @@ Public Class NVSController
     ''' Big-endian. For example, 0x01, 0x2C gives 300.
     ''' </summary>
     Private Function GetWayOrTimeByHIandLOW(HI_Byte As Byte, LOW_Byte As Byte) As Double
-        Return CInt(HI_Byte * 256 + LOW_Byte)
+        Return HI_Byte * 256 + LOW_Byte
     End Function
 
     ''' <summary>
