@@ -526,8 +526,7 @@ Public Class NVSController
     ''' by byte.
     ''' </summary>
     Private Function BitsToBool(b() As Byte) As BitArray
-        Dim ba = New BitArray(b)
-        Return ba
+        Return New BitArray(b)
     End Function
 
     Public ReadOnly Property ConfigPending As Boolean
