@@ -418,11 +418,11 @@ Public Class NVSController
                 m_NVSCurrentStatus.WayVoltage = m_NVSCurrentStatus.WayPercent * 10
 
                 Dim LastCycle As Boolean = m_CycleStarted
-                Dim CurrentDWORD As Integer = 4
+                Dim CurrentByte As Integer = 4
 
                 m_CycleStarted = False
 
-                CurrentDWORD = 34
+                CurrentByte = 34
 
                 ' Component blocks start at byte 34 and are 15 bytes each: state, time hi/lo,
                 ' way hi/lo, then five hi/lo input times. Three blocks start at 34, 49 and 64,
@@ -430,14 +430,14 @@ Public Class NVSController
                 ' MaxComponents past 3 would read beyond it.
                 For x = 0 To MaxComponents - 1
 
-                    m_NVSCurrentStatus.Components(x).State = b(CurrentDWORD)
-                    m_NVSCurrentStatus.Components(x).Time = CInt(GetWayOrTimeByHIandLOW(b(CurrentDWORD + 1), b(CurrentDWORD + 2)))
-                    m_NVSCurrentStatus.Components(x).Way = CInt(GetWayOrTimeByHIandLOW(b(CurrentDWORD + 3), b(CurrentDWORD + 4)))
-                    CurrentDWORD += 5
+                    m_NVSCurrentStatus.Components(x).State = b(CurrentByte)
+                    m_NVSCurrentStatus.Components(x).Time = CInt(GetWayOrTimeByHIandLOW(b(CurrentByte + 1), b(CurrentByte + 2)))
+                    m_NVSCurrentStatus.Components(x).Way = CInt(GetWayOrTimeByHIandLOW(b(CurrentByte + 3), b(CurrentByte + 4)))
+                    CurrentByte += 5
 
                     For y = 0 To 4
-                        m_NVSCurrentStatus.Components(x).InputTimes(y) = CInt(GetWayOrTimeByHIandLOW(b(CurrentDWORD), b(CurrentDWORD + 1)))
-                        CurrentDWORD += 2
+                        m_NVSCurrentStatus.Components(x).InputTimes(y) = CInt(GetWayOrTimeByHIandLOW(b(CurrentByte), b(CurrentByte + 1)))
+                        CurrentByte += 2
                     Next
 
                     If m_NVSCurrentStatus.Components(x).State = ComponentRuntimeState.Running Then
