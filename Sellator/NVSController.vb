@@ -320,8 +320,8 @@ Public Class NVSController
                 While (m_Connected Or LastDataFrame) And Not m_IsShutdown
 
                     While m_ToSend.Count > 0
-                        Dim b2() As Byte = m_ToSend.Dequeue
-                        nwStream.Write(b2, 0, b2.Count)
+                        Dim packet() As Byte = m_ToSend.Dequeue
+                        nwStream.Write(packet, 0, packet.Count)
                         nwStream.Flush()
                     End While
 
