@@ -495,15 +495,13 @@ Public Class DMSCtrl
         Dim x2 = x1 - 1 / d
         Dim y2 = Math.Pow(x2, 2) + Math.Pow(x2, 8) - Math.Pow(x2, 10)
         Dim y1 = Math.Pow(x1, 2) + Math.Pow(x1, 8) - Math.Pow(x1, 10)
-        Dim m = (y1 - y2) * 400
-        Return m
+        Return (y1 - y2) * 400
     End Function
 
     Private Function GetN(startvalue As Integer, endvalue As Integer, value As Integer) As Decimal
         Dim d As Integer = endvalue - startvalue
         Dim x As Decimal = CDec((value - startvalue) * 4 / d)
-        Dim y = x * x - 4
-        Return y
+        Return x * x - 4
     End Function
 #End Region
 
