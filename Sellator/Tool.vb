@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Xml
 Imports System.Text
-Imports SellatorBase
 
 Public Class Tool
     Private m_ChangesMade As Boolean = False
