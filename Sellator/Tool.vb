@@ -229,7 +229,7 @@ Public Class Tool
     Public Function NVSGetPixelPerWayOrTimeUnit(ByVal PixelMaxLenght As Integer) As Double
         Select Case m_NVSType
             Case eNVSType.Time_WithoutEndContacts, eNVSType.Time_WithEndContacts
-                Return CType(PixelMaxLenght, Double) / CType(m_NVSCycleTime, Double)
+                Return PixelMaxLenght / m_NVSCycleTime
             Case eNVSType.Way_WithEndContacts, eNVSType.Way_WithoutEndContacts
                 Return Convert.ToDouble(New Decimal(PixelMaxLenght) / NVSMaximumWayTimeEntryToDisplay())
         End Select
