@@ -1153,7 +1153,7 @@ Public Class Tool
         Try
             For Each zn As Zone In Me.Zones
                 If zn.isActiv = True And zn.Connector(Connector) = True Then
-                    If Base.Hardware.SupportsHardwareDiagnostic = 1 And Base.SystemState.SystemDiagMode <> eSystemDiagMode.DiagnoseInProccess Then
+                    If Base.Hardware.SupportsHardwareDiagnostic = Device.eHardwareDiagnosticAvailible.Supported And Base.SystemState.SystemDiagMode <> eSystemDiagMode.DiagnoseInProccess Then
                         If zn.DiagnosticCurrent < 100 Then
                             retvalue += zn.DiagnosticCurrent
                         End If
