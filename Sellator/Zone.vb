@@ -226,7 +226,7 @@ Public Class Zone
         ''' </summary>
         Public ReadOnly Property RawStatus As eZoneDiagStatus
             Get
-                If Me.m_DiagStatus <= 20 Then
+                If Me.m_DiagStatus <= eZoneDiagStatus.zdePart1NoError Then
                     Me.m_DiagStatus = Me.CalculateZoneDiagState
                     Return Me.m_DiagStatus
                 Else
@@ -237,7 +237,7 @@ Public Class Zone
 
         Public Property Status As eZoneDiagStatus
             Get
-                If Me.m_DiagStatus <= 20 Then
+                If Me.m_DiagStatus <= eZoneDiagStatus.zdePart1NoError Then
                     Me.m_DiagStatus = Me.CalculateZoneDiagState
                     ' With IgnoreOverCurrent, both overcurrent codes are reported as passed.
                     ' RawStatus and Information still see the raw code.
@@ -252,7 +252,7 @@ Public Class Zone
             Set(Value As eZoneDiagStatus)
                 ' Only stored results above 20 can be assigned. Lower values would be overwritten
                 ' by the next recalculation anyway.
-                If Value > 20 Then
+                If Value > eZoneDiagStatus.zdePart1NoError Then
                     Me.m_DiagStatus = Value
                 End If
             End Set
