@@ -290,9 +290,9 @@ Public Class Zone
                             End If
                         ' The higher limit is tested first. Example: 18 gives zde12 and 15 gives
                         ' zde11.
-                        ElseIf .DiagnosticCurrent > 17 Then
+                        ElseIf .DiagnosticCurrent > SellatorBase.FuseCurrent Then
                             ToolDiagResult = eZoneDiagStatus.zde12
-                        ElseIf .DiagnosticCurrent > 14 Then
+                        ElseIf .DiagnosticCurrent > SellatorBase.QuestionableCurrent Then
                             ToolDiagResult = eZoneDiagStatus.zde11
                         ElseIf .hasParallelZone = True Then
                         Else
