@@ -352,7 +352,6 @@ Public Class Zone
         End Function
 
         Public Function isCurrentWarning() As Boolean
-            Dim result As Boolean = False
             With m_Parent
                 If ((Not .CurrentInstalledValue = 0) AndAlso (Not .CurrentSetPoint = 0)) Then
                     ' The band is a percentage of the current set point and uses the active tool's
@@ -363,7 +362,7 @@ Public Class Zone
                     End If
                 End If
             End With
-            Return result
+            Return False
         End Function
 
         Public ReadOnly Property StatusText As String
@@ -2397,7 +2396,7 @@ Public Class Zone
             Else
                 If Not Me.hasSensorError Then
                     ' Only a lower limit applies, so any overshoot counts as in range.
-                    Return m_TempActualValue >= Me.m_TempSetPoint - CDbl(2)
+                    Return m_TempActualValue >= Me.m_TempSetPoint - 2
                 Else
                     Return False
                 End If
@@ -2643,9 +2642,7 @@ Public Class Zone
 
     Private Function CalculateTempSetPointEffectiv() As Double
 
-        Dim newResult As Double = Me.CalculateTempSetPointEffectiv_V2
-
-        Return newResult
+        Return Me.CalculateTempSetPointEffectiv_V2
 
     End Function
 
