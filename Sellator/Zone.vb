@@ -1855,7 +1855,6 @@ Public Class Zone
             m_RateLevelCounter += 1
             m_RateLevelSum += Me.RateLevelActualSoft
             Dim hours As Double = DateDiff(DateInterval.Second, m_RateLevelFirstEntryDateTime, Now) / 3600
-            Dim MC As Double = Me.No
 
             Return Me.CurrentSetPoint * (m_RateLevelSum / m_RateLevelCounter / 100) * Base.SystemSettings.MainsVoltage * hours / 1000
 
@@ -2854,9 +2853,6 @@ Public Class Zone
             ' Like the PID change flags, reading this property updates the stored border.
             CANBusRateLevelBorderChanged = Me.RateLevelBorder <> m_RateLevelBorder_old
             m_RateLevelBorder_old = Me.RateLevelBorder
-            If CANBusRateLevelBorderChanged Then
-                Dim aa As Integer = m_RateLevelBorder_old
-            End If
         End Get
     End Property
 
