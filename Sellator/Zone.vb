@@ -1773,11 +1773,11 @@ Public Class Zone
     ''' </summary>
     Public ReadOnly Property OhmicResistor As Double
         Get
-            Dim tmpcurrentInstalledValue As Double = 0
+            Dim tmpResistance As Double = 0
             If m_CurrentInstalledValue <> 0 Then
-                tmpcurrentInstalledValue = Base.SystemSettings.MainsVoltage / m_CurrentInstalledValue
+                tmpResistance = Base.SystemSettings.MainsVoltage / m_CurrentInstalledValue
             End If
-            Return tmpcurrentInstalledValue
+            Return tmpResistance
         End Get
     End Property
     Public ReadOnly Property DiagnosticOhmicResistor As Double
