@@ -69,13 +69,13 @@ Public Class ToolClient
         Dim data = New Byte(CInt(reader.Length) - 1) {}
         reader.Read(data, 0, CInt(reader.Length))
 
-        Dim data2 = New Byte(data.Length + 7) {}
-        data.CopyTo(data2, 8)
+        Dim output = New Byte(data.Length + 7) {}
+        data.CopyTo(output, 8)
 
-        BitConverter.GetBytes(CInt(cmd)).CopyTo(data2, 0)
-        BitConverter.GetBytes(data.Length).CopyTo(data2, 4)
+        BitConverter.GetBytes(CInt(cmd)).CopyTo(output, 0)
+        BitConverter.GetBytes(data.Length).CopyTo(output, 4)
 
-        Return data2
+        Return output
     End Function
 
     Friend Function GetListFromServer(Optional RFID As String = "") As String()
@@ -111,15 +111,15 @@ Public Class ToolClient
             Dim list As Byte() = New Byte(0) {}
             If GetResponse(stream, list) = NetworkCommand.FileListResonse Then
                 m_worked = True
-                Dim dummy = Text.Encoding.ASCII.GetString(list, 0, list.Length)
-                Dim parts As String() = dummy.Split(CType(";", Char))
+                Dim listText = Text.Encoding.ASCII.GetString(list, 0, list.Length)
+                Dim parts As String() = listText.Split(CType(";", Char))
                 Dim myList As New List(Of String)
                 For Each s In parts
                     Try
                         Dim i As Integer = s.LastIndexOf(",")
-                        Dim lA As String() = New String() {s.Substring(0, i), s.Substring(i + 1)}
+                        Dim nameAndZoneCount As String() = New String() {s.Substring(0, i), s.Substring(i + 1)}
                         'Prüfen ob das Tool für den Rechner gilt
-                        If CType(lA(1), Integer) <= clsMain.Base.SystemSettings.DeviceZoneCount Then myList.Add(lA(0))
+                        If CType(nameAndZoneCount(1), Integer) <= clsMain.Base.SystemSettings.DeviceZoneCount Then myList.Add(nameAndZoneCount(0))
                     Catch ex As Exception
                     End Try
                 Next s
@@ -190,7 +190,7 @@ Public Class ToolClient
         m_param2 = filename
         m_worked = False
 
-        For lA As Integer = 2 To 1 Step -1
+        For attempt As Integer = 2 To 1 Step -1
             m_SendToServerResult = eSendToServerResult.Undefined
             m_thread = New Thread(AddressOf _SendToolToServer)
             m_thread.Start()
