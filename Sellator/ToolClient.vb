@@ -45,11 +45,11 @@ Public Class ToolClient
     End Property
 
     Public Shared Function GetCommandBytes(cmd As NetworkCommand, payload As String) As Byte()
-        Dim str = System.Text.Encoding.ASCII.GetBytes(payload)
-        Dim output = New Byte(7 + str.Length) {}
-        str.CopyTo(output, 8)
+        Dim payloadBytes = System.Text.Encoding.ASCII.GetBytes(payload)
+        Dim output = New Byte(7 + payloadBytes.Length) {}
+        payloadBytes.CopyTo(output, 8)
         BitConverter.GetBytes(CInt(cmd)).CopyTo(output, 0)
-        BitConverter.GetBytes((str.Length)).CopyTo(output, 4)
+        BitConverter.GetBytes((payloadBytes.Length)).CopyTo(output, 4)
 
         Return output
     End Function
@@ -165,11 +165,11 @@ Public Class ToolClient
             data = GetCommandBytes(NetworkCommand.FileRequest, filename)
             stream.Write(data, 0, data.Length)
             ' Receive the TcpServer.response.
-            Dim list As Byte() = New Byte(0) {}
-            If GetResponse(stream, list) = NetworkCommand.FileResponse Then
+            Dim payload As Byte() = New Byte(0) {}
+            If GetResponse(stream, payload) = NetworkCommand.FileResponse Then
                 Dim fileInfo As New FileInfo(destFilename)
                 Dim writer = fileInfo.Create
-                writer.Write(list, 0, list.Length)
+                writer.Write(payload, 0, payload.Length)
                 writer.Flush()
                 writer.Close()
                 m_worked = True
@@ -232,10 +232,10 @@ Public Class ToolClient
             reader.Close()
             stream.Write(dataStream, 0, CInt(fi.Length))
 
-            Dim list As Byte() = New Byte(0) {}
-            If GetResponse(stream, list) = NetworkCommand.FileRecievedConfirmation Then
-                If list(0) = 0 Then m_worked = True
-                m_SendToServerResult = CType(list(0), eSendToServerResult)
+            Dim payload As Byte() = New Byte(0) {}
+            If GetResponse(stream, payload) = NetworkCommand.FileRecievedConfirmation Then
+                If payload(0) = 0 Then m_worked = True
+                m_SendToServerResult = CType(payload(0), eSendToServerResult)
             End If
 
             stream.Close()
@@ -306,8 +306,8 @@ Public Class ToolClient
             stream.Write(data, 0, 8)
             stream.Write(temp, 0, temp.Length)
 
-            Dim list As Byte() = New Byte(0) {}
-            If GetResponse(stream, list) = NetworkCommand.FileRecievedConfirmation Then
+            Dim payload As Byte() = New Byte(0) {}
+            If GetResponse(stream, payload) = NetworkCommand.FileRecievedConfirmation Then
                 m_worked = True
             End If
             stream.Close()
