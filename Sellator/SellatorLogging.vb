@@ -1,5 +1,4 @@
 Imports System.IO
-Imports DeviceBase
 Imports System.Text
 Imports System.Linq
 

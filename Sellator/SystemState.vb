@@ -1,5 +1,3 @@
-Imports SellatorBase
-
 ''' <summary>
 ''' Holds the run state of the controller. Boost, reduction and switch-off timers are derived from
 ''' stored start times and Now on each GUISystemBeat, so the beat interval only affects how finely
