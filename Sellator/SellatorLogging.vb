@@ -166,7 +166,7 @@ Public Class LogBook
                     If LogFiles.Count < 50 Then 'max Logbücher
                         ' Case-insensitive path comparison marks the logbook currently open for
                         ' writing.
-                        LogFiles.Add(New LogFile(Logfile, IIf(m_ActualLogFilename.ToUpper = Logfile.FullName.ToUpper, True, False)))
+                        LogFiles.Add(New LogFile(Logfile, m_ActualLogFilename.ToUpper = Logfile.FullName.ToUpper))
                     Else
                         Logfile.Delete() 'Falls zuvieles, dann löschen
                     End If

@@ -829,7 +829,7 @@ Public Class SystemState
             ' An error is reported when the last connection is more than 2 minutes old. Example: a
             ' connection at 10:00:00 gives an error after 10:02:00. Nothing is reported before the
             ' first NewInterfaceConnection.
-            Return If(DateTime.Compare(m_LastInterfaceConnection.AddMinutes(2), DateTime.Now) < 0, True, False)
+            Return DateTime.Compare(m_LastInterfaceConnection.AddMinutes(2), DateTime.Now) < 0
         End Get
     End Property
 
