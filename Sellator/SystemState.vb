@@ -514,7 +514,7 @@ Public Class SystemState
 
     Public ReadOnly Property isAlarmMessageCondition() As Boolean
         Get
-            Return isAlarm1ContactCondition Or isLeakDetected Or BoostState <> 0 Or (isWatchDogError And clsMain.Base.SystemSettings.IgnoreWatchDogError = False)
+            Return isAlarm1ContactCondition Or isLeakDetected Or BoostState <> eBoostState.asDisabled Or (isWatchDogError And clsMain.Base.SystemSettings.IgnoreWatchDogError = False)
 
 
         End Get
