@@ -190,7 +190,7 @@ Public Class UDPDiscovery
         m_Discoverd.Add(scs)
       End SyncLock
 
-      If (m_MyDiscoveryData.SelectedFeatures And 32) AndAlso (scs.SelectedFeatures And 16) Then
+      If (m_MyDiscoveryData.SelectedFeatures And DiscoveryData.Features.SlaveSearching) AndAlso (scs.SelectedFeatures And DiscoveryData.Features.MasterSearching) Then
         m_UDPSender.Send(m_MyDiscoveryData.ToSendBytes, m_MyDiscoveryData.ToSendBytes.Length, CType(m_BroadcastEndpoint, Net.IPEndPoint))
       End If
     Catch ex As Exception
@@ -225,7 +225,7 @@ Public Class UDPDiscovery
 
     SyncLock m_Lock
       For Each DiscoveryData As DiscoveryData In m_Discoverd
-        If (DiscoveryData.SelectedFeatures And 8) > 0 Then
+        If (DiscoveryData.SelectedFeatures And DiscoveryData.Features.ToolServer) > 0 Then
           Return DiscoveryData.IpAddress
         End If
       Next
