@@ -172,9 +172,9 @@ Public Class UDPDiscovery
   Private Sub HandleData(ByRef recievedBytes As Byte(), ByVal RemoteEndpoint As Net.IPEndPoint)
     Try
       Dim s As String = System.Text.ASCIIEncoding.ASCII.GetString(recievedBytes, 0, recievedBytes.Length)
-      Dim scs As New DiscoveryData(s, RemoteEndpoint.Address.ToString)
+      Dim remoteData As New DiscoveryData(s, RemoteEndpoint.Address.ToString)
 
-      CentralLog.Log(CentralLog.eSeverity.Low, CentralLog.eCategory.Maintenance, scs.IpAddress & " " & scs.ToString)
+      CentralLog.Log(CentralLog.eSeverity.Low, CentralLog.eCategory.Maintenance, remoteData.IpAddress & " " & remoteData.ToString)
 
       If m_IsServer = False Then
       If Object.Equals(RemoteEndpoint.Address, System.Net.IPAddress.Parse(clsMain.Base.NetworkTools.IPNumber)) Then Return
@@ -187,10 +187,10 @@ Public Class UDPDiscovery
             Exit For
           End If
         Next
-        m_Discoverd.Add(scs)
+        m_Discoverd.Add(remoteData)
       End SyncLock
 
-      If (m_MyDiscoveryData.SelectedFeatures And DiscoveryData.Features.SlaveSearching) AndAlso (scs.SelectedFeatures And DiscoveryData.Features.MasterSearching) Then
+      If (m_MyDiscoveryData.SelectedFeatures And DiscoveryData.Features.SlaveSearching) AndAlso (remoteData.SelectedFeatures And DiscoveryData.Features.MasterSearching) Then
         m_UDPSender.Send(m_MyDiscoveryData.ToSendBytes, m_MyDiscoveryData.ToSendBytes.Length, CType(m_BroadcastEndpoint, Net.IPEndPoint))
       End If
     Catch ex As Exception
