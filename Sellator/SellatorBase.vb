@@ -602,7 +602,7 @@ Public Class SellatorBase
 
             Dim ip As String = "000.000.000.000"
             Dim mask As String = "000.000.000.000"
-            Dim ing As Boolean
+            Dim isDHCP As Boolean
             Dim nwIf() As System.Net.NetworkInformation.NetworkInterface = System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
 
 
@@ -613,15 +613,15 @@ Public Class SellatorBase
 
             If nwIf0 Is Nothing Then nwIf0 = nwIf.First
 
-            clsMain.Base.NetworkTools.GetLocalIPAddress(ip, mask, ing, nwIf0)
+            clsMain.Base.NetworkTools.GetLocalIPAddress(ip, mask, isDHCP, nwIf0)
 
-            Dim masterIPB As Byte() = System.Net.IPAddress.Parse(ipAdd).GetAddressBytes()
+            Dim remoteIPB As Byte() = System.Net.IPAddress.Parse(ipAdd).GetAddressBytes()
             Dim ownIPB As Byte() = System.Net.IPAddress.Parse(ip).GetAddressBytes()
             Dim mybyteMask As Byte() = System.Net.IPAddress.Parse(mask).GetAddressBytes()
 
             ' Compares the four bytes of an IPv4 address.
             For i As Integer = 0 To 3
-                If ((masterIPB(i) Xor ownIPB(i)) And mybyteMask(i)) <> 0 Then
+                If ((remoteIPB(i) Xor ownIPB(i)) And mybyteMask(i)) <> 0 Then
                     Return False
                 End If
             Next
