@@ -1279,9 +1279,9 @@ Public Class SystemSettings
     End Function
     Public Function LoadMoxaSettings() As Boolean
 
-        Dim FTPFileInfo As New System.IO.FileInfo(Path.Combine(clsMain.SystemPath.FullName, MoxaDefinitionFilename))
-        If FTPFileInfo.Exists Then
-            Dim str As StreamReader = FTPFileInfo.OpenText
+        Dim MoxaFileInfo As New System.IO.FileInfo(Path.Combine(clsMain.SystemPath.FullName, MoxaDefinitionFilename))
+        If MoxaFileInfo.Exists Then
+            Dim str As StreamReader = MoxaFileInfo.OpenText
 
             Do While Not str.EndOfStream
                 Dim NextLine As String = str.ReadLine
