@@ -131,24 +131,24 @@ Public Class Language
 
         Swo.WriteLine("Lfd.Nr.;Key;Deutsch;English-UK;English-US;Cesky;Dansk;Nederlands;Español-ES;Mexicano;Polski;Russisch;Türkisch;Französisch")
         Swo.WriteLine("XX;XX;DE;EN-UK;EN-US;CZ;DK;NL;ES-ES;ES-MEX;PL;RUS;TR;FR")
-        Dim LineFirst As String = ""
-        Dim LineSecond As String = ""
+        Dim Line As String = ""
+        Dim Key As String = ""
         Dim LanguageText As String
 
         For i As Integer = 0 To m_Languages(0).Texts.Count - 1
-            LineSecond = m_Languages(0).Texts.Keys(i)
-            LineFirst = (i + 1).ToString & ";" & LineSecond & ";"
+            Key = m_Languages(0).Texts.Keys(i)
+            Line = (i + 1).ToString & ";" & Key & ";"
 
             For LanguageNo As Integer = 0 To m_LanguageCount - 1
                 LanguageText = ""
-                If m_Languages(LanguageNo).Texts.ContainsKey(LineSecond) Then
-                    LanguageText = m_Languages(LanguageNo).Texts.Item(LineSecond) & ";"
+                If m_Languages(LanguageNo).Texts.ContainsKey(Key) Then
+                    LanguageText = m_Languages(LanguageNo).Texts.Item(Key) & ";"
                 Else
                     LanguageText = ";"
                 End If
-                LineFirst += LanguageText
+                Line += LanguageText
             Next
-            Swo.WriteLine(LineFirst)
+            Swo.WriteLine(Line)
         Next i
 
         Swo.Close()
