@@ -408,13 +408,13 @@ Public Class SystemState
                 ' This starts True and is cleared by any active zone that defines a boost
                 ' temperature. It stays True only when no such zone exists, and in that case the
                 ' boost starts at once.
-                Dim atLeastOneZoneHasNearlyReachedChangeOver As Boolean = True
+                Dim noActiveZoneHasBoostDefined As Boolean = True
                 'Vorabklärung ob alle Zonen die eine Boosttemperatur definiert haben diese erreicht sind
 
                 For Each zone In clsMain.Base.Tools.ActiveTool.Zones
 
                     If zone.isActiv Then
-                        If zone.isBoostDefined Then atLeastOneZoneHasNearlyReachedChangeOver = False
+                        If zone.isBoostDefined Then noActiveZoneHasBoostDefined = False
                         ' The first active zone that has reached its boost temperature starts the
                         ' boost; the other zones are not waited for.
                         If zone.isBoostDefined And zone.isBoostTempReached Then
@@ -425,7 +425,7 @@ Public Class SystemState
                         End If
                     End If
                 Next
-                If atLeastOneZoneHasNearlyReachedChangeOver Then
+                If noActiveZoneHasBoostDefined Then
                     m_BoostStartTime = Now
                     m_BoostState = IIf(m_BoostReductionExternalActivated, eBoostState.asEnabledExtern, eBoostState.asEnabledIntern)
                 End If
