@@ -359,7 +359,7 @@ Public Class SellatorBox
             End If
             If m_ShowRateLevelBar And CurrentZone.ZoneTyp = SellatorBase.eZoneTyp.ztRegulation Then
                 ' The bar starts 4 px in (the border width) plus a 2 px inset.
-                Dim TempX1 As Integer = (TempX * m_ColWidth + 4) + 2
+                Dim TempX1 As Integer = (TempX * m_ColWidth + CONSTBorderWidth) + 2
                 Dim TempY1 As Integer = (TempY * m_RowHeight + m_TopPartHeight + CONSTBorderWidth) + 2
                 Dim TempHeight As Integer = (2 * m_TopPartHeight - CONSTBorderWidth * 2) - 2
                 R = New Rectangle(TempX1, TempY1, 10, TempHeight)
@@ -493,7 +493,7 @@ Public Class SellatorBox
 
             'BOX: Abbildung der ratebars
             If m_BoxType <= eBoxType.bt96 Then
-                Dim TempX1 As Integer = (TempX * m_ColWidth + 4) + 2
+                Dim TempX1 As Integer = (TempX * m_ColWidth + CONSTBorderWidth) + 2
                 Dim TempY1 As Integer = (TempY * m_RowHeight + m_TopPartHeight + CONSTBorderWidth) + 2
                 Dim TempHeight As Integer = (2 * m_TopPartHeight - CONSTBorderWidth * 2) - 2
                 R = New Rectangle(TempX1, TempY1, 10, TempHeight)
