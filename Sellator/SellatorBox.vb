@@ -232,7 +232,6 @@ Public Class SellatorBox
         Dim M_Pen As New Pen(Color.Gray, 2)
         Dim StringFormat As New StringFormat
         StringFormat.Alignment = StringAlignment.Center
-        Dim CurrentBrush As SolidBrush
 
         Dim BackGroundBrush As New SolidBrush([Color].DarkGray)
         Dim TopPartBrush As New SolidBrush(System.Drawing.Color.FromArgb(31, 70, 125))
@@ -394,7 +393,6 @@ Public Class SellatorBox
         Dim M_Pen As New Pen(Color.Gray, 2)
         Dim StringFormat As New StringFormat
         StringFormat.Alignment = StringAlignment.Center
-        Dim CurrentBrush As SolidBrush
 
         Dim BackGroundBrush As New SolidBrush([Color].DarkGray)
         Dim TopPartBrush As New SolidBrush(System.Drawing.Color.FromArgb(31, 70, 125))
