@@ -68,7 +68,7 @@ Public Class SellatorTextKeyboard
         Dim Index As Integer = 0
         For Counter As Integer = 0 To 15
             Dim x As Integer = Counter * 60
-            If CBool((XorY - TOPorLEFTOffset >= x And XorY - TOPorLEFTOffset <= x + 60)) Then
+            If XorY - TOPorLEFTOffset >= x And XorY - TOPorLEFTOffset <= x + 60 Then
                 Index = Counter
                 Exit For
             End If

@@ -46,7 +46,7 @@ Public Class SellatorTextKeyboardSmall
         Dim Index As Integer = 0
         For Counter As Integer = 0 To 15
             Dim x As Integer = Counter * 43
-            If CBool((XorY - TOPorLEFTOffset >= x And XorY - TOPorLEFTOffset <= x + 43)) Then
+            If XorY - TOPorLEFTOffset >= x And XorY - TOPorLEFTOffset <= x + 43 Then
                 Index = Counter
                 Exit For
             End If
