@@ -82,13 +82,13 @@ Public Class SellatorTextKeyboard
         Try
             ' Rows past the fifth index beyond the offset and key arrays; the exception ends in
             ' the empty catch and the tap is ignored.
-            Dim i1 As Integer = GetKeyIndex(e.Y, m_YPosOffset, clsMain.GlobalScale.Height)
-            Dim x1 As Integer = e.X - m_XPosOffset(i1)
-            Dim i2 As Integer = GetKeyIndex(e.X, m_XPosOffset(i1), clsMain.GlobalScale.Width)
+            Dim RowIndex As Integer = GetKeyIndex(e.Y, m_YPosOffset, clsMain.GlobalScale.Height)
+            Dim x1 As Integer = e.X - m_XPosOffset(RowIndex)
+            Dim ColumnIndex As Integer = GetKeyIndex(e.X, m_XPosOffset(RowIndex), clsMain.GlobalScale.Width)
 
             ' BACK is column 10 and column 11 lies past the end of row 0, so both cells act as
             ' backspace.
-            If i1 = 0 And (i2 = 10 Or i2 = 11) Then     'Backspace
+            If RowIndex = 0 And (ColumnIndex = 10 Or ColumnIndex = 11) Then     'Backspace
                 'Last character
                 If NewValue <> "" Then
                     NewValue = NewValue.Substring(0, NewValue.Length - 1)
@@ -96,20 +96,20 @@ Public Class SellatorTextKeyboard
             Else
                 Dim KeyValues() As String
                 If m_IsShiftActiv Then
-                    KeyValues = m_KeysShift(i1).Split(","c)
+                    KeyValues = m_KeysShift(RowIndex).Split(","c)
                 Else
-                    KeyValues = m_KeysNoShift(i1).Split(","c)
+                    KeyValues = m_KeysNoShift(RowIndex).Split(","c)
                 End If
 
                 Dim UBoundKeys As Integer = KeyValues.Length - 1
-                If i2 <= UBoundKeys Then
+                If ColumnIndex <= UBoundKeys Then
                     'Character, that should be appended
-                    Dim ColumnCharacter As String = KeyValues(i2)
+                    Dim ColumnCharacter As String = KeyValues(ColumnIndex)
                     If m_IsShiftActiv Then
-                        ColumnCharacter = KeyValues(i2)
+                        ColumnCharacter = KeyValues(ColumnIndex)
 
                     Else
-                        ColumnCharacter = KeyValues(i2)
+                        ColumnCharacter = KeyValues(ColumnIndex)
                     End If
 
                     ' Control words stand for keys that cannot be written literally. COMMA exists

@@ -62,23 +62,23 @@ Public Class SellatorTextKeyboardSmall
         Try
             ' Rows past the fifth index beyond the arrays; the exception is caught below and the
             ' tap ignored.
-            Dim i1 As Integer = GetKeyIndex(e.Y, m_YPosOffset)
-            Dim x1 As Integer = e.X - m_XPosOffset(i1)
-            Dim i2 As Integer = GetKeyIndex(e.X, m_XPosOffset(i1))
+            Dim RowIndex As Integer = GetKeyIndex(e.Y, m_YPosOffset)
+            Dim x1 As Integer = e.X - m_XPosOffset(RowIndex)
+            Dim ColumnIndex As Integer = GetKeyIndex(e.X, m_XPosOffset(RowIndex))
 
             ' Row 0 has 11 entries, so column 11 lies past BACK and also acts as backspace.
-            If i1 = 0 And (i2 = 10 Or i2 = 11) Then     'Backspace
+            If RowIndex = 0 And (ColumnIndex = 10 Or ColumnIndex = 11) Then     'Backspace
                 'Last character
                 If NewValue <> "" Then
                     NewValue = NewValue.Substring(0, NewValue.Length - 1)
                 End If
             Else
-                Dim KeyValues() As String = m_Keys(i1).Split(","c)
+                Dim KeyValues() As String = m_Keys(RowIndex).Split(","c)
                 Dim UBoundKeys As Integer = KeyValues.Length - 1
-                If i2 <= UBoundKeys Then
+                If ColumnIndex <= UBoundKeys Then
                     'Character, that should be appended
-                    Dim ColumnCharacter As String = KeyValues(i2)
-                    ColumnCharacter = KeyValues(i2)
+                    Dim ColumnCharacter As String = KeyValues(ColumnIndex)
+                    ColumnCharacter = KeyValues(ColumnIndex)
 
                     Select Case ColumnCharacter
                         ' Every entry of row 4 is BLANK, so the whole bottom row is the space bar.
