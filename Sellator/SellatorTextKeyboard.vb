@@ -83,7 +83,6 @@ Public Class SellatorTextKeyboard
             ' Rows past the fifth index beyond the offset and key arrays; the exception ends in
             ' the empty catch and the tap is ignored.
             Dim RowIndex As Integer = GetKeyIndex(e.Y, m_YPosOffset, clsMain.GlobalScale.Height)
-            Dim x1 As Integer = e.X - m_XPosOffset(RowIndex)
             Dim ColumnIndex As Integer = GetKeyIndex(e.X, m_XPosOffset(RowIndex), clsMain.GlobalScale.Width)
 
             ' BACK is column 10 and column 11 lies past the end of row 0, so both cells act as

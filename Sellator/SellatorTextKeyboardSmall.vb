@@ -63,7 +63,6 @@ Public Class SellatorTextKeyboardSmall
             ' Rows past the fifth index beyond the arrays; the exception is caught below and the
             ' tap ignored.
             Dim RowIndex As Integer = GetKeyIndex(e.Y, m_YPosOffset)
-            Dim x1 As Integer = e.X - m_XPosOffset(RowIndex)
             Dim ColumnIndex As Integer = GetKeyIndex(e.X, m_XPosOffset(RowIndex))
 
             ' Row 0 has 11 entries, so column 11 lies past BACK and also acts as backspace.
