@@ -104,12 +104,6 @@ Public Class SellatorTextKeyboard
                 If ColumnIndex <= UBoundKeys Then
                     'Character, that should be appended
                     Dim ColumnCharacter As String = KeyValues(ColumnIndex)
-                    If m_IsShiftActiv Then
-                        ColumnCharacter = KeyValues(ColumnIndex)
-
-                    Else
-                        ColumnCharacter = KeyValues(ColumnIndex)
-                    End If
 
                     ' Control words stand for keys that cannot be written literally. COMMA exists
                     ' because a literal comma would split the row.

@@ -77,7 +77,6 @@ Public Class SellatorTextKeyboardSmall
                 If ColumnIndex <= UBoundKeys Then
                     'Character, that should be appended
                     Dim ColumnCharacter As String = KeyValues(ColumnIndex)
-                    ColumnCharacter = KeyValues(ColumnIndex)
 
                     Select Case ColumnCharacter
                         ' Every entry of row 4 is BLANK, so the whole bottom row is the space bar.
