@@ -338,7 +338,7 @@ Partial Public Class clsMain
 
         '6.6.2020 Neue init funktion die Sn und config Daten geliefert bekommt
         If Args.Count = 2 Then
-            Base.SystemSettings.InitDevice(CInt(Args(1)), CStr(Args(0)))
+            Base.SystemSettings.InitDevice(CInt(Args(1)), Args(0))
             ' The connectors and the hardware follow the new zone count; the mould import below
             ' loads and saves moulds, which needs the hardware.
             Base.InitZoneConnectors()
