@@ -162,13 +162,13 @@ Partial Public Class clsMain
             'Nichts weiter zu machen...
         End Try
 
-        Dim e2 As Exception = e.ExceptionObject
+        Dim UnhandledError As Exception = e.ExceptionObject
 
-        Console.WriteLine(e2.Message)
-        Console.WriteLine(e2.StackTrace)
+        Console.WriteLine(UnhandledError.Message)
+        Console.WriteLine(UnhandledError.StackTrace)
 
         ' A "Disconnect" message is handled as an interrupted pairing, not as a system error.
-        If e2.Message <> "Disconnect" Then 'Hmmmm zu wenig fehlerbehandlung!
+        If UnhandledError.Message <> "Disconnect" Then 'Hmmmm zu wenig fehlerbehandlung!
             Do
                 ShowMessagebox("Device system error!" & vbCrLf & _
                 "Please connect a USB stick to log the error.", "Internal system error", System.Windows.Forms.MessageBoxButtons.OK)
