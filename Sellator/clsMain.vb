@@ -202,8 +202,7 @@ Partial Public Class clsMain
 
             ShowMessagebox("Paring wurde unterbrochen. Neustart erforderlich", "Slave Disconnect", System.Windows.Forms.MessageBoxButtons.OK)
             ShowMessagebox("Paring wurde unterbrochen. Neustart erforderlich", "Slave Disconnect", System.Windows.Forms.MessageBoxButtons.OK)
-            Dim Reboot As New RebootCEClass
-            Dim showProcess = Process.Start("/sbin/reboot")
+            Process.Start("/sbin/reboot")
 
         End If
 
