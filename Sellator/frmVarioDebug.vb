@@ -201,11 +201,11 @@ Public Class frmVarioDebug
                 Case Device.IODebugInfo.eDirection.OUTPUT
                     Select Case a.ActualOutput
                         Case Device.IODebugInfo.OutputState.LOW_Setted
-                            CType(DataGridViewOutput.Rows.Item(i).Cells(2), DataGridViewCell).Style.BackColor = Color.Gainsboro
+                            DataGridViewOutput.Rows.Item(i).Cells(2).Style.BackColor = Color.Gainsboro
                         Case Device.IODebugInfo.OutputState.HIGH_Setted
-                            CType(DataGridViewOutput.Rows.Item(i).Cells(2), DataGridViewCell).Style.BackColor = Color.Green
+                            DataGridViewOutput.Rows.Item(i).Cells(2).Style.BackColor = Color.Green
                         Case Device.IODebugInfo.OutputState.FAILURE
-                            CType(DataGridViewOutput.Rows.Item(i).Cells(2), DataGridViewCell).Style.BackColor = Color.Red
+                            DataGridViewOutput.Rows.Item(i).Cells(2).Style.BackColor = Color.Red
                     End Select
                     i += 1
                 Case Device.IODebugInfo.eDirection.INPUT
@@ -215,7 +215,7 @@ Public Class frmVarioDebug
                     If Not (hw.LinuxIo.GetIOValue(a.Bank - 1, a.Bank_Offset, val)) Then
                         DataGridViewInput.Rows.Item(k).Cells(1).Style.BackColor = Color.Fuchsia
                     ElseIf val Then
-                        CType(DataGridViewInput.Rows.Item(k).Cells(1), DataGridViewCell).Style.BackColor = Color.Green
+                        DataGridViewInput.Rows.Item(k).Cells(1).Style.BackColor = Color.Green
 
                     Else
 
