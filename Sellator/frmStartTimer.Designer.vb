@@ -32,7 +32,7 @@ Partial Class frmStartTimer
         Me.labTime = New Sellator.SellatorLabel()
         Me.TimerStartup = New System.Windows.Forms.Timer()
         Me.chkStartWithReduction = New Sellator.SellatorCheckBox()
-        Me.labAlarmContactInverse = New Sellator.SellatorLabel()
+        Me.labStartWithReduction = New Sellator.SellatorLabel()
         Me.SuspendLayout()
         '
         'btnExit
@@ -191,15 +191,15 @@ Partial Class frmStartTimer
         Me.chkStartWithReduction.Size = New System.Drawing.Size(32, 35)
         Me.chkStartWithReduction.Text = "SellatorCheckBox1"
         '
-        'labAlarmContactInverse
+        'labStartWithReduction
         '
-        Me.labAlarmContactInverse.Font = New System.Drawing.Font("Arial", 14.0!, System.Drawing.FontStyle.Regular)
-        Me.labAlarmContactInverse.ForeColor = System.Drawing.Color.White
-        Me.labAlarmContactInverse.Location = New System.Drawing.Point(85, 202)
-        Me.labAlarmContactInverse.Name = "labAlarmContactInverse"
-        Me.labAlarmContactInverse.Size = New System.Drawing.Size(192, 24)
-        Me.labAlarmContactInverse.Tag = "labStartWithReduction"
-        Me.labAlarmContactInverse.Text = "Start mit Absenkung"
+        Me.labStartWithReduction.Font = New System.Drawing.Font("Arial", 14.0!, System.Drawing.FontStyle.Regular)
+        Me.labStartWithReduction.ForeColor = System.Drawing.Color.White
+        Me.labStartWithReduction.Location = New System.Drawing.Point(85, 202)
+        Me.labStartWithReduction.Name = "labStartWithReduction"
+        Me.labStartWithReduction.Size = New System.Drawing.Size(192, 24)
+        Me.labStartWithReduction.Tag = "labStartWithReduction"
+        Me.labStartWithReduction.Text = "Start mit Absenkung"
         '
         'frmStartTimer
         '
@@ -209,7 +209,7 @@ Partial Class frmStartTimer
         Me.BackColor = System.Drawing.Color.FromArgb(CType(CType(31, Byte), Integer), CType(CType(70, Byte), Integer), CType(CType(125, Byte), Integer))
         Me.ClientSize = New System.Drawing.Size(326, 334)
         Me.ControlBox = False
-        Me.Controls.Add(Me.labAlarmContactInverse)
+        Me.Controls.Add(Me.labStartWithReduction)
         Me.Controls.Add(Me.chkStartWithReduction)
         Me.Controls.Add(Me.labTime)
         Me.Controls.Add(Me.labDate)
@@ -240,6 +240,6 @@ Partial Class frmStartTimer
     Friend WithEvents labTime As Sellator.SellatorLabel
     Friend WithEvents TimerStartup As System.Windows.Forms.Timer
     Friend WithEvents chkStartWithReduction As Sellator.SellatorCheckBox
-    Friend WithEvents labAlarmContactInverse As Sellator.SellatorLabel
+    Friend WithEvents labStartWithReduction As Sellator.SellatorLabel
 
 End Class

@@ -79,7 +79,7 @@ Public Class DialogTests
         Dim Frm As New frmStartTimer
         Dim Shown As String = ""
         OnShown(Frm, Sub()
-                         Shown = Find(Frm, "labAlarmContactInverse").Text
+                         Shown = Find(Frm, "labStartWithReduction").Text
                          Click(Frm, "btnExit")
                      End Sub)
         Frm.ShowStartTimerDialog()
