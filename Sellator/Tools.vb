@@ -409,7 +409,7 @@ Public Class Tools
 
                         Case "UeberwachungGruppeI".ToUpper
                             XMLReader.Read()
-                            Tool.GetGroupByKey("I").isLeakControlled = CBool(XMLReader.Value)
+                            Tool.GetGroupByKey("J").isLeakControlled = CBool(XMLReader.Value)
 
                         Case "UeberwachungGruppeJ".ToUpper
                             XMLReader.Read()
@@ -450,7 +450,7 @@ Public Class Tools
 
                         Case "PUeberwachungLimitI".ToUpper
                             XMLReader.Read()
-                            Tool.GetGroupByKey("I").RateLevel = CInt(XMLReader.Value)
+                            Tool.GetGroupByKey("J").RateLevel = CInt(XMLReader.Value)
 
                         Case "PUeberwachungLimitJ".ToUpper
                             XMLReader.Read()
@@ -525,9 +525,12 @@ Public Class Tools
                             XMLReader.Read()
                             ' Code 32 is a space, meaning no group, so the zone keeps its
                             ' current group key. Other codes become the key character, e.g. 65
-                            ' -> "A".
+                            ' -> "A"; the tool has no group I, so V1 groups I and J (73, 74)
+                            ' are its J and K.
                             If CInt(XMLReader.Value) = 32 Then
                                 'gruppencode =2,3,..35=blank
+                            ElseIf CInt(XMLReader.Value) = 73 OrElse CInt(XMLReader.Value) = 74 Then
+                                CurrentZone.GroupKey = Chr(CInt(XMLReader.Value) + 1)
                             Else
                                 CurrentZone.GroupKey = Chr(CInt(XMLReader.Value))
                             End If

@@ -165,6 +165,9 @@ Public Class CoreTests
             "<grTGrenzPlus>15</grTGrenzPlus><grBoostTime>3</grBoostTime>" &
             "<Zone Nr=""2""><Gruppe>66</Gruppe><ZName>Verteiler links</ZName><Activ>1</Activ>" &
             "<SollTemperatur>240</SollTemperatur><SollStrom>35</SollStrom><Absenkung>150</Absenkung><PSoll>35</PSoll></Zone>" &
+            "<UeberwachungGruppeI>True</UeberwachungGruppeI><PUeberwachungLimitI>40</PUeberwachungLimitI>" &
+            "<UeberwachungGruppeJ>True</UeberwachungGruppeJ><PUeberwachungLimitJ>50</PUeberwachungLimitJ>" &
+            "<Zone Nr=""3""><Gruppe>73</Gruppe></Zone><Zone Nr=""4""><Gruppe>74</Gruppe></Zone>" &
             "</Werkzeugdaten>")
 
         Assert.Equal(1, b.Tools.ImportV1Tools())
@@ -183,6 +186,11 @@ Public Class CoreTests
         Assert.Equal(3.5, z.CurrentSetPoint)
         Assert.Equal(150.0, z.TempReduction)
         Assert.Equal(3.5, z.Parameter_P)
+        ' The tool has no group I: V1 groups I and J are its J and K.
+        Assert.True(t.GetGroupByKey("J").isLeakControlled AndAlso t.GetGroupByKey("K").isLeakControlled)
+        Assert.Equal({40, 50}, {t.GetGroupByKey("J").RateLevel, t.GetGroupByKey("K").RateLevel})
+        Assert.Equal({"J", "K"}, {t.GetZoneByNo(3).Group.Key, t.GetZoneByNo(4).Group.Key})
+        Assert.Equal(t.MinTempDisplay, t.GetZoneByNo(3).MinTempDisplay)
         Assert.Equal(0, b.Tools.ImportV1Tools())
     End Sub
 
